@@ -1,0 +1,5 @@
+Imports System.Windows.Controls
+
+Public Class El_EditRichTextBox
+
+End Class
