@@ -121,7 +121,7 @@ Public Class A_LC_Notifications
     End Sub
 
     Private Sub LoadNotif(Page As Integer)
-        Threading.ThreadPool.QueueUserWorkItem(Sub()
+        System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                    Dispatcher.Invoke(Sub()
                                                                          ContentPanel.Children.Clear()
                                                                      End Sub)

@@ -338,9 +338,9 @@ Public Class A_LC_Profile
     Private Sub OnSaveCopleted()
         ' Reloading runs off the UI thread because Init waits on the server. The half-second pause
         ' lets the refreshed data land before sliding back to the profile.
-        Threading.ThreadPool.QueueUserWorkItem(Sub()
+        System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                    Init()
-                                                   Threading.Thread.Sleep(500)
+                                                   System.Threading.Thread.Sleep(500)
                                                    Dispatcher.Invoke(Sub() EditProfileCancel_Click(Nothing, Nothing))
                                                End Sub)
     End Sub
@@ -392,7 +392,7 @@ Public Class A_LC_Profile
 
         ' Loading runs on a pool thread. The friends control is created through the dispatcher
         ' because WPF elements belong to the UI thread, while its list query runs here.
-        Threading.ThreadPool.QueueUserWorkItem(Sub()
+        System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                    ' The "FriendSelect" key ties this status message to
                                                    ' the RemoveMessage call at the end.
                                                    Dispatcher.Invoke(Sub() GlobalDownMessageEl.SetMessage("FriendSelect", "Загружаем контент", 250, 235, 255, 240))

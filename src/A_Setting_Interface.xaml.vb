@@ -31,6 +31,7 @@ Public Class A_Setting_Interface
         b4.Init()
         b5.Init()
         b6.Init()
+        b9.Init()
     End Sub
 
     Private Sub OnSet_Quality_Changed(value As Double) Handles Set_Quality.ChangedValue

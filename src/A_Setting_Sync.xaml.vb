@@ -56,14 +56,14 @@ Public Class A_Setting_Sync
         ' Item is looked up by that Tag string.
         Dispatcher.Invoke(Sub()
                               For Each Buttons As ButtonType2 In BottomStack.Children.OfType(Of ButtonType2)
-                                  Buttons.StatusCheck = GlobalMainWindow.UPanel.SyncEl.Item(Buttons.Tag.ToString)
+                                  Buttons.StatusCheck = GlobalMainWindow.UPanel.SyncEl(Buttons.Tag.ToString)
                               Next
                               For Each Buttons As ButtonType2 In PanelOfMeta.Children.OfType(Of ButtonType2)
-                                  Buttons.StatusCheck = GlobalMainWindow.UPanel.SyncEl.Item(Buttons.Tag.ToString)
+                                  Buttons.StatusCheck = GlobalMainWindow.UPanel.SyncEl(Buttons.Tag.ToString)
                               Next
 
                               For Each Buttons As ButtonType2 In PanelOfLink.Children.OfType(Of ButtonType2)
-                                  Buttons.StatusCheck = GlobalMainWindow.UPanel.SyncEl.Item(Buttons.Tag.ToString)
+                                  Buttons.StatusCheck = GlobalMainWindow.UPanel.SyncEl(Buttons.Tag.ToString)
                               Next
                           End Sub)
         ' Each call to Init adds these handlers again, so Init is meant to run once per page;

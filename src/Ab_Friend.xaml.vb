@@ -44,7 +44,7 @@ Public Class Ab_Friend
     ''' </summary>
     Sub Init(Data As ConcurrentDictionary(Of String, String))
         myData = Data
-        Threading.ThreadPool.QueueUserWorkItem(Sub()
+        System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                    Try
                                                        myID = CInt(myData("Код"))
                                                        ' statIDShow is read when the work item starts, so
@@ -280,7 +280,7 @@ Public Class Ab_Friend
                 End If
             End If
         Else
-            Threading.ThreadPool.QueueUserWorkItem(Sub()
+            System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                        Dispatcher.Invoke(Sub() GlobalDownMessageEl.SetMessage("FriendSelect", "Загружаем контент", 250, 235, 255, 240))
                                                        ' The path text is appended to, not replaced, so
                                                        ' each opened profile adds another segment.
@@ -310,7 +310,7 @@ Public Class Ab_Friend
         Dispatcher.Invoke(Sub() GlobalMessageEl.ShowMessage(UserInfo.ToolTip.ToString, "Информация о пользователе", 3, 0, "", 0))
     End Sub
     Private Sub Action1_Click(sender As Object, e As RoutedEventArgs) Handles Action1.Click
-        Threading.ThreadPool.QueueUserWorkItem(Sub()
+        System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                    ' The sender must be a Button, so Button_Icons has
                                                    ' to derive from it for this cast. The button stays
                                                    ' disabled until the work item ends, which blocks
@@ -334,7 +334,7 @@ Public Class Ab_Friend
 
     End Sub
     Private Sub Action2_Click(sender As Object, e As RoutedEventArgs) Handles Action2.Click
-        Threading.ThreadPool.QueueUserWorkItem(Sub()
+        System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                    Dispatcher.Invoke(Sub() CType(sender, Button).IsEnabled = False)
                                                    Dim farf As FroendAcceptWi = Nothing
                                                    Dispatcher.Invoke(Sub()
@@ -380,7 +380,7 @@ Public Class Ab_Friend
                                                End Sub)
     End Sub
     Private Sub Action3_Click(sender As Object, e As RoutedEventArgs) Handles Action3.Click
-        Threading.ThreadPool.QueueUserWorkItem(Sub()
+        System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                    Dispatcher.Invoke(Sub() CType(sender, Button).IsEnabled = False)
                                                    ' If the nick is empty, for example after a failed
                                                    ' Init, the prompt falls back to the numeric ID.
@@ -406,7 +406,7 @@ Public Class Ab_Friend
                                                End Sub)
     End Sub
     Private Sub Action4_Click(sender As Object, e As RoutedEventArgs) Handles Action4.Click
-        Threading.ThreadPool.QueueUserWorkItem(Sub()
+        System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                    Dispatcher.Invoke(Sub() CType(sender, Button).IsEnabled = False)
                                                    Dispatcher.Invoke(Sub() GlobalMessageEl.ShowMessage("Принять заявку в друзья от пользователя " & myNick & "?", "Заявка в друзья", 2, 2, "", 0))
                                                    If GlobalMessageEl.lastResult = 0 Then
@@ -426,7 +426,7 @@ Public Class Ab_Friend
                                                End Sub)
     End Sub
     Private Sub Action5_Click(sender As Object, e As RoutedEventArgs) Handles Action5.Click
-        Threading.ThreadPool.QueueUserWorkItem(Sub()
+        System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                    Dispatcher.Invoke(Sub() CType(sender, Button).IsEnabled = False)
                                                    Dispatcher.Invoke(Sub() GlobalMessageEl.ShowMessage("Отклонить заявку в друзья от пользователя " & myNick & "?", "Заявка в друзья", 2, 2, "", 0))
                                                    If GlobalMessageEl.lastResult = 0 Then
@@ -444,7 +444,7 @@ Public Class Ab_Friend
                                                End Sub)
     End Sub
     Private Sub Action6_Click(sender As Object, e As RoutedEventArgs) Handles Action6.Click
-        Threading.ThreadPool.QueueUserWorkItem(Sub()
+        System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                    Dispatcher.Invoke(Sub() CType(sender, Button).IsEnabled = False)
                                                    Dispatcher.Invoke(Sub() GlobalMessageEl.ShowMessage("Желаете отозвать вашу заявку в друзья пользователя " & myNick & "?", "Заявка в друзья", 2, 2, "", 0))
                                                    If GlobalMessageEl.lastResult = 0 Then

@@ -19,7 +19,7 @@ Public Class Ab_MessagesSend
         BSendMessage.Height = getVSize(BSendMessage.Height)
 
         ActionPanel.initActions({"Close"}, True)
-        AddHandler ActionPanel("Exit").Click, Sub() OnDispose(Nothing)
+        AddHandler ActionPanel("Close").Click, Sub() OnDispose(Nothing)
 
         AddHandler UserClient.Disposed, AddressOf OnDispose
         AddHandler GlobalMainWindow.UPanel.FSLogOut, AddressOf OnDispose

@@ -22,7 +22,18 @@ Public Class Ab_NotifiEl
         End If
     End Sub
 
+    ''' <summary>
+    ''' The link is a web address (opened in the browser) or an About-layer place
+    ''' "sub-section >> menu[ >> parameters]".
+    ''' </summary>
     Private Sub DescrNotif_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles DescrNotif.MouseLeftButtonDown
+        If LinkNotification = "" Then Exit Sub
+        If LinkNotification.StartsWith("http://") OrElse LinkNotification.StartsWith("https://") Then
+            System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo With {.FileName = LinkNotification, .UseShellExecute = True})
+        Else
+            Dim Place = Split(LinkNotification, " >> ")
+            GlobalMainWindow.BeginLoadOptionPR(Place(0), If(Place.Length > 1, Place(1), ""), If(Place.Length > 2, Place(2), ""))
+        End If
     End Sub
 
     Public Property TextNotification As String

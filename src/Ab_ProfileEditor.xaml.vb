@@ -150,7 +150,7 @@ Public Class Ab_ProfileEditor
         ' The work runs on a thread-pool thread. Every control read or write goes through
         ' Dispatcher.Invoke, which blocks until the UI thread has run it, so values such as
         ' LoadData are ready on the next line.
-        Threading.ThreadPool.QueueUserWorkItem(Sub()
+        System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                    Dim LoadData As String = ""
                                                    ' Highlights are reset first so that only the field
                                                    ' failing this attempt is marked Bisque.

@@ -272,6 +272,50 @@ Public Class ActionPanel
         End Set
     End Property
 
+    ''' <summary>
+    ''' Height for the designer only (d:DesignHeight without its prefix); no effect at run time.
+    ''' </summary>
+    Public Property DesignHeight As Double
+    ''' <summary>
+    ''' Action shown from the start, as if passed to initActions.
+    ''' </summary>
+    Public Property DisplayAction As String
+        Get
+            Return _DisplayAction
+        End Get
+        Set(value As String)
+            _DisplayAction = value
+            initActions({value})
+        End Set
+    End Property
+    Private _DisplayAction As String
+    ''' <summary>
+    ''' Opacity of the border brush (black when none is set); BorderThickness gives its width.
+    ''' </summary>
+    Public Property IsBorderOpacity As Double
+        Get
+            Return If(BorderBrush Is Nothing, 1, BorderBrush.Opacity)
+        End Get
+        Set(value As Double)
+            Dim B As Brush = If(BorderBrush, Brushes.Black).Clone
+            B.Opacity = value
+            BorderBrush = B
+        End Set
+    End Property
+    ''' <summary>
+    ''' False takes the inner padding off every button of the panel.
+    ''' </summary>
+    Public Property IsPaddingActiveElement As Boolean
+        Get
+            Return ButtonBack.Padding <> New Thickness(0)
+        End Get
+        Set(value As Boolean)
+            For Each B As Control In CType(ButtonBack.Parent, StackPanel).Children
+                If value Then B.ClearValue(PaddingProperty) Else B.Padding = New Thickness(0)
+            Next
+        End Set
+    End Property
+
     Public Sub CheckMaterialActions(Razdel As Byte, Podrazdel As Byte, MaterialID As Integer)
 
 

@@ -11,13 +11,13 @@ Imports System.Windows.Media.Imaging
 ''' </summary>
 Public Class AnimatedGIFControl
     Inherits Controls.Image
-    Private _bitmap As Drawing.Bitmap
+    Private _bitmap As System.Drawing.Bitmap
     Private _bitmapSource As BitmapSource
     Protected Overrides Sub OnInitialized(ByVal e As System.EventArgs)
         MyBase.OnInitialized(e)
     End Sub
     Sub SetGifImage(ByVal Path As String)
-        _bitmap = Drawing.Bitmap.FromFile(Path)
+        _bitmap = System.Drawing.Bitmap.FromFile(Path)
         ' get a BitmapSource to display
         _bitmapSource = GetBitmapSource()
         ' Start the animation

@@ -201,4 +201,71 @@ Public Class Button_Icons
             SetValue(BorderPressedProperty, Value)
         End Set
     End Property
+
+    ''' <summary>
+    ''' Icon content: the opaque pixels of ImageSource give the shape, ColorSVG* its colour by
+    ''' state, FadeInSVG the seconds a colour change takes, MaxImage* the largest size it is
+    ''' fitted into (keeping proportions).
+    ''' </summary>
+    Private ReadOnly IconShape As New Shapes.Rectangle With {.Fill = Brushes.Black}
+    Public Property ImageSource As ImageSource
+        Get
+            Return CType(IconShape.OpacityMask, ImageBrush)?.ImageSource
+        End Get
+        Set(ByVal Value As ImageSource)
+            IconShape.OpacityMask = New ImageBrush(Value) With {.Stretch = Stretch.Uniform}
+            IconShape.Width = Value.Width
+            IconShape.Height = Value.Height
+            Content = IconShape
+        End Set
+    End Property
+
+    Public Property MaxImageHeight As Double
+        Get
+            Return IconShape.MaxHeight
+        End Get
+        Set(ByVal Value As Double)
+            IconShape.MaxHeight = Value
+        End Set
+    End Property
+
+    Public Property MaxImageWidth As Double
+        Get
+            Return IconShape.MaxWidth
+        End Get
+        Set(ByVal Value As Double)
+            IconShape.MaxWidth = Value
+        End Set
+    End Property
+
+    Private _ColorSVG As Color = Colors.Black
+    Public Property ColorSVG As Color
+        Get
+            Return _ColorSVG
+        End Get
+        Set(ByVal Value As Color)
+            _ColorSVG = Value
+            IconShape.Fill = New SolidColorBrush(Value)
+        End Set
+    End Property
+    Public Property ColorSVGMouseOver As Color = Colors.Black
+    Public Property ColorSVGPressed As Color = Colors.Black
+    Public Property FadeInSVG As Double
+
+    Private Sub Button_Icons_MouseEnter(sender As Object, e As System.Windows.Input.MouseEventArgs) Handles Me.MouseEnter
+        PaintIcon(ColorSVGMouseOver)
+    End Sub
+
+    Private Sub Button_Icons_MouseLeave(sender As Object, e As System.Windows.Input.MouseEventArgs) Handles Me.MouseLeave
+        PaintIcon(ColorSVG)
+    End Sub
+
+    Protected Overrides Sub OnIsPressedChanged(e As DependencyPropertyChangedEventArgs)
+        MyBase.OnIsPressedChanged(e)
+        PaintIcon(If(IsPressed, ColorSVGPressed, If(IsMouseOver, ColorSVGMouseOver, ColorSVG)))
+    End Sub
+
+    Private Sub PaintIcon(NewColor As Color)
+        IconShape.Fill = A_FlashSolidColorBrushUI(CType(IconShape.Fill, SolidColorBrush).Color, NewColor, FadeInSVG)
+    End Sub
 End Class

@@ -147,6 +147,7 @@ Public Class Button_Text
             ' Assigning the same state again skips the brush updates.
             If _SetColor = value Then Exit Property
             _SetColor = value
+            BorderLine?.InvalidateVisual()
             Select Case value
                 Case 0
                     Foreground = _ColorTNormal
@@ -165,6 +166,151 @@ Public Class Button_Text
     End Property
 
 #End Region
+
+#Region "Другие имена"
+
+    ' Names the views use for the colours above and for TextBlock's own properties.
+    Public Property NormColor As Brush
+        Get
+            Return ColorTNormal
+        End Get
+        Set(ByVal value As Brush)
+            ColorTNormal = value
+        End Set
+    End Property
+    Public Property Fore As Brush
+        Get
+            Return ColorTNormal
+        End Get
+        Set(ByVal value As Brush)
+            ColorTNormal = value
+        End Set
+    End Property
+    Public Property Fore_MouseOver As Brush
+        Get
+            Return ColorTEnter
+        End Get
+        Set(ByVal value As Brush)
+            ColorTEnter = value
+        End Set
+    End Property
+    Public Property ColorFon As Brush
+        Get
+            Return ColorFNormal
+        End Get
+        Set(ByVal value As Brush)
+            ColorFNormal = value
+        End Set
+    End Property
+    Public Property BackColor As Brush
+        Get
+            Return ColorFNormal
+        End Get
+        Set(ByVal value As Brush)
+            ColorFNormal = value
+        End Set
+    End Property
+    Public Property Fon_MouseOver As Brush
+        Get
+            Return ColorFEnter
+        End Get
+        Set(ByVal value As Brush)
+            ColorFEnter = value
+        End Set
+    End Property
+    Public Property TextLabel As String
+        Get
+            Return Text
+        End Get
+        Set(ByVal value As String)
+            Text = value
+        End Set
+    End Property
+    Public Property Button_Text As String
+        Get
+            Return Text
+        End Get
+        Set(ByVal value As String)
+            Text = value
+        End Set
+    End Property
+    Public Property Content As String
+        Get
+            Return Text
+        End Get
+        Set(ByVal value As String)
+            Text = value
+        End Set
+    End Property
+    Public Property Help As String
+        Get
+            Return CStr(ToolTip)
+        End Get
+        Set(ByVal value As String)
+            ToolTip = value
+        End Set
+    End Property
+    Public Property WidthElement As Double
+        Get
+            Return Width
+        End Get
+        Set(ByVal value As Double)
+            Width = value
+        End Set
+    End Property
+    Public Property HeightElement As Double
+        Get
+            Return Height
+        End Get
+        Set(ByVal value As Double)
+            Height = value
+        End Set
+    End Property
+
+#End Region
+
+#Region "Рамка"
+
+    ''' <summary>
+    ''' TextBlock draws no border, so a frame is drawn over it in the adorner layer:
+    ''' BorderColor, or BorderColorMouseOver while the pointer is over, at BorderOpacity.
+    ''' </summary>
+    Public Property BorderColor As Brush
+    Public Property BorderColorMouseOver As Brush
+    Public Property BorderThickness As Double
+    Public Property BorderOpacity As Double = 1
+
+    Private BorderLine As BorderAdorner
+
+    Private Sub Button_Text_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        If BorderLine IsNot Nothing Or BorderThickness = 0 Then Exit Sub
+        BorderLine = New BorderAdorner(Me)
+        AdornerLayer.GetAdornerLayer(Me)?.Add(BorderLine)
+    End Sub
+
+    Private Class BorderAdorner
+        Inherits Adorner
+        Public Sub New(Owner As Button_Text)
+            MyBase.New(Owner)
+            IsHitTestVisible = False
+        End Sub
+        Protected Overrides Sub OnRender(drawingContext As DrawingContext)
+            Dim Owner = CType(AdornedElement, Button_Text)
+            Dim B As Brush = If(Owner.SetColor = 1 And Owner.BorderColorMouseOver IsNot Nothing, Owner.BorderColorMouseOver, Owner.BorderColor)
+            If B Is Nothing Then Exit Sub
+            drawingContext.PushOpacity(Owner.BorderOpacity)
+            drawingContext.DrawRectangle(Nothing, New Pen(B, Owner.BorderThickness), New Rect(Owner.RenderSize))
+            drawingContext.Pop()
+        End Sub
+    End Class
+
+#End Region
+
+    ''' <summary>
+    ''' Click actions declared in XAML. Only kept as the markup declares them; nothing in the
+    ''' client runs them.
+    ''' </summary>
+    Public ReadOnly Property AddEvents As New List(Of ClickEvent)
 
 #Region "Нажатие"
 
@@ -207,4 +353,62 @@ Public Class Button_Text
 #End Region
 
 
+End Class
+
+''' <summary>
+''' One entry of Button_Text.AddEvents as declared in XAML (data only).
+''' </summary>
+Public Class ClickEvent
+    Public Property RunOpen As Boolean
+    Public Property SendValues As String
+    Public ReadOnly Property RequestValues As New List(Of TExec)
+End Class
+
+''' <summary>
+''' One step of a ClickEvent as declared in XAML (data only). R, P, xR and xP take bindings, so
+''' they are dependency properties.
+''' </summary>
+Public Class TExec
+    Inherits DependencyObject
+    Public Property TypeS As String
+    Public Property ExecT As String
+    Public Property Val As String
+    Public Property Src As String
+
+    Public Shared ReadOnly RProperty As DependencyProperty = DependencyProperty.Register("R", GetType(Object), GetType(TExec))
+    Public Shared ReadOnly PProperty As DependencyProperty = DependencyProperty.Register("P", GetType(Object), GetType(TExec))
+    Public Shared ReadOnly xRProperty As DependencyProperty = DependencyProperty.Register("xR", GetType(Object), GetType(TExec))
+    Public Shared ReadOnly xPProperty As DependencyProperty = DependencyProperty.Register("xP", GetType(Object), GetType(TExec))
+    Public Property R As Object
+        Get
+            Return GetValue(RProperty)
+        End Get
+        Set(ByVal value As Object)
+            SetValue(RProperty, value)
+        End Set
+    End Property
+    Public Property P As Object
+        Get
+            Return GetValue(PProperty)
+        End Get
+        Set(ByVal value As Object)
+            SetValue(PProperty, value)
+        End Set
+    End Property
+    Public Property xR As Object
+        Get
+            Return GetValue(xRProperty)
+        End Get
+        Set(ByVal value As Object)
+            SetValue(xRProperty, value)
+        End Set
+    End Property
+    Public Property xP As Object
+        Get
+            Return GetValue(xPProperty)
+        End Get
+        Set(ByVal value As Object)
+            SetValue(xPProperty, value)
+        End Set
+    End Property
 End Class

@@ -53,7 +53,7 @@ Public Class CenterBrokenTagEl
     ''' </summary>
     Public Sub init(Tags() As String)
         brokenTags = Tags
-        Threading.ThreadPool.QueueUserWorkItem(AddressOf init_OneWay)
+        System.Threading.ThreadPool.QueueUserWorkItem(AddressOf init_OneWay)
     End Sub
     ''' <summary>
     ''' This runs off the UI thread, so every control access goes through Dispatcher.Invoke.

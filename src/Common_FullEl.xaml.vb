@@ -4,7 +4,6 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input
 Imports System.Windows.Media
-Imports TalmeLin.MenuPanelEl.MenuButtonEl
 
 Public Class Common_FullEl
     Inherits UserControl

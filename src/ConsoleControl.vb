@@ -63,7 +63,7 @@ Public Class ConsoleControl
             ConsoleText.Width = getVSize(460D)
             ConsoleText.Height = getVSize(225D)
             ConsoleText.FontSize = getVSize(14D)
-            If FileIO.FileSystem.FileExists(PathOfTempFiles & "Sounds/ConsoleOpen.mp3") Then ConsoleWindow.ConsoleMsx.Source = New Uri(PathOfTempFiles & "Sounds/ConsoleOpen.mp3", UriKind.Relative)
+            If FileIO.FileSystem.FileExists(PathOfTempFiles & "Sounds/ConsoleOpen.mp3") Then ConsoleWindow.ConsoleMsx.Source = New Uri(PathOfTempFiles & "Sounds/ConsoleOpen.mp3", UriKind.Absolute)
             ConsoleWindow.ConsoleTitle.Content = ConsoleVersion
             ConsoleWindow.ConsoleStackPanel.Children.Insert(1, ConsoleText)
             ConsoleWindow.ConsoleWriteIn.Focus()
@@ -98,7 +98,7 @@ Public Class ConsoleControl
                 nowSelectFastComandText = ""
             End If
             If ConsoleWindow.ConsoleWriteIn.Text <> "" Then
-                If FileIO.FileSystem.FileExists(PathOfTempFiles & "Sounds/ConsoleSend.mp3") Then ConsoleWindow.ConsoleMsx.Source = New Uri(PathOfTempFiles & "Sounds/ConsoleSend.mp3", UriKind.Relative)
+                If FileIO.FileSystem.FileExists(PathOfTempFiles & "Sounds/ConsoleSend.mp3") Then ConsoleWindow.ConsoleMsx.Source = New Uri(PathOfTempFiles & "Sounds/ConsoleSend.mp3", UriKind.Absolute)
                 WriteConsole(ConsoleWindow.ConsoleWriteIn.Text, 2)
                 ' The echo keeps the raw text, while the command runs on the trimmed text.
                 RunAction(ConsoleWindow.ConsoleWriteIn.Text.Trim)
@@ -360,21 +360,21 @@ Public Class ConsoleControl
                                   Case "adm.addcoins"
                                       If Action.Split.Length >= 3 Then adm_addcoins(Split(Action, " ", 4)) Else WriteConsole("Не найден параметр. Укажите код пользователя и количество FS-Coins", 2)
                                   Case "amethyst.host"
-                                      If Action.Split.Length = 2 Then amethyst_host(Action.Split(1)) Else amethyst_host()
+                                      If Action.Split.Length = 2 Then amethyst_host(Action.Split()(1)) Else amethyst_host()
                                   Case "web.host"
-                                      If Action.Split.Length = 2 Then web_host(Action.Split(1)) Else web_host()
+                                      If Action.Split.Length = 2 Then web_host(Action.Split()(1)) Else web_host()
                                   Case "web.host.check"
                                       If Action.Split.Length >= 2 Then web_host_check(Split(Action, " ", 2)(1)) Else web_host_check()
                                   Case "web.ping"
                                       If Action.Split.Length >= 2 Then web_ping(Split(Action, " ", 2)(1)) Else web_ping()
                                   Case "create.upd"
-                                      If Action.Split.Length = 2 Then create_upd(Action.Split(1)) Else create_upd()
+                                      If Action.Split.Length = 2 Then create_upd(Action.Split()(1)) Else create_upd()
                                   Case "create.log"
                                       If Action.Split.Length >= 2 Then create_log(Split(Action, " ", 2)(1)) Else create_log()
                                   Case "upload.upd"
-                                      If Action.Split.Length = 2 Then upload_upd(Action.Split(1)) Else upload_upd()
+                                      If Action.Split.Length = 2 Then upload_upd(Action.Split()(1)) Else upload_upd()
                                   Case "upload.log"
-                                      If Action.Split.Length = 2 Then upload_log(Action.Split(1)) Else upload_log()
+                                      If Action.Split.Length = 2 Then upload_log(Action.Split()(1)) Else upload_log()
                                   Case "upload.file"
                                       ' At least three words are needed, the parameter block and a
                                       ' path. The path is passed together with the rest of the
@@ -383,9 +383,9 @@ Public Class ConsoleControl
                                   Case "set.var"
                                       If Action.Split.Length = 3 Then set_var(Action.Split) Else WriteConsole("Не найден параметр. Укажите название переменной и значение", 2)
                                   Case "get.var"
-                                      If Action.Split.Length = 2 Then get_var(Action.Split(1)) Else get_var()
+                                      If Action.Split.Length = 2 Then get_var(Action.Split()(1)) Else get_var()
                                   Case "open.window"
-                                      If Action.Split.Length = 2 Then open_window(Action.Split(1)) Else open_window()
+                                      If Action.Split.Length = 2 Then open_window(Action.Split()(1)) Else open_window()
                                   Case "srv.get.verupd"
                                       srv_get_verupd()
                                   Case "debug"
@@ -746,7 +746,7 @@ Public Class ConsoleControl
         If String.IsNullOrEmpty(Action) Then Action = "System\NewUPD\"
         WriteConsole("Построение элементов обновления..")
         Try
-            If FileIO.FileSystem.DirectoryExists(Action) Then FileIO.FileSystem.DeleteDirectory(Action, FileIO.DeleteDirectoryOption.DeleteAllContents)
+            If FileIO.FileSystem.DirectoryExists(PathOfTempFiles & Action) Then FileIO.FileSystem.DeleteDirectory(PathOfTempFiles & Action, FileIO.DeleteDirectoryOption.DeleteAllContents)
             Dim Name As String = ""
             Dispatcher.Invoke(Sub()
                                   Name = My.Application.Info.AssemblyName
@@ -822,7 +822,7 @@ Public Class ConsoleControl
                 Exit Sub
             ElseIf Not String.IsNullOrEmpty(oldLog) AndAlso Not FileIO.FileSystem.FileExists(Action & oldLog) Then
                 WriteConsole("Не найден файл ""SessionLog.old"". Будет выгружен только текущий лог.", 1)
-                Exit Sub
+                oldLog = ""
             End If
             ' 8388608 bytes is 8 MiB (8 × 1024 × 1024). This limit applies to the current log and,
             ' when requested, to the previous one.
@@ -831,7 +831,7 @@ Public Class ConsoleControl
                 Exit Sub
             ElseIf Not String.IsNullOrEmpty(oldLog) AndAlso FileIO.FileSystem.GetFileInfo(Action & oldLog).Length > 8388608 Then
                 WriteConsole("Файл предыдущего лога слишком большой. Будет выгружен только текущий лог.", 1)
-                Exit Sub
+                oldLog = ""
             End If
             Dim uploadlog = "", uploadlogold = ""
             Try
@@ -1133,7 +1133,7 @@ Public Class ConsoleControl
             Dim DebLine = ""
             Dim oddline = True
             Dim envline = 1
-            For Each val In BufferTCPFiles.LoadFilesStack
+            For Each val As FileWorkTCP.TCPFile In BufferTCPFiles.LoadFilesStack
                 ' A blank line is inserted before every odd-numbered entry, so queued files appear
                 ' in pairs. Each entry reads "n) section.subsection.user.material.name".
                 If oddline Then DebLine &= vbCrLf
@@ -1153,7 +1153,7 @@ Public Class ConsoleControl
             DebLine = ""
             oddline = True
             envline = 1
-            For Each val In BufferTCPFiles.LoadFilesClasses
+            For Each val As KeyValuePair(Of Byte, FileWorkTCP.TCPFile) In BufferTCPFiles.LoadFilesClasses
                 If oddline Then DebLine &= vbCrLf
                 If String.IsNullOrEmpty(DebLine) Then
                     DebLine &= envline & ") " & val.Value.FData.Razdel & "." & val.Value.FData.Podrazdel & "." & val.Value.FData.UserID & "." & val.Value.FData.MaterialID & "." & val.Value.FData.NameFile

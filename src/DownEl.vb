@@ -160,7 +160,7 @@ Public Class DownEl
 
     Public Sub Show()
         myComplitedText.Visibility = Visibility.Collapsed
-        A_ShowUI(Me)
+        A_ShowUI(Me, 0.5)
         RotateStoryboard.Begin()
     End Sub
     Public Sub Hide()

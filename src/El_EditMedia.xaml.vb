@@ -54,8 +54,22 @@ Public Class El_EditMedia
         End If
     End Sub
 
+    ''' <summary>
+    ''' A click on the poster plays the template's video (LinkVideo) on MediaPlayer; a click while it
+    ''' plays stops it and shows the poster again. tmpStatus is True while the video plays.
+    ''' </summary>
     Private Sub El_EditMedia_MouseLeftButtonDown(sender As Object, e As Input.MouseButtonEventArgs) Handles Me.MouseLeftButtonDown
-
-
+        If String.IsNullOrEmpty(LinkVideo) Then Exit Sub
+        tmpStatus = Not tmpStatus
+        If tmpStatus Then
+            MediaPlayer.Source = New Uri(LinkVideo, UriKind.RelativeOrAbsolute)
+            MediaPlayer.Visibility = Visibility.Visible
+            Poster.Visibility = Visibility.Hidden
+            MediaPlayer.Play()
+        Else
+            MediaPlayer.Stop()
+            MediaPlayer.Visibility = Visibility.Hidden
+            Poster.Visibility = Visibility.Visible
+        End If
     End Sub
 End Class

@@ -15,6 +15,10 @@ Public Class El_EditNumber
     Public Property ZeroIfEmpty As Boolean
     Public Property ZeroString As Boolean
     Public Property RangeOn As Boolean
+    ''' <summary>
+    ''' Height outside edit mode; 0 leaves the height alone.
+    ''' </summary>
+    Public Property SavedHeight As Double
 
     ''' <summary>
     ''' Each failed check throws an ArgumentException, and the catch below turns it into the red
@@ -89,6 +93,8 @@ Public Class El_EditNumber
         End Get
         Set(ByVal value As Boolean)
             statEdit = value
+            ' While editing the box grows with its text; out of edit mode it keeps SavedHeight.
+            If SavedHeight > 0 Then Height = If(value, Double.NaN, SavedHeight)
             If value = True Then
                 If String.IsNullOrEmpty(tData.Text) Then
                     ' EditBox.Tag must already be set through DefaultText. Calling ToString on a
@@ -117,6 +123,7 @@ Public Class El_EditNumber
         End If
         EditBox.Visibility = Visibility.Hidden
         tData.Visibility = Visibility.Visible
+        If SavedHeight > 0 Then Height = SavedHeight
     End Sub
     Private Sub EditBox_GotFocus(sender As Object, e As RoutedEventArgs) Handles EditBox.GotFocus
         ' Clears the default text or "--" so the user starts typing into an empty box.
@@ -227,6 +234,39 @@ Public Class El_EditNumber
             tError.FontFamily = value
         End Set
     End Property
+    Public Property TextFontSize As Double
+        Get
+            Return SizeScale
+        End Get
+        Set(ByVal value As Double)
+            SizeScale = value
+        End Set
+    End Property
+    ''' <summary>
+    ''' DefaultText is the value shown for "not set" (e.g. 1700), so the hint goes to the tooltip.
+    ''' </summary>
+    Public Property StringHint As String
+        Get
+            Return CStr(ToolTip)
+        End Get
+        Set(ByVal value As String)
+            ToolTip = value
+        End Set
+    End Property
+    ''' <summary>
+    ''' True (the usual case) shows DefaultText from the start; False clears the display so the
+    ''' field starts empty. Set after DefaultText.
+    ''' </summary>
+    Public Property StartDefault As Boolean
+        Get
+            Return _StartDefault
+        End Get
+        Set(ByVal value As Boolean)
+            _StartDefault = value
+            If Not value Then tData.Text = ""
+        End Set
+    End Property
+    Private _StartDefault As Boolean = True
     Public Property ColorDataText As Brush
         Get
             Return tData.Foreground

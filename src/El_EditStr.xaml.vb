@@ -27,14 +27,24 @@ Public Class El_EditStr
                 End If
             End If
             ' MaxLength only limits typing, so text set in code or by a quick pick is cut here.
-            If EditBox.Text.Length > EditBox.MaxLength Then EditBox.Text = EditBox.Text.Remove(EditBox.MaxLength)
+            ' MaxLength 0 (MaxLen not set) means no limit, as in TextBox.
+            If EditBox.MaxLength > 0 And EditBox.Text.Length > EditBox.MaxLength Then EditBox.Text = EditBox.Text.Remove(EditBox.MaxLength)
             ' The warning appears at exactly MaxLength and hides again once the text is shorter.
-            If EditBox.Text.Length = EditBox.MaxLength Then
+            If EditBox.MaxLength > 0 And EditBox.Text.Length = EditBox.MaxLength Then
                 If staterrShow = False Then
                     staterrShow = True
                     tError.Text = "Максимальный размер текста в поле - " & EditBox.MaxLength & " символов."
                     tError.Visibility = Visibility.Visible
                 End If
+            End If
+            ' Text shorter than MinLen, or left equal to MinEnterText, is marked wrong (staterr)
+            ' until it is mended; the maximum warning above keeps its own flag.
+            staterr = EditBox.Text.Length < MinLen Or (MinEnterText <> "" And EditBox.Text = MinEnterText)
+            If staterr Then
+                tError.Text = If(EditBox.Text.Length < MinLen, "Минимальный размер текста в поле - " & MinLen & " символов.", "Введите текст")
+                tError.Visibility = Visibility.Visible
+            ElseIf Not staterrShow Then
+                tError.Visibility = Visibility.Collapsed
             End If
         End If
         RaiseEvent Edit_TextChanged(sender, e)
@@ -44,7 +54,10 @@ Public Class El_EditStr
             Return statEdit
         End Get
         Set(value As Boolean)
+            If Not IsEditable Then value = False
             statEdit = value
+            ' While editing the box grows with its text; out of edit mode it keeps SavedHeight.
+            If SavedHeight > 0 Then Height = If(value, Double.NaN, SavedHeight)
             If value = True Then
                 ' Edit mode starts from the shown text, or from the placeholder when nothing is
                 ' shown.
@@ -56,7 +69,7 @@ Public Class El_EditStr
                 EditBox.Visibility = Visibility.Visible
                 tData.Visibility = Visibility.Collapsed
                 If Not FastChoiceContextMenu Is Nothing Then FastSelect.Visibility = Visibility.Visible
-                If AutoMarking Then AutoMarkingButton.Visibility = Visibility.Visible
+                If AutoMarking And Not BlockMarking Then AutoMarkingButton.Visibility = Visibility.Visible
             Else
                 EditBox.Visibility = Visibility.Collapsed
                 tData.Visibility = Visibility.Visible
@@ -77,6 +90,7 @@ Public Class El_EditStr
         End If
         EditBox.Visibility = Visibility.Collapsed
         tData.Visibility = Visibility.Visible
+        If SavedHeight > 0 Then Height = SavedHeight
     End Sub
 
     Private Sub EditBox_GotFocus(sender As Object, e As RoutedEventArgs) Handles EditBox.GotFocus
@@ -168,6 +182,76 @@ Public Class El_EditStr
         End Set
     End Property
     Public Property AutoMarking As Boolean
+    ''' <summary>
+    ''' True keeps the bullet button hidden even when AutoMarking is on.
+    ''' </summary>
+    Public Property BlockMarking As Boolean
+    ''' <summary>
+    ''' False keeps the field out of edit mode whatever Editor is set to.
+    ''' </summary>
+    Public Property IsEditable As Boolean = True
+    ''' <summary>
+    ''' Height outside edit mode; 0 leaves the height alone.
+    ''' </summary>
+    Public Property SavedHeight As Double
+    Public Property MinLen As Integer
+    ''' <summary>
+    ''' Text that does not count as input, e.g. the default text left unchanged.
+    ''' </summary>
+    Public Property MinEnterText As String
+    Public Property MaxLen As Integer
+        Get
+            Return MaxLenght
+        End Get
+        Set(value As Integer)
+            MaxLenght = value
+        End Set
+    End Property
+    Public Property AllowsReturn As Boolean
+        Get
+            Return AcceptsReturn
+        End Get
+        Set(value As Boolean)
+            AcceptsReturn = value
+        End Set
+    End Property
+    Public Property TextFontSize As Double
+        Get
+            Return SizeScale
+        End Get
+        Set(value As Double)
+            SizeScale = value
+        End Set
+    End Property
+    Public Property TextFontWeight As FontWeight
+        Get
+            Return tData.FontWeight
+        End Get
+        Set(value As FontWeight)
+            tData.FontWeight = value
+            EditBox.FontWeight = value
+        End Set
+    End Property
+    Public Property TextWrapping As TextWrapping
+        Get
+            Return EditBox.TextWrapping
+        End Get
+        Set(value As TextWrapping)
+            tData.TextWrapping = value
+            EditBox.TextWrapping = value
+        End Set
+    End Property
+    ''' <summary>
+    ''' The placeholder (kept in EditBox.Tag, like DefaultText) without changing the shown text.
+    ''' </summary>
+    Public Property StringHint As String
+        Get
+            Return EditBox.Tag.ToString
+        End Get
+        Set(value As String)
+            EditBox.Tag = value
+        End Set
+    End Property
     Public Sub SetFastChoices(Choices() As String)
         ' An empty array leaves the menu unset, so the quick-pick button stays hidden; a non-empty
         ' one replaces any earlier menu.

@@ -91,4 +91,12 @@ Public Class El_EditTime
             Return Foreground
         End Get
     End Property
+    Public Property ColorScheme As Brush
+        Set(value As Brush)
+            DefaultColor = value
+        End Set
+        Get
+            Return DefaultColor
+        End Get
+    End Property
 End Class

@@ -11,7 +11,7 @@ Public Class El_HelpToSetPR
 
         ' Добавьте все инициализирующие действия после вызова InitializeComponent().
         TArrow.FontSize = getVSize(TArrow.FontSize)
-        TMouse.FontSize = getVSize(TArrow.FontSize)
+        TMouse.FontSize = getVSize(TMouse.FontSize)
 
         TArrow.Opacity = 0
         TMouse.Opacity = 0

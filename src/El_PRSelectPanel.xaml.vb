@@ -101,7 +101,7 @@ Public Class El_PRSelectPanel
             End If
         Next
         ' The about view resets its own state to section 0, subsection 0 and clears the option
-        ' menus before showing the index. The normal view goes through GoToRPM(0, 0, 0) instead.
+        ' menus before showing the index. The normal view goes through GoToRPM(0, 0, "") instead.
         If AboutRazdel Then
             GlobalMainWindow.Razdel_MultiCenterContent.ChildrenMulti.Clear()
             GlobalRPM.Razdel = 0
@@ -111,12 +111,12 @@ Public Class El_PRSelectPanel
             GlobalOptionPodrazdel = ""
             GlobalOptionPodrazdelMenu = ""
             GlobalMainWindow.Index_Grid.Visibility = Visibility.Visible
-            GlobalMainWindow.About_HideOrShow(False)
+            GlobalMainWindow.SetVisibleAbout(False)
             GlobalMainWindow.Title_HideOrShow(True)
             Console.WriteConsole("Переход на титульную")
-            statiscticSend_Go()
+            statiscticSend_Go("0", "0", "", "")
         Else
-            GlobalMainWindow.GoToRPM(0, 0, 0)
+            GlobalMainWindow.GoToRPM(0, 0, "")
         End If
     End Sub
     Private Sub PREl_MouseEnter(sender As Object, e As MouseEventArgs)

@@ -35,6 +35,13 @@ Public Class El_RatingStars
             GlobalMessageEl.ShowMessage("Для оценки материалов необходима авторизация! Зарегистрируйтесь или выполните вход :)", "Информация FS Visio", 2, 0, "", 0)
             Exit Sub
         End If
+        ' No caller sets Razdel and Podrazdel: they are taken from the material of the preview or
+        ' full view that holds the stars.
+        Dim Host As DependencyObject = Me
+        Do Until Host Is Nothing OrElse Host.GetType.GetProperty("MDClass") IsNot Nothing
+            Host = VisualTreeHelper.GetParent(Host)
+        Loop
+        If Host IsNot Nothing Then Razdel = CObj(Host).MDClass.Razdel : Podrazdel = CObj(Host).MDClass.Podrazdel
         ' Blocks further clicks until the worker clears it after the vote request.
         IsLoading = True
         Dim Rate As Byte = CType(CType(sender, TextBlock).Tag, Byte)
@@ -138,13 +145,19 @@ Public Class El_RatingStars
             For Each StarItem As TextBlock In SetRPanel.Children
                 ' A star is lit when its number is at most the value, so 4.25 lights stars 1 to 4.
                 If CType(StarItem.Tag, Byte) <= value Then
-                    StarItem.Foreground = New SolidColorBrush(Color.FromRgb(200, 200, 50))
+                    StarItem.Foreground = ForegroundIn
                 Else
-                    StarItem.Foreground = New SolidColorBrush(Color.FromRgb(180, 180, 180))
+                    StarItem.Foreground = ForegroundOut
                 End If
             Next
         End Set
     End Property
+
+    ''' <summary>
+    ''' Colours of the stars inside the average rating (lit) and outside it.
+    ''' </summary>
+    Public Property ForegroundIn As Brush = New SolidColorBrush(Color.FromRgb(200, 200, 50))
+    Public Property ForegroundOut As Brush = New SolidColorBrush(Color.FromRgb(180, 180, 180))
 
     Public Property MyRating As Byte
         Get

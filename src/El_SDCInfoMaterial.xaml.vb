@@ -45,4 +45,95 @@ Public Class El_SDCInfoMaterial
         End Set
     End Property
     Dim _CountData As Integer
+
+    ' Other names the previews use for the same two values.
+    Public Property TypeEl As Byte
+        Get
+            Return TypeInfo
+        End Get
+        Set(value As Byte)
+            TypeInfo = value
+        End Set
+    End Property
+    Public Property TypeContent As Byte
+        Get
+            Return TypeInfo
+        End Get
+        Set(value As Byte)
+            TypeInfo = value
+        End Set
+    End Property
+    Public Property DataContent As Integer
+        Get
+            Return CountData
+        End Get
+        Set(value As Integer)
+            CountData = value
+        End Set
+    End Property
+    ''' <summary>
+    ''' The type by name: "ViewCount" (0), "LoadCount" (1), anything else comments (2).
+    ''' </summary>
+    Public Property CountStyle As String
+        Get
+            Return If(TypeInfo = 0, "ViewCount", If(TypeInfo = 1, "LoadCount", "ComCount"))
+        End Get
+        Set(value As String)
+            TypeInfo = If(value = "ViewCount", 0, If(value = "LoadCount", 1, 2))
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Font sizes of the type glyph and of the number.
+    ''' </summary>
+    Public Property FontSizeLuk As Double
+        Get
+            Return TypeBlock.FontSize
+        End Get
+        Set(value As Double)
+            TypeBlock.FontSize = value
+        End Set
+    End Property
+    Public Property FontSizeCount As Double
+        Get
+            Return CountBlock.FontSize
+        End Get
+        Set(value As Double)
+            CountBlock.FontSize = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' A picture shown before the number in place of the type glyph.
+    ''' </summary>
+    Public Property Icon As ImageSource
+        Get
+            Return IconBlock.Source
+        End Get
+        Set(value As ImageSource)
+            IconBlock.Source = value
+            IconBlock.Visibility = Visibility.Visible
+        End Set
+    End Property
+    Public Property IconImage As ImageSource
+        Get
+            Return Icon
+        End Get
+        Set(value As ImageSource)
+            Icon = value
+        End Set
+    End Property
+    ''' <summary>
+    ''' Size of the icon picture; the type glyph takes the height as its font size.
+    ''' </summary>
+    Public Property IconSize As Size
+        Get
+            Return New Size(IconBlock.Width, IconBlock.Height)
+        End Get
+        Set(value As Size)
+            IconBlock.Width = value.Width
+            IconBlock.Height = value.Height
+            TypeBlock.FontSize = value.Height
+        End Set
+    End Property
 End Class

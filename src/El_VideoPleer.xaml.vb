@@ -1,7 +1,7 @@
 Imports System.Windows
 Imports System.Windows.Controls.Primitives
 Imports System.Windows.Threading
-Imports FileWorkTCP
+Imports TalmeLin.FileWorkTCP
 
 Public Class El_VideoPleer
     Public Property Rz As Byte

@@ -10,8 +10,12 @@ Public Class FilterTagsCenterWi
         ThreadPool.QueueUserWorkItem(AddressOf Load_OneWay)
     End Sub
 
+    ''' <summary>
+    ''' The lists live in local parameters (no server query carries them).
+    ''' </summary>
     Private Sub Load_OneWay(obj As Object)
-
+        If Parameters.ContainsKey("r9_whitetags") Then Dispatcher.Invoke(Sub() WhiteFilter.Text = Parameters("r9_whitetags").StrValue)
+        If Parameters.ContainsKey("r9_blacktags") Then Dispatcher.Invoke(Sub() BlackFilter.Text = Parameters("r9_blacktags").StrValue)
     End Sub
 
 
@@ -46,7 +50,8 @@ Public Class FilterTagsCenterWi
                               ' middle one empty.
                               WhiteTags = WhiteFilter.Text.Split(","c)
                           End Sub)
-        For Each WhiteTag As String In WhiteTags
+        For i = 0 To WhiteTags.Length - 1
+            Dim WhiteTag As String = WhiteTags(i)
             If Not String.IsNullOrEmpty(WhiteTag) Then
                 WhiteTag = WhiteTag.Trim()
                 ' 50 matches the per-topic limit stated in the info panel text.
@@ -54,6 +59,7 @@ Public Class FilterTagsCenterWi
                     WhiteTag = WhiteTag.Substring(0, 50)
                 End If
             End If
+            WhiteTags(i) = WhiteTag
         Next
         Dispatcher.Invoke(Sub()
                               ModFS.GlobalDownMessageEl.SetMessage("FilterTagCenter", "Сохранение фильтра исключенных тематик...", 30, 235, 255, 240)
@@ -61,14 +67,19 @@ Public Class FilterTagsCenterWi
         Dispatcher.Invoke(Sub()
                               BlackTags = BlackFilter.Text.Split(","c)
                           End Sub)
-        For Each BlackTag As String In BlackTags
+        For i = 0 To BlackTags.Length - 1
+            Dim BlackTag As String = BlackTags(i)
             If Not String.IsNullOrEmpty(BlackTag) Then
                 BlackTag = BlackTag.Trim()
                 If BlackTag.Length > 50 Then
                     BlackTag = BlackTag.Substring(0, 50)
                 End If
             End If
+            BlackTags(i) = BlackTag
         Next
+        Parameters("r9_whitetags") = New ParametersDataStructure With {.StrValue = String.Join(",", WhiteTags), .isLocal = True, .Descr = "Показывать тематики центрального раздела"}
+        Parameters("r9_blacktags") = New ParametersDataStructure With {.StrValue = String.Join(",", BlackTags), .isLocal = True, .Descr = "Исключить тематики центрального раздела"}
+        SaveUserParameters()
         Dispatcher.Invoke(Sub()
                               ModFS.GlobalDownMessageEl.SetMessage("FilterTagCenter", "Сохранение фильтра тематик завершено!", 1, 235, 255, 240)
                           End Sub)

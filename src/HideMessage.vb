@@ -63,4 +63,8 @@ Public Class HideMessage
     End Sub
 
     Public Property XAMLColor As Boolean
+    ''' <summary>
+    ''' Name of what the block reports on (e.g. "Ссылки"); kept for callers, not shown.
+    ''' </summary>
+    Public Property NameHideText As String
 End Class

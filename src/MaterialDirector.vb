@@ -348,7 +348,7 @@ Public Class MaterialDirector
             '-------Обрабатываем ошибки-------
             If Not String.IsNullOrEmpty(Err) Then Throw New Exception(Err)
             'Обновляем преью
-            Err = InvokeMethod(PrewEl, "Init")
+            If Not PrewEl Is Nothing Then Err = InvokeMethod(PrewEl, "Init")
             '-------Обрабатываем ошибки-------
             If Not String.IsNullOrEmpty(Err) Then Throw New Exception(Err)
             WorkStatus = False

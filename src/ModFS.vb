@@ -22,7 +22,7 @@ Module ModFS
     Public Timer_1s As New Threading.DispatcherTimer With {.Interval = New TimeSpan(0, 0, 0, 1)}
     Public Timer_10ms As New Threading.DispatcherTimer With {.Interval = New TimeSpan(0, 0, 0, 0, 10)}
     'Глобальная настройка для форматов чисел
-    Public ICult As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
+    Public ICult As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
     'Структуры параметров и кэш файла
     <Serializable> Public Structure ParametersDataStructure
         Public Value As Integer, StrValue As String, isLocal As Boolean, Min As Integer, Max As Integer, Descr As String, DateChanged As Double
@@ -32,7 +32,7 @@ Module ModFS
     End Structure
     Public Parameters As Dictionary(Of String, ParametersDataStructure), ParametersDefault As Dictionary(Of String, ParametersDataStructure), CacheFiles As Dictionary(Of String, CacheDataStructure)
 
-    Public WebClientComplitedAutoReset As New Threading.AutoResetEvent(False)
+    Public WebClientComplitedAutoReset As New System.Threading.AutoResetEvent(False)
     Public WebClientHeader As String = "Mozilla/4.0 (compatible; MSIE 6.0; Windows NT 5.2; .NET CLR 1.0.3705;)"
     ''' <summary>
     ''' Событие процента загрузки файла через веб
@@ -123,6 +123,11 @@ Module ModFS
     Public GlobalMenuPanelEl As MenuPanelEl
     Public GlobalImageShowerEl As El_ImageShower
     Public GlobalAddMaterialMenuEl As A_LC_AddMaterials
+    Public GlobalMainGrid As Grid
+    'Set by MainWindow: loading indicators of a section and of a material (True shows, False hides),
+    'and the refresh of the blocks that depend on the login
+    Public gif_RazdelLoading, gif_ElementLoading As Action(Of Boolean)
+    Public ChangeAutorisationBlocks As Action
     Public UserClient As New ClientVisio
     Public Console As ConsoleControl
     Public UserAvatar As String, Version As String, ServerFS As String
@@ -189,6 +194,10 @@ Module ModFS
         Else
             Return OriginalSize
         End If
+    End Function
+    Public Function getHSize(OriginalSize As Double) As Double
+        'Horizontal size: the same in_size scale as getVSize
+        Return getVSize(OriginalSize)
     End Function
     Public Function getNameHTTP(URL As String) As String
         Dim url_lw = URL.ToLower
@@ -724,7 +733,7 @@ Module ModFS
     Public Function GetMD5File(filePath As String) As String
         'Получить MD5 файла
         Dim IOBufferSize As Integer = 5242880
-        Dim cryptoProvider As New Security.Cryptography.MD5CryptoServiceProvider()
+        Dim cryptoProvider As New System.Security.Cryptography.MD5CryptoServiceProvider()
         Using stream As New IO.FileStream(filePath, IO.FileMode.Open, IO.FileAccess.Read)
             Dim block As Integer
             Dim IOBuffer(IOBufferSize - 1) As Byte
@@ -754,7 +763,7 @@ Module ModFS
     ''' </summary>
     Public Function GetSHA256(TextData As String, Optional Salt As String = "") As String
         Dim bytes As Byte() = If(String.IsNullOrEmpty(Salt), Text.Encoding.UTF8.GetBytes(TextData), Text.Encoding.UTF8.GetBytes(Salt & TextData))
-        Dim sha As New Security.Cryptography.SHA256CryptoServiceProvider()
+        Dim sha As New System.Security.Cryptography.SHA256CryptoServiceProvider()
         Dim hash As Byte() = sha.ComputeHash(bytes)
         Return Convert.ToBase64String(hash)
     End Function

@@ -65,8 +65,8 @@ Public Class ModerGenre_Current
                 isLock = False
             Else
                 GlobalDownMessageEl.SetMessage("ModerDelGenre", "Удаление элемента", 10, 235, 255, 240)
-                Dim qr = New Threading.WaitCallback(AddressOf DelGenreThr)
-                Threading.ThreadPool.QueueUserWorkItem(qr)
+                Dim qr = New System.Threading.WaitCallback(AddressOf DelGenreThr)
+                System.Threading.ThreadPool.QueueUserWorkItem(qr)
             End If
         End If
     End Sub
@@ -197,8 +197,8 @@ Public Class ModerGenre_Current
                 End If
             End If
             GlobalDownMessageEl.SetMessage("ModerEditGenre", "Изменение элемента", 10, 235, 255, 240)
-            Dim qr = New Threading.WaitCallback(Sub() EditGenreThr(ckn, cko))
-            Threading.ThreadPool.QueueUserWorkItem(qr)
+            Dim qr = New System.Threading.WaitCallback(Sub() EditGenreThr(ckn, cko))
+            System.Threading.ThreadPool.QueueUserWorkItem(qr)
         End If
     End Sub
     ''' <summary>

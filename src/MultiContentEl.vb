@@ -67,4 +67,15 @@ Public Class MultiContentEl
             End Select
         End Get
     End Property
+
+    ''' <summary>
+    ''' The panel that is visible now (the owner of ChildrenMulti).
+    ''' </summary>
+    Public ReadOnly Property FirstLoadContent As Panel
+        Get
+            If meType = 1 Then Return myGrid
+            If meType = 2 Then Return myStackPanel
+            Return myWrapPanel
+        End Get
+    End Property
 End Class

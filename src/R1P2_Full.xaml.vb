@@ -43,7 +43,7 @@ Public Class R1P2_Full
 
         ' Loading runs on a pool thread, so every control access below is marshalled through
         ' Dispatcher.Invoke.
-        ThreadPool.QueueUserWorkItem(
+        System.Threading.ThreadPool.QueueUserWorkItem(
             Sub()
                 Try
                     Dim GlobalTitle As String = "[" & MDClass.MaterialID & "]:   " & MDClass.Data("Название")
@@ -239,7 +239,7 @@ Public Class R1P2_Full
         If MDClass.StatusEditor And (Not String.IsNullOrEmpty(MyName.Text) AndAlso MyName.Text <> MyName.DefaultText AndAlso MyName.Text <> MyName.tData.Text.Trim) Then
             ' The name is captured on the UI thread because the worker cannot read the control.
             Dim RazdName As String = MyName.Text
-            ThreadPool.QueueUserWorkItem(
+            System.Threading.ThreadPool.QueueUserWorkItem(
                 Sub()
                     ' 0 means the name is free, 1 means it is taken, and any other value is
                     ' treated as a failed server check.

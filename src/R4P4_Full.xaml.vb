@@ -442,7 +442,7 @@ Public Class R4P4_Full
     ''' <summary>
     ''' Writes the new rating back into MDClass.Data as strings, so later reads of the data match
     ''' what the control shows. The preview copy is updated only when one is set, and the cast
-    ''' requires PrewEl to be an R6P2_Prew.
+    ''' requires PrewEl to be an R4P4_Prew.
     ''' </summary>
     Private Sub RateView_SetRating(RatingAll As Integer, CountVotes As Integer, RatingOwn As Byte) Handles RateView.SetRating
 
@@ -450,7 +450,7 @@ Public Class R4P4_Full
         MDClass.Data.Item("Проголосовало") = CountVotes.ToString
         MDClass.Data.Item("Рейтинг свой") = RatingOwn.ToString
 
-        If Not MDClass.PrewEl Is Nothing Then Me.Dispatcher.Invoke(Sub() CType(MDClass.PrewEl, R6P2_Prew).RateView.Init(RatingAll, CountVotes, RatingOwn))
+        If Not MDClass.PrewEl Is Nothing Then Me.Dispatcher.Invoke(Sub() CType(MDClass.PrewEl, R4P4_Prew).RateView.Init(RatingAll, CountVotes, RatingOwn))
 
     End Sub
 

@@ -357,7 +357,7 @@ Public Class R4P5_Full
         MDClass.Data("Рейтинг") = RatingAll.ToString
         MDClass.Data("Проголосовало") = CountVotes.ToString
         MDClass.Data("Рейтинг свой") = RatingOwn.ToString
-        ' PrewEl must be an R6P2_Prew; any other type makes the CType throw.
-        If MDClass.PrewEl IsNot Nothing Then Dispatcher.Invoke(Sub() CType(MDClass.PrewEl, R6P2_Prew).RateView.Init(RatingAll, CountVotes, RatingOwn))
+        ' PrewEl must be an R4P5_Prew; any other type makes the CType throw.
+        If MDClass.PrewEl IsNot Nothing Then Dispatcher.Invoke(Sub() CType(MDClass.PrewEl, R4P5_Prew).RateView.Init(RatingAll, CountVotes, RatingOwn))
     End Sub
 End Class

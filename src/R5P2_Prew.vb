@@ -48,7 +48,7 @@ Public Class R5P2_Prew
     End Sub
 
     Sub Init()
-        Favorite.Init(Razdel, Podrazdel, MaterialID, Data("Избранное"))
+        Favorite.Init(MDClass.Razdel, MDClass.Podrazdel, MDClass.MaterialID, MDClass.Data("Избранное"))
 
         ' Clearing first keeps a repeated Init from adding a second id label.
         Dispatcher.Invoke(Sub() InfoPanel.Children.Clear())
@@ -61,7 +61,7 @@ Public Class R5P2_Prew
                                       .FontWeight = FontWeights.Bold,
                                       .Margin = New Thickness(0, 0, 10, 0),
                                       .Foreground = Brushes.Peru,
-                                      .Text = "[id=" & MaterialID & "]"
+                                      .Text = "[id=" & MDClass.MaterialID & "]"
                                   }
 
                                   InfoPanel.Children.Add(id)
@@ -70,36 +70,36 @@ Public Class R5P2_Prew
         End If
 
         Dispatcher.Invoke(Sub()
-                              ShowCount.CountData = Data("Просмотров")
-                              LoadCount.CountData = Data("Скачиваний")
-                              ComCount.CountData = Data("Комментариев")
+                              ShowCount.CountData = MDClass.Data("Просмотров")
+                              LoadCount.CountData = MDClass.Data("Скачиваний")
+                              ComCount.CountData = MDClass.Data("Комментариев")
                           End Sub)
 
-        If Data.ContainsKey("Рейтинг") Then
-            RateView.MaterialID = MaterialID
-            Dispatcher.Invoke(Sub() RateView.Init(Data("Рейтинг"), Data("Проголосовало"), Data("Рейтинг свой")))
+        If MDClass.Data.ContainsKey("Рейтинг") Then
+            RateView.MaterialID = MDClass.MaterialID
+            Dispatcher.Invoke(Sub() RateView.Init(MDClass.Data("Рейтинг"), MDClass.Data("Проголосовало"), MDClass.Data("Рейтинг свой")))
         End If
 
         ' The stored date is an OLE Automation serial, e.g. "1.5" gives 31 December 1899, noon;
         ' the month name follows the current culture.
-        Dispatcher.Invoke(Sub() TopDate.Text = Date.FromOADate(Double.Parse(Data("Дата изменения"), ICult)).ToString("dd MMMM yyyy"))
+        Dispatcher.Invoke(Sub() TopDate.Text = Date.FromOADate(Double.Parse(MDClass.Data("Дата изменения"), ICult)).ToString("dd MMMM yyyy"))
 
-        Dispatcher.Invoke(Sub() Title.Text = Data("Название"))
+        Dispatcher.Invoke(Sub() Title.Text = MDClass.Data("Название"))
 
         ' A 200-character description shows its first 150 characters, then "... " and a ">>>
         ' подробнее" line.
-        If Data("Описание").Length > 150 Then
-            Dim descrText = Data("Описание").Substring(0, 150) & "... " & vbCrLf & ">>> подробнее"
+        If MDClass.Data("Описание").Length > 150 Then
+            Dim descrText = MDClass.Data("Описание").Substring(0, 150) & "... " & vbCrLf & ">>> подробнее"
             Dispatcher.Invoke(Sub() Descr.Text = descrText)
         Else
-            Dispatcher.Invoke(Sub() Descr.Text = Data("Описание"))
+            Dispatcher.Invoke(Sub() Descr.Text = MDClass.Data("Описание"))
         End If
 
-        Dispatcher.Invoke(Sub() RepackFromData = Data("Сборка от"))
+        Dispatcher.Invoke(Sub() RepackFromData = MDClass.Data("Сборка от"))
 
         ' A logo value of "0" means no uploaded logo, so the bundled placeholder is shown.
-        If Data("Логотип") <> "0" Then
-            LogoImage.LoadImage(Razdel, Podrazdel, MaterialID, Data("Код добавившего"), "Logo0", 150)
+        If MDClass.Data("Логотип") <> "0" Then
+            LogoImage.LoadImage(MDClass.Razdel, MDClass.Podrazdel, MDClass.MaterialID, MDClass.Data("Код добавившего"), "Logo0", 150)
         Else
             Dispatcher.Invoke(Sub() LogoImage.SetImage(New Uri("/TalmeLin;component/Images/Design/PRData/Soft/R5P1_NoLogo.png", UriKind.Relative), 0))
         End If
@@ -114,10 +114,10 @@ Public Class R5P2_Prew
         ' Clicks on elements carrying a Tag are left to those elements and open no full page.
         If CType(el, FrameworkElement).Tag IsNot Nothing Then Exit Sub
 
-        CType(My.Application.MainWindow, MainWindow).Razdel_Grid.Children.Add(CreateFull())
-        Console.WriteConsole($"Показ образа '{Data("Название")}'", 0)
+        CType(My.Application.MainWindow, MainWindow).Razdel_Grid.Children.Add(MDClass.CreateFull())
+        Console.WriteConsole($"Показ образа '{MDClass.Data("Название")}'", 0)
 
-        SetViewStatistic(Dispatcher, ShowCount)
+        MDClass.SetViewStatistic(Dispatcher, ShowCount)
     End Sub
 
     Private Sub Prew_MouseEnter(sender As Object, e As Input.MouseEventArgs) Handles Me.MouseEnter
@@ -125,7 +125,7 @@ Public Class R5P2_Prew
         Panel.SetZIndex(Me, 1)
         ' Set before Begin so the border stays lit once the fade releases.
         LightBorder.Opacity = 1
-        NoneBorder.Background = A_FlashSolidColorBrushUI(CType(NoneBorder.Background, SolidColorBrush).Color, Color.FromRgb(0, 0, 0))
+        NoneBorder.Background = A_FlashSolidColorBrushUI(CType(NoneBorder.Background, SolidColorBrush).Color, Color.FromRgb(0, 0, 0), 0.5)
         NoneBorder.BorderBrush = New SolidColorBrush(Color.FromRgb(70, 225, 255))
 
         SBAnim.Begin()
@@ -134,7 +134,7 @@ Public Class R5P2_Prew
     Private Sub Prew_MouseLeave(sender As Object, e As Input.MouseEventArgs) Handles Me.MouseLeave
         Panel.SetZIndex(Me, 0)
         LightBorder.Opacity = 0
-        NoneBorder.Background = A_FlashSolidColorBrushUI(CType(NoneBorder.Background, SolidColorBrush).Color, Color.FromRgb(15, 15, 15))
+        NoneBorder.Background = A_FlashSolidColorBrushUI(CType(NoneBorder.Background, SolidColorBrush).Color, Color.FromRgb(15, 15, 15), 0.5)
         NoneBorder.BorderBrush = New SolidColorBrush(Color.FromRgb(68, 68, 68))
 
         SBAnim.Stop()

@@ -61,7 +61,7 @@ Public Class R6P1_Full
         MDClass.NameExistBlock = NameExistBlock
         MDClass.LogoEl = Logo
         MDClass.ScreensEl = ScreenShots
-        Threading.ThreadPool.QueueUserWorkItem(AddressOf ShowProc)
+        System.Threading.ThreadPool.QueueUserWorkItem(AddressOf ShowProc)
     End Sub
     Public Sub SetEditor(ByVal StatusEditor As Boolean)
 
@@ -280,8 +280,8 @@ Public Class R6P1_Full
                               ParamMap.TryAdd("Ориентация", Orientation.Text)
 
                               ParamMap.TryAdd("Автор", Author.Text)
-                              ParamMap.TryAdd("Фон", Fon.ToString)
-                              ParamMap.TryAdd("Разрешение", SizePixel.ToString)
+                              ParamMap.TryAdd("Фон", Fon.Text)
+                              ParamMap.TryAdd("Разрешение", SizePixel.Text)
                               ParamMap.TryAdd("Источник", LinkSource.Text)
                               ParamMap.TryAdd("Дата источника", DataSource.Text)
                               ParamMap.TryAdd("Количество скриншотов", ScreenShots.Count.ToString)
@@ -317,7 +317,7 @@ Public Class R6P1_Full
 
             ' The name is captured on the UI thread so the worker thread never reads the control.
             Dim CheckName As String = MyName.Text
-            Threading.ThreadPool.QueueUserWorkItem(Sub()
+            System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                        ' Result 0 hides the warning and 1 means the name is
                                                        ' taken. Any other value is shown through the same
                                                        ' block with an error tooltip.
@@ -348,9 +348,9 @@ Public Class R6P1_Full
         MDClass.Data("Рейтинг") = RatingAll.ToString
         MDClass.Data("Проголосовало") = CountVotes.ToString
         MDClass.Data("Рейтинг свой") = RatingOwn.ToString
-        ' The preview element is only updated when one is attached. It is cast to R6P2_Prew.
+        ' The preview element is only updated when one is attached. It is cast to R6P1_Prew.
         If MDClass.PrewEl IsNot Nothing Then
-            Dispatcher.Invoke(Sub() DirectCast(MDClass.PrewEl, R6P2_Prew).RateView.Init(RatingAll, CountVotes, RatingOwn))
+            Dispatcher.Invoke(Sub() DirectCast(MDClass.PrewEl, R6P1_Prew).RateView.Init(RatingAll, CountVotes, RatingOwn))
         End If
     End Sub
 

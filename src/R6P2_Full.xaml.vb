@@ -49,7 +49,7 @@ Public Class R6P2_Full
         MDClass.LogoEl = Logo
         MDClass.ScreensEl = ScreenShots
 
-        Threading.ThreadPool.QueueUserWorkItem(Sub()
+        System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                    Try
                                                        ' For example, MaterialID 42 and name "Поле" give
                                                        ' "[42]:   Поле".
@@ -336,7 +336,7 @@ Public Class R6P2_Full
     Private Sub Name_LostFocus(sender As Object, e As RoutedEventArgs) Handles MyName.LostFocus
         If MDClass.StatusEditor And Not String.IsNullOrEmpty(MyName.Text) AndAlso MyName.Text <> MyName.DefaultText AndAlso MyName.Text <> MyName.tData.Text.Trim() Then
             Dim NameText As String = MyName.Text
-            Threading.ThreadPool.QueueUserWorkItem(Sub()
+            System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                        ' 0 means the name is free and 1 means it is taken.
                                                        ' Any other result means the check failed, and it
                                                        ' shows the same warning block with a different

@@ -10,13 +10,13 @@ Public Class R7_Descr
     End Sub
 
     ''' <summary>
-    ''' Each button's number is passed as the first argument of BeginLoadPR; the second argument is
-    ''' always 0 here.
+    ''' Each button's number is passed as the first argument of BeginLoadPR; the second argument (the menu)
+    ''' is always empty here.
     ''' </summary>
     Private Sub AddPR1_Click(sender As Object, e As RoutedEventArgs) Handles AddPR1.Click
-        GlobalMainWindow.BeginLoadPR(1, 0)
+        GlobalMainWindow.BeginLoadPR(1, "")
     End Sub
     Private Sub AddPR2_Click(sender As Object, e As RoutedEventArgs) Handles AddPR2.Click
-        GlobalMainWindow.BeginLoadPR(2, 0)
+        GlobalMainWindow.BeginLoadPR(2, "")
     End Sub
 End Class

@@ -16,7 +16,7 @@ Public Class SizePixelEditWi
     Public Sub Init(nowPixelSize As String)
         ' Split with no arguments breaks the text on whitespace, so "1920 x 1080 [1080p]" yields
         ' the tokens 1920, x, 1080 and [1080p].
-        Threading.ThreadPool.QueueUserWorkItem(New Threading.WaitCallback(AddressOf Init_Thread), nowPixelSize.Split)
+        System.Threading.ThreadPool.QueueUserWorkItem(New System.Threading.WaitCallback(AddressOf Init_Thread), nowPixelSize.Split)
     End Sub
 
     Private Sub Init_Thread(sender As Object)

@@ -211,5 +211,25 @@ Partial Public Class TCPImage
 
         End Set
     End Property
+    Public Property Stretch As Media.Stretch
+        Get
+            Return myImage.Stretch
+        End Get
+        Set(value As Media.Stretch)
+            myImage.Stretch = value
+        End Set
+    End Property
+    ''' <summary>
+    ''' True shows the picture at its own size (no stretching to the box); False fits it in, keeping
+    ''' its proportions.
+    ''' </summary>
+    Public Property NoScale As Boolean
+        Get
+            Return myImage.Stretch = Media.Stretch.None
+        End Get
+        Set(value As Boolean)
+            myImage.Stretch = If(value, Media.Stretch.None, Media.Stretch.Uniform)
+        End Set
+    End Property
 
 End Class

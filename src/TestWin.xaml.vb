@@ -6,7 +6,7 @@ Imports System.Windows.Documents
 Imports System.Windows.Input
 Imports System.Windows.Markup
 Imports System.Windows.Shapes
-Imports ModFS
+Imports TalmeLin.ModFS
 Imports Unosquare.FFME
 
 Public Class TestWin
@@ -33,12 +33,12 @@ Public Class TestWin
                     If str IsNot Nothing Then
                         Return Assembly.Load(ToBytes(str))
                     Else
-                        WriteConsole("Критическая ошибка! Не удалось подключить сборку " & AssemblyResName, 0, 0)
+                        Console.WriteConsole("Критическая ошибка! Не удалось подключить сборку " & AssemblyResName, 0, 0)
                     End If
                 End Using
             End If
         Catch ex As Exception
-            WriteConsole("Критическая ошибка в подключении сборок - " & ex.Message, 0, 0)
+            Console.WriteConsole("Критическая ошибка в подключении сборок - " & ex.Message, 0, 0)
         End Try
         Return Nothing
     End Function

@@ -295,18 +295,27 @@ Public Class Top_SearchEl
         SearchStat.Foreground = New SolidColorBrush(Color.FromRgb(220, 220, 220))
         A_ShowUI(SearchOnGrid, 0.3, 0)
         GlobalMenuPanelEl.ManualMenuClick("Результаты поиска")
+        ' Each field type has its own worker; "S" and "Y" fields search by text.
+        Select Case SelectedPlace.Type
+            Case "MI" : ThreadPool.QueueUserWorkItem(Sub() StartSearchingMetaID_OneWay())
+            Case "UI" : ThreadPool.QueueUserWorkItem(Sub() StartSearchingUserMeta_OneWay())
+            Case "T" : ThreadPool.QueueUserWorkItem(Sub() StartSearchingTags_OneWay())
+            Case Else : ThreadPool.QueueUserWorkItem(Sub() StartSearching_OneWay())
+        End Select
     End Sub
 #Region "Поиск по тексту"
     Private Sub StartSearching_OneWay()
         Try
             Dim TextSearchData As String = ""
-            Dispatcher.Invoke(Sub() TextSearchData = SearchData.Text)
+            TextSearchData = SavedTextSearch
             Dim razdel_now As Byte = _Razdel
             Dim podrazdel_now As Byte = _Podrazdel
 
             Dim FindCount As Integer = 0
             Dim FindHasNext As Integer = 1
-            Dim FindAll As Integer
+            ' The reply gives no total and "Страница" stays 1, so FindPage (stepping by 1000) makes
+            ' one request.
+            Dim FindAll As Integer = 1000
 
             If UserClient.ConnectStatus Then
                 Dim FindPage As Integer = 1
@@ -331,7 +340,7 @@ Public Class Top_SearchEl
                     FindMeta.DataQuery.TryAdd("Места", SelectedPlace.Colowns)
                     FindMeta.DataQuery.TryAdd("Ищем", TextSearchData.ToLower)
                     FindMeta.DataQuery.TryAdd("Новый", "")
-                    If MoreAccurate.IsChecked Then
+                    If Dispatcher.Invoke(Function() MoreAccurate.IsChecked) Then
                         ' "T" acts as a flag: only its presence matters. It is added only when
                         ' MoreAccurate is checked; an unchecked or undetermined box leaves it out.
                         FindMeta.DataQuery.TryAdd("T", "")
@@ -359,8 +368,9 @@ Public Class Top_SearchEl
                                 Dispatcher.Invoke(Sub() GlobalMainWindow.Razdel_StackTopPagesEl.AddItem(1))
                                 Dispatcher.Invoke(Sub() IsLast = GlobalMainWindow.Razdel_StackTopPagesEl.isLastPage)
                                 If IsLast Then
-                                    Dim meta_local As New MaterialDirector With {.Razdel = razdel_now, .Podrazdel = podrazdel_now, .MaterialID = CInt(Element)}
+                                    Dim meta_local As New MaterialDirector With {.Razdel = razdel_now, .Podrazdel = podrazdel_now, .MaterialID = CInt(Element), .Dispatcher = Dispatcher}
                                     meta_local.GetMetaAndUpdate(False)
+                                    SpinWait.SpinUntil(Function() Not meta_local.WorkStatus)
                                     If meta_local.Data Is Nothing OrElse meta_local.Data.Count = 0 Then
                                         ErrorSearching("Не удалось получить данные материала для отображения.", 0)
                                         Exit Sub
@@ -377,6 +387,7 @@ Public Class Top_SearchEl
                     FindPage = FindPage + 1000
                 End While
             End If
+            CompleteSearching(FindCount)
 
             Dispatcher.Invoke(Sub() GlobalDownMessageEl.RemoveMessage("PRLoad2"))
         Catch ex As Exception
@@ -387,7 +398,7 @@ Public Class Top_SearchEl
     Private Sub StartSearchingMetaID_OneWay()
         Try
             Dim IDMessage As String = ""
-            Dispatcher.Invoke(Sub() IDMessage = SearchData.Text)
+            IDMessage = SavedTextSearch
 
             ' A non-numeric material code is replaced with 1 and the box is updated to match, so
             ' "abc" becomes "1". Values below 1, such as "-5", are also raised to 1 below. A
@@ -417,10 +428,10 @@ Public Class Top_SearchEl
                     ErrorSearching(FindMeta.ErrData, 0)
                     Exit Sub
                 End If
-                ' A "Пусто" key in the reply means no material has this code. The method then
-                ' returns without adding a result.
+                ' A "Пусто" key in the reply means no material has this code. The search then
+                ' completes without a result.
                 If FindMeta.InDataHash.ContainsKey("Пусто") Then
-                    Exit Sub
+                    CompleteSearching(0)
                 Else
 
                     FindData.Add(New MaterialLocalData With {.ID = CInt(FindMeta.InDataHash("Код")), .Local = True, .Rid = _Razdel, .Pid = _Podrazdel})
@@ -430,8 +441,9 @@ Public Class Top_SearchEl
                         Dispatcher.Invoke(Sub() GlobalMainWindow.Razdel_StackTopPagesEl.AddItem(1))
                         Dispatcher.Invoke(Sub() IsLast = GlobalMainWindow.Razdel_StackTopPagesEl.isLastPage)
                         If IsLast Then
-                            Dim meta_local As New MaterialDirector With {.Razdel = _Razdel, .Podrazdel = _Podrazdel, .MaterialID = CInt(IDMessage)}
+                            Dim meta_local As New MaterialDirector With {.Razdel = _Razdel, .Podrazdel = _Podrazdel, .MaterialID = CInt(IDMessage), .Dispatcher = Dispatcher}
                             meta_local.GetMetaAndUpdate(False)
+                            SpinWait.SpinUntil(Function() Not meta_local.WorkStatus)
                             If meta_local.Data Is Nothing OrElse meta_local.Data.Count = 0 Then
                                 ErrorSearching("Не удалось получить данные материала для отображения.", 0)
                                 Exit Sub
@@ -439,6 +451,7 @@ Public Class Top_SearchEl
                             If meta_local.CreatePreview() IsNot Nothing Then Dispatcher.Invoke(Sub() GlobalMainWindow.Razdel_MultiCenterContent.ChildrenMulti.Add(meta_local.PrewEl))
                         End If
                     End If
+                    CompleteSearching(1)
                 End If
             End If
         Catch ex As Exception
@@ -451,7 +464,7 @@ Public Class Top_SearchEl
             Dim IDMessage As String = ""
             ' Backticks, single and double quotes are removed from the user text before it is
             ' checked, written back to the box or sent as "Пользователь".
-            Dispatcher.Invoke(Sub() IDMessage = SearchData.Text.Replace("`", "").Replace("'", "").Replace("""", ""))
+            IDMessage = SavedTextSearch.Replace("`", "").Replace("'", "").Replace("""", "")
 
             ' This inner Try gives a numeric code too large for Integer its own message. CInt
             ' throws OverflowException for text such as "3000000000", which lands in the Catch
@@ -554,8 +567,9 @@ Public Class Top_SearchEl
                                 Dispatcher.Invoke(Sub() GlobalMainWindow.Razdel_StackTopPagesEl.AddItem(1))
                                 Dispatcher.Invoke(Sub() IsLast = GlobalMainWindow.Razdel_StackTopPagesEl.isLastPage)
                                 If IsLast Then
-                                    Dim meta_local As New MaterialDirector With {.Razdel = razdel_now, .Podrazdel = podrazdel_now, .MaterialID = CInt(Element)}
+                                    Dim meta_local As New MaterialDirector With {.Razdel = razdel_now, .Podrazdel = podrazdel_now, .MaterialID = CInt(Element), .Dispatcher = Dispatcher}
                                     meta_local.GetMetaAndUpdate(False)
+                                    SpinWait.SpinUntil(Function() Not meta_local.WorkStatus)
                                     If meta_local.Data Is Nothing OrElse meta_local.Data.Count = 0 Then
                                         ErrorSearching("Не удалось получить данные материала для отображения.", 0)
                                         Exit Sub
@@ -574,6 +588,7 @@ Public Class Top_SearchEl
                 End While
 
             End If
+            CompleteSearching(FindCount)
         Catch ex As Exception
             ErrorSearching(ex.Message, 0)
         End Try
@@ -582,7 +597,7 @@ Public Class Top_SearchEl
     Private Sub StartSearchingTags_OneWay()
         Try
             Dim TextSearchData As String = ""
-            Dispatcher.Invoke(Sub() TextSearchData = SearchData.Text)
+            TextSearchData = SavedTextSearch
             Dim razdel_now As Byte = _Razdel
             Dim podrazdel_now As Byte = _Podrazdel
 
@@ -629,8 +644,9 @@ Public Class Top_SearchEl
                                 Dispatcher.Invoke(Sub() GlobalMainWindow.Razdel_StackTopPagesEl.AddItem(1))
                                 Dispatcher.Invoke(Sub() IsLast = GlobalMainWindow.Razdel_StackTopPagesEl.isLastPage)
                                 If IsLast Then
-                                    Dim meta_local As New MaterialDirector With {.Razdel = razdel_now, .Podrazdel = podrazdel_now, .MaterialID = CInt(Element)}
+                                    Dim meta_local As New MaterialDirector With {.Razdel = razdel_now, .Podrazdel = podrazdel_now, .MaterialID = CInt(Element), .Dispatcher = Dispatcher}
                                     meta_local.GetMetaAndUpdate(False)
+                                    SpinWait.SpinUntil(Function() Not meta_local.WorkStatus)
                                     If meta_local.Data Is Nothing OrElse meta_local.Data.Count = 0 Then
                                         ErrorSearching("Не удалось получить данные материала для отображения.", 0)
                                         Exit Sub
@@ -648,6 +664,7 @@ Public Class Top_SearchEl
                     FindFrom = CInt(CodesMess(CodesMess.Count - 1))
                 End While
             End If
+            CompleteSearching(FindCount)
         Catch ex As Exception
             ErrorSearching(ex.Message, 0)
         End Try

@@ -11,7 +11,8 @@ Public Class UserAutorizationPanel
     ''' twice per event.
     ''' </summary>
     Public Sub Init()
-        Me.Dispatcher.Invoke(Sub() Me.StructureType = 0)
+        ' STARTUP has already tried the server: connected starts as guest (login and register buttons).
+        Me.Dispatcher.Invoke(Sub() Me.StructureType = If(UserClient.ConnectStatus, 2, 0))
         AddHandler FSOptionFriendAdd, Sub()
                                           ' The counter changes on whatever thread raises the
                                           ' event. Only the label update goes to the Dispatcher.
@@ -258,9 +259,9 @@ Public Class UserAutorizationPanel
                     SyncEl.Status = 1
                 Case 2
                     StackGuest.Visibility = Windows.Visibility.Visible
-                    ' Every switch to state 2 queues an auto-login attempt, including the switch
-                    ' made after logout.
-                    ThreadPool.QueueUserWorkItem(AddressOf AutoLoginSub)
+                    ' While "autojoin" is on, every switch to state 2 queues an auto-login attempt,
+                    ' including the switch made after logout.
+                    If Parameters("autojoin").Value = 1 Then ThreadPool.QueueUserWorkItem(AddressOf AutoLoginSub)
 
                 Case 3
                     StackLogin.Visibility = Windows.Visibility.Visible

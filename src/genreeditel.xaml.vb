@@ -24,11 +24,6 @@ Public Class GenreEditEl
     Public Property IsParent As Boolean 'Элемент родительского списка
     Public Property Link As String 'Идентификатор связи с элементами родительского списка
 
-    Friend WithEvents DescrMenu As TextBlock
-    Friend WithEvents IndRect As System.Windows.Shapes.Rectangle
-    Friend WithEvents IndEll As System.Windows.Shapes.Ellipse
-    Friend WithEvents Scaler As ScaleTransform
-
     'Свойство - Основное назначение алерта-элемента пользовательского интерфейса
     Public Property NameMenu As String
         Set(value As String)

@@ -10,14 +10,6 @@ Public Class LicenceEditWi
     ''' </summary>
     Public returnType As String
 
-    Friend WithEvents ButtonsPanel As WrapPanel
-    Friend WithEvents Fr As Button
-    Friend WithEvents Sh As Button
-    Friend WithEvents Os As Button
-    Friend WithEvents Co As Button
-    Friend WithEvents Descr As TextBlock
-    Friend WithEvents ExitSelect As Button
-
     Public Sub Init(nowType As String)
         returnType = nowType
         ' In VB, Nothing = "" is True, so a Nothing type also exits here. All buttons stay enabled
