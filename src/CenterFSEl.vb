@@ -17,6 +17,8 @@ Public Class CenterFSEl
         myStaticImage = New Image With {.Source = New BitmapImage(New Uri("/TalmeLin;component/Images/Index/CenterFS_Off.png", UriKind.Relative))}
         Children.Add(myStaticImage)
 
+        ' STARTUP extracts the animation to this file before the main window is built.
+        myAnimateImage.SetGifImage(PathOfTempFiles & "System\Img\CenterFS.gif")
         Children.Add(myAnimateImage)
 
         Me.Cursor = Windows.Input.Cursors.Hand

@@ -146,14 +146,14 @@ Public Class FileDataEditWi
     End Sub
 
     Private Sub EditBox_GotFocus(sender As Object, e As RoutedEventArgs) Handles myData.GotFocus
-        If myData.Text = "не указано" Then
+        If myData.Text = "Не указано" Then
             myData.Text = ""
         End If
     End Sub
 
     Private Sub EditBox_LostFocus(sender As Object, e As RoutedEventArgs) Handles myData.LostFocus
         If String.IsNullOrEmpty(myData.Text) Then
-            myData.Text = "не указано"
+            myData.Text = "Не указано"
         End If
     End Sub
 End Class

@@ -84,7 +84,8 @@ Module ModBDFunctions
             ErrorStatus = ex.Message
             Console.WriteConsole("Параметр не изменен. " & ex.Message, 1)
         End Try
-        Return Parameters(ParamName).Value
+        ' An unknown name has no value to return; 0 stands for it.
+        Return If(Parameters.ContainsKey(ParamName), Parameters(ParamName).Value, 0)
     End Function
 
     ''' <summary>
