@@ -264,7 +264,7 @@ Public Class Ab_MessagesSend
         )
     End Sub
     ''' <summary>
-    ''' obj is ignored so one handler fits the Exit button and all the closing events. The work runs
+    ''' obj is ignored so one handler fits the Close button and all the closing events. The work runs
     ''' on the dispatcher because these events may come from other threads.
     ''' </summary>
     Public Sub OnDispose(obj)

@@ -49,7 +49,7 @@ Public Class GenreEditWi
     Private Sub Init_Thread(sender As Object)
         Try
             If ModFS.UserClient.ConnectStatus = False Then
-                ModFS.GlobalMessageEl.ShowMessage("Нет подключения к серверу для загрузки данных! Отображение невозможно.", "Редактор категорий", 2, 0, "", 0)
+                Dispatcher.Invoke(Sub() ModFS.GlobalMessageEl.ShowMessage("Нет подключения к серверу для загрузки данных! Отображение невозможно.", "Редактор категорий", 2, 0, "", 0))
                 ' The check runs on a pool thread, so the window has to be closed through the
                 ' Dispatcher.
                 Dispatcher.Invoke(Sub()

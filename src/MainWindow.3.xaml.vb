@@ -126,7 +126,7 @@ Partial Public Class MainWindow
                                       Dim Count As Integer = OptionRazdel_StackMenu.Children.Count
                                       If Count > 0 AndAlso TypeOf OptionRazdel_StackMenu.Children(Count - 1) IsNot Separator Then OptionRazdel_StackMenu.Children.Add(New Separator)
                                   Else
-                                      Dim MenuButton As New Button_Text With {.Text = NameMenu, .FontSize = 16, .Margin = New Thickness(10, 4, 10, 4)}
+                                      Dim MenuButton As New Button_Text With {.Text = NameMenu, .FontSize = 16, .Margin = New Thickness(10, 4, 10, 4), .Foreground = Brushes.Gray}
                                       If NameMenu = Menu Then MenuButton.FontWeight = FontWeights.Bold
                                       AddHandler MenuButton.Click, Sub() BeginLoadOptionPR(Podrazdel, NameMenu)
                                       OptionRazdel_StackMenu.Children.Add(MenuButton)

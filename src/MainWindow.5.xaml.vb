@@ -19,8 +19,12 @@ Partial Public Class MainWindow
 
         If RChanged OrElse PR = 0 Then PRSelectPanel.Init() Else PRSelectPanel.AutoSelectPR(PR)
         If PRChanged Then
+            ' Page loads of the previous sub-section stop, and its page bar goes
+            System.Threading.Interlocked.Increment(PageLoadNumber)
+            Razdel_StackTopPagesEl.Init(0, 0)
             Razdel_MenuPanel.Init(R, PR)
-            If PR <> 0 Then Razdel_StackTopSearchEl.Init(R, PR)
+            ' Without a sub-section the search bar collapses itself
+            Razdel_StackTopSearchEl.Init(R, PR)
         End If
         Razdel_MultiCenterContent.ChildrenMulti.Clear()
         ' Sections 4 and 7 have a landing page until a sub-section is picked
@@ -47,7 +51,8 @@ Partial Public Class MainWindow
             End If
             If Parameters("manual_rtopanim").Value = 1 Then Help_SetPR.Show()
         End If
-        If GlobalRPM.Podrazdel <> 0 AndAlso Not String.IsNullOrEmpty(GlobalRPM.Menu) Then LoadRPMPage()
+        ' A menu picked in the menu panel has already loaded its page (its Page = 1 raises PageCheck)
+        If PRChanged AndAlso GlobalRPM.Podrazdel <> 0 AndAlso Not String.IsNullOrEmpty(GlobalRPM.Menu) Then LoadRPMPage()
     End Sub
 
     ''' <summary>

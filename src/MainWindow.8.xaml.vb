@@ -67,7 +67,7 @@ Partial Public Class MainWindow
     ''' Deletes the downloaded files the cache index points at, then empties the index.
     ''' </summary>
     Private Sub TopMenu_ClearCacheDataBD_Click(sender As Object, e As RoutedEventArgs) Handles TopMenu_ClearCacheDataBD.Click
-        If GlobalMessageEl.ShowMessage("Удалить из кэша все загруженные файлы?", "Очистка кэша", 2, 2, "", 0) <> 1 Then Exit Sub
+        If GlobalMessageEl.ShowMessage("Удалить из кэша все загруженные файлы?", "Очистка кэша", 2, 2, "", 0) <> 0 Then Exit Sub
         Dim Deleted As Integer = 0
         Try
             For r As Byte = 1 To 9
@@ -98,7 +98,7 @@ Partial Public Class MainWindow
     ''' Local data: the cache index file and the section folders of downloaded files.
     ''' </summary>
     Private Sub TopMenu_ClearBD_Click(sender As Object, e As RoutedEventArgs) Handles TopMenu_ClearBD.Click
-        If GlobalMessageEl.ShowMessage("Удалить все локальные данные клиента (кэш и папки разделов с загруженными файлами)?", "Очистка базы данных", 2, 2, "", 0) <> 1 Then Exit Sub
+        If GlobalMessageEl.ShowMessage("Удалить все локальные данные клиента (кэш и папки разделов с загруженными файлами)?", "Очистка базы данных", 2, 2, "", 0) <> 0 Then Exit Sub
         Try
             CacheFiles.Clear()
             If System.IO.File.Exists(PathOfTempFiles & "Cache.dat") Then System.IO.File.Delete(PathOfTempFiles & "Cache.dat")
@@ -115,7 +115,7 @@ Partial Public Class MainWindow
     ''' Same reset as TopSyncStatusEl: local parameters stay, the rest go back to their defaults.
     ''' </summary>
     Private Sub TopMenu_ClearSystemSetting_Click(sender As Object, e As RoutedEventArgs) Handles TopMenu_ClearSystemSetting.Click
-        If GlobalMessageEl.ShowMessage("Вернуть все настройки клиента к значениям по умолчанию?", "Сброс настроек", 2, 2, "", 0) <> 1 Then Exit Sub
+        If GlobalMessageEl.ShowMessage("Вернуть все настройки клиента к значениям по умолчанию?", "Сброс настроек", 2, 2, "", 0) <> 0 Then Exit Sub
         Dim newPar As New Dictionary(Of String, ParametersDataStructure)
         For Each pr In Parameters
             If pr.Value.isLocal Then

@@ -178,10 +178,11 @@ Partial Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' The window has no system frame, so it is dragged by the top panel.
+    ''' The window has no system frame, so it is dragged by the top panel. A click that opened a
+    ''' dialog on the way (the status lamp of UPanel) arrives here with the button already released.
     ''' </summary>
     Private Sub TopPanel_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles TopPanel.MouseLeftButtonDown
-        DragMove()
+        If Mouse.LeftButton = MouseButtonState.Pressed Then DragMove()
     End Sub
 
     ''' <summary>

@@ -23,7 +23,7 @@ Public Class MessageVisioEl
     ''' <param name="Type">0-Ok 1-OkCancel 2-YesNo 3-YesNoCancel</param>
     ''' <param name="AnswerTitle">Заполнение -> добавляем поле ввода</param>
     ''' <param name="MessageColor"> 0-white 1-red 2-Yellow 3-Green 4-Blue 5-Purplish-red 6-Saffron 7-Seafoam 8-Sky 9-Purple </param>
-    ''' <returns>Возврат: 0-ok 1-yes 2-no 3-cancel</returns>
+    ''' <returns>Возврат: 0-ok/yes 1-no 2-cancel</returns>
     Public Function ShowMessage(ByVal Message As String, Optional ByVal Title As String = "Информация FS Visio", Optional ByVal TopColor As Byte = 0, Optional ByVal Type As Byte = 0, Optional ByVal AnswerTitle As String = "", Optional ByVal MessageColor As Byte = 0) As Byte
 
         Dim wwin As New MessageVisioWi With {.Owner = My.Application.MainWindow}

@@ -8,9 +8,9 @@ Public Class MessageVisioWi
     Public Event NowClosing()
 
     ''' <summary>
-    ''' 0-ok 1-yes 2-no 3-cancel. Closing the window without a button counts as cancel.
+    ''' 0-ok/yes 1-no 2-cancel, as the callers read lastResult. Closing the window without a button counts as no.
     ''' </summary>
-    Public nowResult As Byte = 3
+    Public nowResult As Byte = 1
 
     Public Sub New()
         InitializeComponent()
@@ -24,18 +24,17 @@ Public Class MessageVisioWi
     End Sub
 
     Private Sub ActionOk_Click(sender As Object, e As RoutedEventArgs) Handles ActionOk.Click
-        ' The first button reads "ДА" (yes) whenever "НЕТ" is offered too.
-        nowResult = If(ActionNo.Visibility = Visibility.Visible, 1, 0)
+        nowResult = 0
         Close()
     End Sub
 
     Private Sub ActionNo_Click(sender As Object, e As RoutedEventArgs) Handles ActionNo.Click
-        nowResult = 2
+        nowResult = 1
         Close()
     End Sub
 
     Private Sub ActionCancel_Click(sender As Object, e As RoutedEventArgs) Handles ActionCancel.Click
-        nowResult = 3
+        nowResult = 2
         Close()
     End Sub
 

@@ -21,12 +21,12 @@ Public Class STARTUP
 
                 'Get the Stream of the manifest resource.
                 Using stream = thisAssembly.GetManifestResourceStream(resourceName)
-                    If stream IsNot Nothing Then Return Reflection.Assembly.Load(ToBytes(stream)) Else Console.WriteConsole("Критическая ошибка! Не удалось подключить сборку " & resourceName, 0, 0)
+                    If stream IsNot Nothing Then Return Reflection.Assembly.Load(ToBytes(stream)) Else Console?.WriteConsole("Критическая ошибка! Не удалось подключить сборку " & resourceName, 0, 0)
                 End Using
 
             End If
         Catch ex As Exception
-            Console.WriteConsole("Критическая ошибка в подключении сборок - " & ex.Message, 0, 0)
+            Console?.WriteConsole("Критическая ошибка в подключении сборок - " & ex.Message, 0, 0)
         End Try
 
         Return Nothing
@@ -780,12 +780,12 @@ Public Class STARTUP
                 Next
                 Console.WriteConsole("Параметры загружены!", 0, 0)
             Else
-                Parameters = ParametersDefault
+                Parameters = New Dictionary(Of String, ParametersDataStructure)(ParametersDefault)
                 Console.WriteConsole("Параметры созданы повторно в связи с проблемой загрузки UserParameters.dat", 0, 0)
             End If
 
         Else
-            Parameters = ParametersDefault
+            Parameters = New Dictionary(Of String, ParametersDataStructure)(ParametersDefault)
             Console.WriteConsole("Параметры созданы!", 0, 0)
         End If
 
