@@ -29,7 +29,7 @@ Public Class Ab_NotifiEl
     Private Sub DescrNotif_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles DescrNotif.MouseLeftButtonDown
         If LinkNotification = "" Then Exit Sub
         If LinkNotification.StartsWith("http://") OrElse LinkNotification.StartsWith("https://") Then
-            System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo With {.FileName = LinkNotification, .UseShellExecute = True})
+            System.Diagnostics.Process.Start(LinkNotification)
         Else
             Dim Place = Split(LinkNotification, " >> ")
             GlobalMainWindow.BeginLoadOptionPR(Place(0), If(Place.Length > 1, Place(1), ""), If(Place.Length > 2, Place(2), ""))

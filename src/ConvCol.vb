@@ -27,7 +27,7 @@ Public Class ConvCol_ColorToRatio
     Public Function Convert(values() As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IMultiValueConverter.Convert
         Dim brush = TryCast(values(0), SolidColorBrush)
         If brush Is Nothing OrElse Not TypeOf values(1) Is Double Then Return Colors.Transparent
-        Dim ratio = Math.Max(0, Math.Min(1, CDbl(values(1))))
+        Dim ratio = CDbl(values(1))
         Dim c = brush.Color
         Return Color.FromArgb(CByte(c.A * (1 - ratio)), c.R, c.G, c.B)
     End Function

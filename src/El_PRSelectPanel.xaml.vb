@@ -112,7 +112,6 @@ Public Class El_PRSelectPanel
             GlobalOptionPodrazdelMenu = ""
             GlobalMainWindow.Index_Grid.Visibility = Visibility.Visible
             GlobalMainWindow.SetVisibleAbout(False)
-            GlobalMainWindow.Title_HideOrShow(True)
             Console.WriteConsole("Переход на титульную")
             statiscticSend_Go("0", "0", "", "")
         Else

@@ -151,13 +151,9 @@ Public Class El_Rating
             GlobalMessageEl.ShowMessage("Для оценки материалов необходима авторизация! Зарегистрируйтесь или выполните вход :)", "Информация FS Visio", 2, 0, "", 0)
             Exit Sub
         End If
-        ' No caller sets Razdel and Podrazdel: they are taken from the material of the preview or
-        ' full view that holds the stars.
-        Dim Host As DependencyObject = Me
-        Do Until Host Is Nothing OrElse Host.GetType.GetProperty("MDClass") IsNot Nothing
-            Host = VisualTreeHelper.GetParent(Host)
-        Loop
-        If Host IsNot Nothing Then Razdel = CObj(Host).MDClass.Razdel : Podrazdel = CObj(Host).MDClass.Podrazdel
+        ' No caller sets Razdel and Podrazdel: they are taken as El_RatingStars takes them.
+        Dim Host = El_RatingStars.HostMaterial(Me)
+        If Host IsNot Nothing Then Razdel = Host.Razdel : Podrazdel = Host.Podrazdel
         ' This is set before the request is queued. Further clicks and hovers are then ignored
         ' until the reply arrives or the request ends.
         IsLoading = True

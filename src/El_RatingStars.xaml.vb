@@ -37,11 +37,8 @@ Public Class El_RatingStars
         End If
         ' No caller sets Razdel and Podrazdel: they are taken from the material of the preview or
         ' full view that holds the stars.
-        Dim Host As DependencyObject = Me
-        Do Until Host Is Nothing OrElse Host.GetType.GetProperty("MDClass") IsNot Nothing
-            Host = VisualTreeHelper.GetParent(Host)
-        Loop
-        If Host IsNot Nothing Then Razdel = CObj(Host).MDClass.Razdel : Podrazdel = CObj(Host).MDClass.Podrazdel
+        Dim Host = HostMaterial(Me)
+        If Host IsNot Nothing Then Razdel = Host.Razdel : Podrazdel = Host.Podrazdel
         ' Blocks further clicks until the worker clears it after the vote request.
         IsLoading = True
         Dim Rate As Byte = CType(CType(sender, TextBlock).Tag, Byte)
@@ -158,6 +155,16 @@ Public Class El_RatingStars
     ''' </summary>
     Public Property ForegroundIn As Brush = New SolidColorBrush(Color.FromRgb(200, 200, 50))
     Public Property ForegroundOut As Brush = New SolidColorBrush(Color.FromRgb(180, 180, 180))
+
+    ''' <summary>
+    ''' Material (MDClass) of the nearest preview or full view holding El; Nothing when none does.
+    ''' </summary>
+    Friend Shared Function HostMaterial(El As DependencyObject) As MaterialDirector
+        Do Until El Is Nothing OrElse El.GetType.GetProperty("MDClass") IsNot Nothing
+            El = VisualTreeHelper.GetParent(El)
+        Loop
+        Return If(El Is Nothing, Nothing, CObj(El).MDClass)
+    End Function
 
     Public Property MyRating As Byte
         Get

@@ -141,11 +141,10 @@ Partial Public Class MainWindow
                                                           Select Case Menu
                                                               Case "Профиль" : R8_OpenPage(Of A_LC_Profile)(Sub(p) p.Init())
                                                               Case "Друзья" : R8_OpenPage(Of A_LC_Friends)(Sub(p) p.init_FriendList(UserClient.myID))
-                                                              Case "Материалы"
-                                                                  R8_OpenPage(Of A_LC_AddMaterials)(Sub(p)
-                                                                                                        GlobalAddMaterialMenuEl = p
-                                                                                                        p.InitAdd()
-                                                                                                    End Sub)
+                                                              Case "Материалы" : R8_OpenPage(Of A_LC_AddMaterials)(Sub(p)
+                                                                                                                                          GlobalAddMaterialMenuEl = p
+                                                                                                                                          p.InitAdd()
+                                                                                                                                      End Sub)
                                                               Case "Сообщения" : R8_OpenPage(Of A_LC_Messages)(Sub(p) p.Init())
                                                               Case "Уведомления" : R8_OpenPage(Of A_LC_Notifications)(Sub(p) p.init())
                                                               Case "[М] Элементы меню" : R8_OpenPage(Of A_LC_ModerGenre)(Sub(p) p.Init())
@@ -178,16 +177,6 @@ Partial Public Class MainWindow
         statiscticSend_Go("8", GlobalOptionPodrazdel, GlobalOptionPodrazdelMenu, "")
         Dispatcher.Invoke(Sub() ModFS.GlobalDownMessageEl.RemoveMessage("AboutLoad"))
     End Sub
-
-    ''' <summary>
-    ''' ModFS.FSBeginLoadOptionPR (user panel, friend cards) opens the About layer the same way. A
-    ''' module event takes no Handles clause, so it is attached as the window is built.
-    ''' </summary>
-    Private ReadOnly FSBeginLoadOptionPR_Attached As Boolean = AttachFSBeginLoadOptionPR()
-    Private Function AttachFSBeginLoadOptionPR() As Boolean
-        AddHandler FSBeginLoadOptionPR, Sub(Podrazdel As String, Menu As String) BeginLoadOptionPR(Podrazdel, Menu)
-        Return True
-    End Function
 
 #End Region
 End Class

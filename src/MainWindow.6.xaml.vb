@@ -118,7 +118,6 @@ Partial Public Class MainWindow
     ''' Material codes of a FindMeta / FindUserMeta reply ("Коды", comma-separated).
     ''' </summary>
     Private Function PageCodes(Reply As System.Collections.Concurrent.ConcurrentDictionary(Of String, String)) As List(Of Integer)
-        If Not Reply.ContainsKey("Коды") Then Return New List(Of Integer)
         Return Reply("Коды").Split(","c).Where(Function(C) Not String.IsNullOrEmpty(C)).Select(Function(C) CInt(C)).ToList
     End Function
 #End Region

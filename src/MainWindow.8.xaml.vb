@@ -2,11 +2,11 @@ Partial Public Class MainWindow
 
 #Region "Верхнее меню"
     Private Sub TopMenu_OficialSite_Click(sender As Object, e As RoutedEventArgs) Handles TopMenu_OficialSite.Click
-        System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo With {.FileName = "http://fileshelf.example", .UseShellExecute = True})
+        System.Diagnostics.Process.Start("http://fileshelf.example")
     End Sub
 
     Private Sub TopMenu_OficialGroup_Click(sender As Object, e As RoutedEventArgs) Handles TopMenu_OficialGroup.Click
-        System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo With {.FileName = TELEGRAM_GROUP_LINK, .UseShellExecute = True})
+        System.Diagnostics.Process.Start(TELEGRAM_GROUP_LINK)
     End Sub
 
     Private Sub TopMenu_HelpUs_Click(sender As Object, e As RoutedEventArgs) Handles TopMenu_HelpUs.Click
@@ -59,7 +59,6 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub TopMenu_Feedback_Click(sender As Object, e As RoutedEventArgs) Handles TopMenu_Feedback.Click
-        SetVisibleAbout(True)
         BeginLoadOptionPR("Информация", "Обратная связь")
     End Sub
 

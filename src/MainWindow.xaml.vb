@@ -23,6 +23,8 @@ Partial Public Class MainWindow
         ModFS.gif_ElementLoading = AddressOf ElementLoading
         ModFS.ChangeAutorisationBlocks = AddressOf ChangeAutorisationBlocks
         ModFS.GlobalMainGrid = Me.El_MainGrid
+        ' ModFS.FSBeginLoadOptionPR (user panel, friend cards) opens the About layer the same way.
+        AddHandler FSBeginLoadOptionPR, Sub(Podrazdel As String, Menu As String) BeginLoadOptionPR(Podrazdel, Menu)
     End Sub
 
     Private Sub A_MainWindow_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
