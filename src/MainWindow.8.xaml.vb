@@ -111,19 +111,11 @@ Partial Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' Same reset as TopSyncStatusEl: local parameters stay, the rest go back to their defaults.
+    ''' Local parameters stay, the rest go back to their defaults (ModFS.ResetParameters).
     ''' </summary>
     Private Sub TopMenu_ClearSystemSetting_Click(sender As Object, e As RoutedEventArgs) Handles TopMenu_ClearSystemSetting.Click
         If GlobalMessageEl.ShowMessage("Вернуть все настройки клиента к значениям по умолчанию?", "Сброс настроек", 2, 2, "", 0) <> 0 Then Exit Sub
-        Dim newPar As New Dictionary(Of String, ParametersDataStructure)
-        For Each pr In Parameters
-            If pr.Value.isLocal Then
-                newPar.Add(pr.Key, pr.Value)
-            Else
-                newPar.Add(pr.Key, ParametersDefault.Item(pr.Key))
-            End If
-        Next
-        Parameters = newPar
+        ResetParameters()
         SaveUserParameters()
         GlobalMessageEl.ShowMessage("Настройки клиента сброшены к значениям по умолчанию. Часть из них вступит в силу после перезапуска клиента.", "Сброс настроек", 3, 0, "", 0)
     End Sub

@@ -635,6 +635,21 @@ Module ModFS
         fs.Close()
         sfs.Close()
     End Sub
+    ''' <summary>
+    ''' Local parameters are kept and the rest go back to ParametersDefault; each non-local key
+    ''' must exist in ParametersDefault.
+    ''' </summary>
+    Public Sub ResetParameters()
+        Dim newPar As New Dictionary(Of String, ParametersDataStructure)
+        For Each pr In Parameters
+            If pr.Value.isLocal Then
+                newPar.Add(pr.Key, pr.Value)
+            Else
+                newPar.Add(pr.Key, ParametersDefault.Item(pr.Key))
+            End If
+        Next
+        Parameters = newPar
+    End Sub
     Public Sub SaveUserParameters()
         Try
             Dim savePD As New XElement("UserParameters", From p In Parameters

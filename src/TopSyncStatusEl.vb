@@ -119,15 +119,7 @@ Public Class TopSyncStatusEl
                     ' Local parameters are kept and the rest reset to ParametersDefault, so a name
                     ' the server does not send ends at its default. Each non-local key must exist
                     ' in ParametersDefault.
-                    Dim newPar As New Dictionary(Of String, ParametersDataStructure)
-                    For Each pr In Parameters
-                        If pr.Value.isLocal Then
-                            newPar.Add(pr.Key, pr.Value)
-                        Else
-                            newPar.Add(pr.Key, ParametersDefault.Item(pr.Key))
-                        End If
-                    Next
-                    Parameters = newPar
+                    ResetParameters()
 
                     ClientTCPSyncSetts = New LoadUpdTCP
                     ClientTCPSyncSetts.DataQuery.TryAdd("ID", IDSync.ToString())
