@@ -71,6 +71,7 @@ Public Class Ab_Setting_ParamSlider
                                      Changer.TickFrequency = ChangeStep
 
                                      Me.IsEnabled = True
+                                     Changer.IsEnabled = True
                                      Err.Visibility = Visibility.Collapsed
                                      AddHandler ChangeVariableCompleted, AddressOf OnChangeVariableCompleted
                                      ' When RPMChanged fires, both subscriptions are removed. Its

@@ -376,7 +376,7 @@ Public Class Common_FullEl
                                              ' screenshots before their images are saved below, so
                                              ' uploads attach to that ID.
                                              If fLoadUpd.SendQuery("SetUPD") Then
-                                                 If MDClass.StatusNew AndAlso (Not MDClass.Razdel = 2 And Not MDClass.Podrazdel = 3) Then
+                                                 If MDClass.StatusNew AndAlso Not (MDClass.Razdel = 2 And MDClass.Podrazdel = 3) Then
                                                      MDClass.MaterialID = CInt(fLoadUpd.InDataHash("Код"))
 
                                                      MDClass.Data.TryAdd("Название", outDic("Название"))

@@ -52,7 +52,8 @@ Public Class ConsoleControl
         If FileIO.FileSystem.FileExists(PathOfTempFiles & "System/SessionLog") Then FileIO.FileSystem.RenameFile(PathOfTempFiles & "System/SessionLog", "SessionLog.old")
         Actions = New Concurrent.ConcurrentDictionary(Of String, ActionOne)
         ' AutoFlush keeps the file on disk current after every line. create_log and upload_log
-        ' copy this file while the writer still holds it open.
+        ' read this file while the writer still holds it open, through a stream that shares read
+        ' and write.
         LogWriter = New StreamWriter(PathOfTempFiles & "System/SessionLog") With {.AutoFlush = True}
     End Sub
 
@@ -792,7 +793,9 @@ Public Class ConsoleControl
                 FileName = Action.Split.First
             End If
             If FileIO.FileSystem.FileExists(PathOfTempFiles & "System\" & SessionNameFile) Then
-                FileIO.FileSystem.CopyFile(PathOfTempFiles & "System\" & SessionNameFile, FileName, True)
+                Using LogStream As New FileStream(PathOfTempFiles & "System\" & SessionNameFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite), LogCopy As New FileStream(FileName, FileMode.Create)
+                    LogStream.CopyTo(LogCopy)
+                End Using
                 If SuccessLog Then WriteConsole(FileName & " создан!")
             Else
                 WriteConsole("Лог не создан. Не удалось найти файл сессии.", 1)
@@ -836,15 +839,16 @@ Public Class ConsoleControl
             Dim uploadlog = "", uploadlogold = ""
             Try
                 If Not String.IsNullOrEmpty(oldLog) Then
-                    ' Each log is read through a temporary copy, and the copy is deleted straight
-                    ' after reading.
+                    ' The previous log is read through a temporary copy, and the copy is deleted
+                    ' straight after reading. The current one is open in LogWriter, so it is read
+                    ' through a stream that shares read and write.
                     FileIO.FileSystem.CopyFile(Action & oldLog, Action & oldLog & "tmp", True)
                     uploadlogold = FileIO.FileSystem.ReadAllText(Action & oldLog & "tmp")
                     FileIO.FileSystem.DeleteFile(Action & oldLog & "tmp")
                 End If
-                FileIO.FileSystem.CopyFile(Action, Action & "tmp", True)
-                uploadlog = FileIO.FileSystem.ReadAllText(Action & "tmp")
-                FileIO.FileSystem.DeleteFile(Action & "tmp")
+                Using LogReader As New StreamReader(New FileStream(Action, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+                    uploadlog = LogReader.ReadToEnd
+                End Using
             Catch ex As Exception
                 WriteConsole("Невозможно прочитать данные лога. Команда не выполнена. Причина: " & ex.Message, 1)
                 Exit Sub

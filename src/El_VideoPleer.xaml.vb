@@ -20,9 +20,9 @@ Public Class El_VideoPleer
 
         Dim STet = New TCPFile(loadDescr)
         AddHandler STet.LoadCompleted, Async Sub(sender As TCPFile)
-                                           ' Media is opened on either a completed load or
-                                           ' ErrorExec status.
-                                           If STet.NowStatus = TypeEvent.LoadCompleteEquals Or sender.NowStatus = TypeEvent.ErrorExec Then
+                                           ' Media is opened on a completed load, fresh or
+                                           ' already cached, or on ErrorExec status.
+                                           If STet.NowStatus = TypeEvent.LoadCompleteEquals Or STet.NowStatus = TypeEvent.LoadComplete Or sender.NowStatus = TypeEvent.ErrorExec Then
                                                ' Runs through the Dispatcher so loadDescr is
                                                ' changed on the UI thread.
                                                Me.Dispatcher.Invoke(Sub() Me.loadDescr.Text = "")

@@ -495,8 +495,10 @@ Public Class LinkEl : Inherits UserControl
                         ' whitespace. For example, "My:File*v2.zip" becomes "MyFilev2.zip".
                         NameFile = Regex.Replace(NameFile, "[^a-zA-Zа-яА-ЯёЁ0-9-\.\s]", "")
                     End If
-                    Dim SaveDialog As New Microsoft.Win32.SaveFileDialog With {.Filter = "Выберите путь сохранения | *" + Extention, .FileName = NameFile}
-                    Dim DialogResult As Boolean? = SaveDialog.ShowDialog()
+                    ' A WPF dialog must be created and shown on the UI thread, not on this pool thread.
+                    Dim SaveDialog As Microsoft.Win32.SaveFileDialog = Nothing
+                    Me.Dispatcher.Invoke(Sub() SaveDialog = New Microsoft.Win32.SaveFileDialog With {.Filter = "Выберите путь сохранения | *" + Extention, .FileName = NameFile})
+                    Dim DialogResult As Boolean? = Me.Dispatcher.Invoke(Function() SaveDialog.ShowDialog())
                     If DialogResult = True Then
                         If AlreadyLoaded Then
                             FileIO.FileSystem.CopyFile(LocalFile, SaveDialog.FileName, True)

@@ -72,7 +72,8 @@ Partial Public Class MainWindow
                         FindLast = Codes.Last
                     Loop While IDs.Count < Need
                 Case Else
-                    ' "Все …" lists every material, a category the materials whose Тематика holds it
+                    ' Тематика is saved by every sub-section: "Все …" lists every material, a category
+                    ' the materials whose Тематика holds it
                     Dim IsAll As Boolean = Menu = MFS_getMenuGeneralName(R, PR)
                     Dim Block As Integer = 1
                     Do
@@ -82,7 +83,7 @@ Partial Public Class MainWindow
                         FindMeta.DataQuery.TryAdd("Подраздел", PR.ToString)
                         FindMeta.DataQuery.TryAdd("Таблица", getNameRorPR(R, 0) & "-" & getNameRorPR(R, PR))
                         FindMeta.DataQuery.TryAdd("Страница", Block.ToString)
-                        FindMeta.DataQuery.TryAdd("Места", If(IsAll, "Название", "Тематика"))
+                        FindMeta.DataQuery.TryAdd("Места", "Тематика")
                         FindMeta.DataQuery.TryAdd("Ищем", If(IsAll, "", Menu.ToLower))
                         FindMeta.DataQuery.TryAdd("Новый", "")
                         FindMeta.DataQuery.TryAdd("S", GlobalSortSelected)

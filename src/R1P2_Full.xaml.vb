@@ -32,6 +32,7 @@ Public Class R1P2_Full
         MDClass.ScreensEl = ScreenShots
 
         Logo.Init(MDClass.Razdel, MDClass.Podrazdel, UserClient.myID, 0, 0, 250, "Logo")
+        ScreenShots.Init(MDClass.Razdel, MDClass.Podrazdel, UserClient.myID, 0, 0, 160, "")
         RateView.Visibility = Visibility.Collapsed
         Genre.Init("", MDClass.Razdel, MDClass.Podrazdel)
         Duration.Init(0, 0)
@@ -93,6 +94,7 @@ Public Class R1P2_Full
                     If MDClass.Data("Треков") = "" Then Me.Dispatcher.Invoke(Sub() TrackCountPanel.Visibility = Visibility.Collapsed)
                     ' Duration is stored as text, and "0" means no duration was set.
                     If MDClass.Data("Продолжительность") = "0" Then Me.Dispatcher.Invoke(Sub() DurationPanel.Visibility = Visibility.Collapsed)
+                    ScreenShots.Init(MDClass.Razdel, MDClass.Podrazdel, MDClass.Data("Код добавившего"), MDClass.MaterialID, MDClass.Data("Количество скриншотов"), 160, "")
 
                     BufferTCPFiles.ResetFilesPriority()
                 Catch ex As Exception
@@ -144,6 +146,7 @@ Public Class R1P2_Full
         Year.Editor = StatusEditor
         TrackCount.Editor = StatusEditor
         Duration.Editor = StatusEditor
+        ScreenShots.Editor = StatusEditor
     End Sub
     Public Function CheckErrorsOnData() As String
         Dim Elements As String = ""
@@ -206,6 +209,7 @@ Public Class R1P2_Full
                                      Data.TryAdd("Год релиза", Year.Text)
                                      Data.TryAdd("Треков", TrackCount.Text)
                                      Data.TryAdd("Продолжительность", Duration.TimeData.ToString)
+                                     Data.TryAdd("Количество скриншотов", ScreenShots.Count.ToString)
                                      Data.TryAdd("Процент заполнения", GetPercentData().ToString)
                                      ' This uses the same condition that triggers the server name
                                      ' check in Name_LostFocus.

@@ -267,6 +267,7 @@ Public Class R6P3_Full
                               myData.TryAdd("PBR", PBR.BoolStatus.ToString())
                               myData.TryAdd("UVMap", UVMap.BoolStatus.ToString())
                               myData.TryAdd("Unwrapped", UVs.BoolStatus.ToString())
+                              myData.TryAdd("Plugins", PluginsUsed.BoolStatus.ToString())
                               myData.TryAdd("Полигонов", PolyCount.Text)
                               myData.TryAdd("Вершин", VertCount.Text)
                               myData.TryAdd("Количество скриншотов", ScreenShots.Count.ToString())

@@ -504,7 +504,6 @@ Public Class STARTUP
                     Me.Dispatcher.Invoke(Sub() GlobalMenuPanelEl = fml.Razdel_MenuPanel)
                     Me.Dispatcher.Invoke(Sub() GlobalImageShowerEl = fml.ImageShower)
                     Me.Dispatcher.Invoke(Sub() GlobalMessageEl = New MessageVisioEl With {.UIElFromPoint = fml.GeneralGrid})
-                    Me.Dispatcher.Invoke(Sub() GlobalAddMaterialMenuEl = New A_LC_AddMaterials)
                     ' The new window is the application's main window from now on (owner of dialogs).
                     Me.Dispatcher.Invoke(Sub() Application.Current.MainWindow = fml)
                     Console.WriteConsole("Клиент запущен!", 0, 0)

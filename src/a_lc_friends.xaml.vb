@@ -631,17 +631,20 @@ Public Class A_LC_Friends
     End Sub
 
     ''' <summary>
-    ''' Fired by PageSelecter. The chosen page is read from PageSelecter.Page, and mode 3 reloads
-    ''' the user list with it.
+    ''' Fired by PageSelecter. The chosen page is read from PageSelecter.Page, and the current
+    ''' mode's list is reloaded with it on a pool thread.
     ''' </summary>
     Private Sub OnPageSet() Handles PageSelecter.PageCheck
 
         Select Case selectedMode
             Case 0
+                Threading.ThreadPool.QueueUserWorkItem(Sub() init_FriendList(myIDFrom, PageSelecter.Page))
             Case 1
+                Threading.ThreadPool.QueueUserWorkItem(Sub() init_AcceptList(PageSelecter.Page))
             Case 2
+                Threading.ThreadPool.QueueUserWorkItem(Sub() init_AcceptMyList(PageSelecter.Page))
             Case 3
-                init_UserList(PageSelecter.Page)
+                Threading.ThreadPool.QueueUserWorkItem(Sub() init_UserList(PageSelecter.Page))
         End Select
 
     End Sub

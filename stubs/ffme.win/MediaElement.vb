@@ -1,6 +1,7 @@
 ' Stand-in for Unosquare.FFME (assembly ffme.win), which the NuGet registry here does not serve.
-' Only what the client uses: a MediaElement whose awaitable Open(Uri) hands playback on to
-' WPF's own MediaElement, and Library.FFmpegDirectory, the folder setting the client keeps.
+' Only what the client uses: a MediaElement whose awaitable Open(Uri), callable from any thread,
+' hands playback on to WPF's own MediaElement on that player's Dispatcher, and
+' Library.FFmpegDirectory, the folder setting the client keeps.
 Imports System.Threading.Tasks
 Imports System.Windows
 Imports System.Windows.Controls
@@ -23,6 +24,7 @@ Namespace Unosquare.FFME
         End Sub
 
         Public Function Open(source As Uri) As Task(Of Boolean)
+            If Not Player.Dispatcher.CheckAccess() Then Return Player.Dispatcher.Invoke(Function() Open(source))
             Dim done As New TaskCompletionSource(Of Boolean)
             Dim opened As RoutedEventHandler = Nothing
             Dim failed As EventHandler(Of ExceptionRoutedEventArgs) = Nothing
