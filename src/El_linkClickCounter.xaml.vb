@@ -3,6 +3,7 @@ Imports System.Windows.Markup
 ''' <summary>
 ''' Логика взаимодействия для El_linkClickCounter.xaml
 ''' </summary>
+<ContentProperty("Text")>
 Partial Public Class El_LinkClickCounter
     Public Property Text As String
         Set(value As String)
