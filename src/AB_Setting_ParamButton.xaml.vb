@@ -136,6 +136,7 @@ Public Class Ab_Setting_ParamButton
         If CheckVal = CurVal Then
             Dispatcher.Invoke(CType(Sub()
                                         Err.Text = "Переменная не изменена. " & tempMes
+                                        Err.Visibility = Visibility.Visible
                                     End Sub, Action))
         End If
         ' The indicator is refreshed from the stored value in either case, which ends the waiting
