@@ -179,16 +179,19 @@ Public Class Ab_Setting_ParamSlider
                                              If Value = OldValue Then
                                                  Me.Dispatcher.Invoke(Sub()
                                                                           Err.Text = "Переменная не изменена. " & ErrorText
+                                                                          Err.Visibility = Visibility.Visible
+                                                                          FinallyValue = OldValue
+                                                                          Changer.Value = FinallyValue
                                                                       End Sub)
                                              End If
                                              ' This event is raised on the pool thread, so
                                              ' handlers must marshal to the UI themselves.
                                              RaiseEvent ChangeComplete(Me)
                                              Me.Dispatcher.Invoke(Sub()
+                                                                      NowChange = False
                                                                       Changer.IsEnabled = True
                                                                   End Sub)
 
-                                             NowChange = False
                                              ' The border colour is restored according to whether
                                              ' the cursor is still over the whole control, not
                                              ' just the slider.
