@@ -257,17 +257,18 @@ Public Class A_LC_AddMaterials
             ' This is set on the UI thread before the worker is queued, so a second click that
             ' arrives before the worker starts is already ignored.
             loadLock = True
-            selectR = CType(sender, Button_AddMaterialsEl).myTitle.Text
-            selectColor = CType(sender, Button_AddMaterialsEl).ColorEl
-            RSelect.Text = "Выбран раздел """ & selectR & """"
 
             ' Design is refused here, and the lock is released so another section can still be
             ' picked.
-            If selectR = "Design" Then
+            If CType(sender, Button_AddMaterialsEl).myTitle.Text = "Design" Then
                 ModFS.GlobalMessageEl.ShowMessage("В текущей версии нельзя добавить материал в данный раздел.", "Информация FS Visio", 2, 0, "", 0)
+                ModFS.GlobalDownMessageEl.RemoveMessage("AddMaterials")
                 loadLock = False
                 Exit Sub
             End If
+            selectR = CType(sender, Button_AddMaterialsEl).myTitle.Text
+            selectColor = CType(sender, Button_AddMaterialsEl).ColorEl
+            RSelect.Text = "Выбран раздел """ & selectR & """"
 
             ' prCheck is reset so the subsection line fades in again after being hidden here.
             prCheck = False
@@ -335,18 +336,17 @@ Public Class A_LC_AddMaterials
                                                            If firstLoadPR = thisPR.Number Then
                                                                firstLoadPR = 0
                                                                ' PRButton_MouseDown does nothing while loadLock is
-                                                               ' True, so the lock is released before the automatic
-                                                               ' open. The remaining subsections keep loading with
-                                                               ' clicks already allowed.
-                                                               loadLock = False
+                                                               ' True, so the lock is released on the UI thread for
+                                                               ' the automatic open only and then taken again.
                                                                Dispatcher.Invoke(Sub()
+                                                                                     loadLock = False
                                                                                      PRButton_MouseDown(TempNewButton, Nothing)
+                                                                                     loadLock = True
                                                                                  End Sub)
                                                            End If
                                                        Next
                                                        ' The lock is released only after every subsection
-                                                       ' button is built, unless the automatic open above
-                                                       ' released it earlier.
+                                                       ' button is built.
                                                        loadLock = False
                                                        Dispatcher.Invoke(Sub()
                                                                              ModFS.GlobalDownMessageEl.RemoveMessage("AddMaterials")
