@@ -63,7 +63,11 @@ Public Class A_LC_Balance
                                                                   Console.WriteConsole("Ошибка получения информации баланса: " & Client.InDataHash("Ошибка"), 1, 0)
 
                                                                   Me.Dispatcher.Invoke(Sub()
+                                                                                           A_ShowAfterHideUI(WaitBlock, tb2, 0.3, 0.5)
+
                                                                                            tb2.Text = "Ошибка получения информации баланса..."
+
+                                                                                           GlobalDownMessageEl.RemoveMessage("PayPage")
                                                                                        End Sub)
 
 
