@@ -7,6 +7,8 @@ Imports TalmeLin.ModFS
 
 Public Class A_LC_ModerList
 
+    Private LoadGeneration As Integer = 0
+
     ''' <summary>
     ''' The pager starts with zero items until the first load reports a total.
     ''' </summary>
@@ -22,6 +24,7 @@ Public Class A_LC_ModerList
     Public Sub Init(Optional Page As Integer = 1)
         ' Every exit path below removes the "ModerList" message that is set here.
         Me.Dispatcher.Invoke(Sub() GlobalDownMessageEl.SetMessage("ModerList", "Загрузка...", 20, 235, 255, 240))
+        Dim myGen As Integer = Interlocked.Increment(LoadGeneration)
         ThreadPool.QueueUserWorkItem(Sub()
                                          '========
                                          If ModFS.UserClient.AutorizationStatus = False OrElse ModFS.UserClient.myPrivilegies < 30 Then
@@ -32,7 +35,9 @@ Public Class A_LC_ModerList
                                              Exit Sub
                                          End If
                                          '=======
-                                         Me.Dispatcher.Invoke(Sub() ContentPanel.Children.Clear())
+                                         Me.Dispatcher.Invoke(Sub()
+                                                                  If Thread.VolatileRead(LoadGeneration) = myGen Then ContentPanel.Children.Clear()
+                                                              End Sub)
                                          '=========
                                          Dim newLoadTCP As New LoadUpdTCP
 
@@ -81,7 +86,10 @@ Public Class A_LC_ModerList
                                                                       newModel.Init(ListID)
                                                                   End Sub)
                                              AddHandler newModel.MouseLeftButtonDown, AddressOf OnList_MouseLeftButtonDown
-                                             Me.Dispatcher.Invoke(Sub() ContentPanel.Children.Add(newModel))
+                                             Me.Dispatcher.Invoke(Sub()
+                                                                      If Thread.VolatileRead(LoadGeneration) = myGen Then ContentPanel.Children.Add(newModel)
+                                                                  End Sub)
+                                             If Thread.VolatileRead(LoadGeneration) <> myGen Then Exit Sub
                                              ' Pauses 30 ms after each entry so entries appear one
                                              ' by one instead of in one burst. A page of 50
                                              ' entries therefore takes at least 1.5 s to fill.
@@ -131,13 +139,15 @@ Public Class A_LC_ModerList
                                              newMatDirector.InitData(Nothing)
 
                                              ' This assumes the main window is a MainWindow. Any
-                                             ' exception here or above is caught below and only
-                                             ' written to the console.
+                                             ' exception here or above is caught below, written to
+                                             ' the console and shown to the user.
                                              Me.Dispatcher.Invoke(Sub() DirectCast(My.Application.MainWindow, MainWindow).OptionRazdel_GridContent.Children.Add(newMatDirector.CreateFull()))
                                              ModFS.Console.WriteConsole("Показ материала [ R:" & selModel.Razdel & ", PR:" & selModel.Podrazdel & ",M:" & selModel.Material & " ]", 0, 0)
                                              Me.Dispatcher.Invoke(Sub() GlobalDownMessageEl.RemoveMessage("MLShow"))
                                          Catch ex As Exception
                                              ModFS.Console.WriteConsole("Ошибка 15: не удалось отобразить материал. Причина - " + ex.Message, 1, 0)
+                                             Me.Dispatcher.Invoke(Sub() GlobalDownMessageEl.SetMessage("MLShow", "Ошибка отображения!", 3, 255, 180, 180))
+                                             Me.Dispatcher.Invoke(Sub() GlobalMessageEl.ShowMessage("Не удалось отобразить материал:" + vbCrLf + ex.Message, "Ошибка FS Visio", 1, 0, "", 0))
                                          End Try
                                      End Sub)
         '===
