@@ -145,6 +145,9 @@ Public Class A_LC_Profile
                                           AddressPanel.Visibility = Windows.Visibility.Visible
                                           DateIn.Visibility = Windows.Visibility.Visible
                                           DateOut.Visibility = Windows.Visibility.Visible
+                                          Email.Visibility = Windows.Visibility.Visible
+                                          FCoinsPanel.Visibility = Windows.Visibility.Visible
+                                          FriendsCount.Visibility = Windows.Visibility.Visible
                                       End Sub)
                 End If
 
@@ -265,7 +268,7 @@ Public Class A_LC_Profile
                     End If
 
                     Dispatcher.Invoke(Sub() Me.FriendsCount.Text = ">> Друзья пользователя (" & myData("Друзей") & ") <<")
-                    If myData("Друзей") = "" Then Dispatcher.Invoke(Sub() Me.Email.Visibility = Windows.Visibility.Hidden)
+                    If myData("Друзей") = "" Then Dispatcher.Invoke(Sub() Me.FriendsCount.Visibility = Windows.Visibility.Hidden)
                     If myData("Скрывать друзей") = True And
                                                 (Not (myData("Ник") <> UserClient.myNick AndAlso myData("Запрос от") <> "Модераторы") _
                                                 OrElse myData("Запрос от") = "Администратор") _
