@@ -13,9 +13,9 @@ Public Class A_Setting_Load
         tb2.FontSize = getVSize(tb2.FontSize)
         tb3.FontSize = getVSize(tb3.FontSize)
         tb4.FontSize = getVSize(tb4.FontSize)
-        tb5.FontSize = getVSize(tb4.FontSize)
-        tb6.FontSize = getVSize(tb4.FontSize)
-        tb7.FontSize = getVSize(tb4.FontSize)
+        tb5.FontSize = getVSize(tb5.FontSize)
+        tb6.FontSize = getVSize(tb6.FontSize)
+        tb7.FontSize = getVSize(tb7.FontSize)
 
         Set_percudata.MaxWidth = getVSize(Set_percudata.MaxWidth)
         Set_timeout.MaxWidth = getVSize(Set_timeout.MaxWidth)
