@@ -31,7 +31,7 @@ Public Class A_Setting_Sync
         b8.Width = getVSize(b8.Width)
         b9.Width = getVSize(b9.Width)
         b10.Width = getVSize(b10.Width)
-        b11.Width = getVSize(b10.Width)
+        b11.Width = getVSize(b11.Width)
         ActionPanel.initActions({"Exit"}, True)
         AddHandler ActionPanel("Exit").Click, Sub() GlobalMainWindow.SetVisibleAbout(False)
         AddHandler ActionPanel("Close").Click, Sub()
