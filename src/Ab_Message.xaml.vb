@@ -94,7 +94,7 @@ Public Class Ab_Message
                 CType(FonOpt.Fill, LinearGradientBrush).GradientStops(0).Color = Color.FromRgb(60, 83, 76)
                 CType(FonOpt.Fill, LinearGradientBrush).GradientStops(1).Color = Color.FromRgb(109, 207, 176)
             Else
-                FonOpt.Stroke = New SolidColorBrush(Color.FromRgb(128, 145, 18))
+                FonOpt.Stroke = New SolidColorBrush(Color.FromRgb(105, 145, 18))
                 CType(FonOpt.Fill, LinearGradientBrush).GradientStops(0).Color = Color.FromRgb(83, 76, 60)
                 CType(FonOpt.Fill, LinearGradientBrush).GradientStops(1).Color = Color.FromRgb(207, 176, 109)
             End If
