@@ -72,7 +72,7 @@ Public Class Ab_MessagesSend
             If GetAllCount Then Query.DataQuery.TryAdd("Всего", "")
             If Not Query.SendQuery("getDlgMessages") Then
                 ' Errors go to WaitBlock while it is visible, otherwise to SubTitle.
-                If WaitBlock.IsVisible Then
+                If Dispatcher.Invoke(Of Boolean)(Function() WaitBlock.IsVisible) Then
                     Dispatcher.Invoke(Sub() WaitBlock.Text = "Ошибка получения сообщений: " & Query.InDataHash("Ошибка"))
                     Dispatcher.Invoke(Sub() GlobalDownMessageEl.RemoveMessage("DMessages"))
                 Else
@@ -157,7 +157,7 @@ Public Class Ab_MessagesSend
                     Dim LoadTCP As New LoadUpdTCP
                     LoadTCP.DataQuery.TryAdd("Код", DataMessage("Код"))
                     If Not LoadTCP.SendQuery("setMessageRead") Then
-                        If WaitBlock.IsVisible Then
+                        If Dispatcher.Invoke(Of Boolean)(Function() WaitBlock.IsVisible) Then
                             Dispatcher.Invoke(Sub() WaitBlock.Text = "Ошибка изменения статуса о чтении: " & LoadTCP.InDataHash("Ошибка") & ", возможны ошибки в работе статусной панели")
                         Else
                             Dispatcher.Invoke(Sub() SubTitle.Text = "Ошибка изменения статуса о чтении: " & LoadTCP.InDataHash("Ошибка") & ", возможны ошибки в работе статусной панели")
@@ -165,7 +165,7 @@ Public Class Ab_MessagesSend
                     Else
                         ' The count rises only after the read mark succeeds. On failure the
                         ' message is still shown but the count stays the same.
-                        CountMessage += 1
+                        Interlocked.Increment(CountMessage)
                         Dispatcher.Invoke(Sub() SubTitle.Text = "Сообщений в диалоге - " & CountMessage)
                     End If
                 End If
@@ -219,7 +219,7 @@ Public Class Ab_MessagesSend
                 Dispatcher.Invoke(Sub() Query.DataQuery.TryAdd("Сообщение", BoxMessage.Text))
                 Query.DataQuery.TryAdd("Получатель", ID)
                 If Not Query.SendQuery("setNewMessage") Then
-                    If WaitBlock.IsVisible Then
+                    If Dispatcher.Invoke(Of Boolean)(Function() WaitBlock.IsVisible) Then
                         Dispatcher.Invoke(Sub() WaitBlock.Text = "Ошибка отправки сообщения: " & Query.InDataHash("Ошибка"))
                         Dispatcher.Invoke(Sub() GlobalDownMessageEl.RemoveMessage("DSendMsg"))
                     Else
@@ -233,7 +233,7 @@ Public Class Ab_MessagesSend
                     Exit Sub
                 End If
                 'Отправка удалась! Актуализируем диалоговое окно и количество сообщений
-                CountMessage += 1
+                Interlocked.Increment(CountMessage)
                 Dispatcher.Invoke(Sub() SubTitle.Text = "Сообщений в диалоге - " & CountMessage) 'Изменяем количество сообщений
                 Dim new_Message As Ab_Message = Nothing
                 'Начинаем добавления нового сообщения
@@ -273,6 +273,7 @@ Public Class Ab_MessagesSend
                               RemoveHandler GlobalMainWindow.UPanel.FSLogOut, AddressOf OnDispose
                               RemoveHandler GlobalMainWindow.FSOptionMenuChanged, AddressOf OnDispose
                               RemoveHandler GlobalMainWindow.PROptionSelectGrid.OptionPodrazdelChecked, AddressOf OnDispose
+                              RemoveHandler UserClient.ChatMessageReceived, AddressOf OnChatMessageReceived
 
                               ' Clearing the ID stops OnChatMessageReceived from matching this
                               ' closed chat.
