@@ -65,13 +65,18 @@ Public Class Ab_ProfileEditor
                                  End Sub)
 
             ' Comparing a string with True makes VB convert the string to Boolean. Text it cannot
-            ' convert throws InvalidCastException, which the Catch below handles. Boxes are only
-            ' ever set here, never cleared.
-            If Data("Скрывать Email") = True Then Me.Dispatcher.Invoke(Sub() Me.EmailCheck.IsChecked = True)
-            If Data("Скрывать дату ВВ") = True Then Me.Dispatcher.Invoke(Sub() Me.InOutCheck.IsChecked = True)
-            If Data("Скрывать друзей") = True Then Me.Dispatcher.Invoke(Sub() Me.FriendCheck.IsChecked = True)
-            If Data("Скрывать FS-Coins") = True Then Me.Dispatcher.Invoke(Sub() Me.CoinsCheck.IsChecked = True)
-            If Data("Лояльность") = True Then Me.Dispatcher.Invoke(Sub() Me.LoyaltyCheck.IsChecked = True)
+            ' convert throws InvalidCastException, which the Catch below handles. Each box is set
+            ' to the loaded value, checked or cleared.
+            Dim hideEmail As Boolean = (Data("Скрывать Email") = True)
+            Me.Dispatcher.Invoke(Sub() Me.EmailCheck.IsChecked = hideEmail)
+            Dim hideInOut As Boolean = (Data("Скрывать дату ВВ") = True)
+            Me.Dispatcher.Invoke(Sub() Me.InOutCheck.IsChecked = hideInOut)
+            Dim hideFriends As Boolean = (Data("Скрывать друзей") = True)
+            Me.Dispatcher.Invoke(Sub() Me.FriendCheck.IsChecked = hideFriends)
+            Dim hideCoins As Boolean = (Data("Скрывать FS-Coins") = True)
+            Me.Dispatcher.Invoke(Sub() Me.CoinsCheck.IsChecked = hideCoins)
+            Dim loyalty As Boolean = (Data("Лояльность") = True)
+            Me.Dispatcher.Invoke(Sub() Me.LoyaltyCheck.IsChecked = loyalty)
 
             ' "0" shows the bundled NoAvatar image. "-1" loads the name "uAv" that the save
             ' uploads to, and any other value is passed on as the name.
@@ -97,15 +102,20 @@ Public Class Ab_ProfileEditor
                                      Me.DateBirthBox.Text = Data("Дата рождения")
                                  End Sub)
 
-            ' Any value other than "М", including an empty one, selects the female button, so
-            ' after loading one of the two buttons is always checked.
+            ' "М" selects the male button and "Ж" the female one. Any other value, including an
+            ' empty one, leaves both buttons unchecked.
             If Data("Пол") = "М" Then
                 Me.Dispatcher.Invoke(Sub()
                                          PolMRadio.IsChecked = True
                                      End Sub)
-            Else
+            ElseIf Data("Пол") = "Ж" Then
                 Me.Dispatcher.Invoke(Sub()
                                          PolWRadio.IsChecked = True
+                                     End Sub)
+            Else
+                Me.Dispatcher.Invoke(Sub()
+                                         PolMRadio.IsChecked = False
+                                         PolWRadio.IsChecked = False
                                      End Sub)
             End If
             Me.Dispatcher.Invoke(Sub()
@@ -173,7 +183,12 @@ Public Class Ab_ProfileEditor
                                                    ' 1024 × 1024 bytes, so a file of exactly 1 MB
                                                    ' passes.
                                                    If Not String.IsNullOrEmpty(newAvatarPath) Then
-                                                       If FileIO.FileSystem.GetFileInfo(newAvatarPath).Length > 1048576 Then
+                                                       If Not FileIO.FileSystem.FileExists(newAvatarPath) Then
+                                                           Me.Dispatcher.Invoke(Sub() DataErr.Text = "Профиль не сохранен:" & vbCrLf & "Файл аватарки не найден. Выберите другое изображение")
+                                                           Me.Dispatcher.Invoke(Sub() AcceptButton.IsEnabled = True)
+                                                           Me.Dispatcher.Invoke(Sub() CancelButton.IsEnabled = True)
+                                                           Exit Sub
+                                                       ElseIf FileIO.FileSystem.GetFileInfo(newAvatarPath).Length > 1048576 Then
                                                            Me.Dispatcher.Invoke(Sub() DataErr.Text = "Профиль не сохранен:" & vbCrLf & "Размер аватарки не должен превышать 1-го мегабайта. Выберите другое изображение")
                                                            Me.Dispatcher.Invoke(Sub() AcceptButton.IsEnabled = True)
                                                            Me.Dispatcher.Invoke(Sub() CancelButton.IsEnabled = True)
@@ -189,15 +204,15 @@ Public Class Ab_ProfileEditor
                                                    ' This checks only the first character, which must
                                                    ' be a letter from one of the two alphabets. An
                                                    ' empty nick also fails here and gets the "digit"
-                                                   ' message. Ё and ё lie outside а-я, so a nick
-                                                   ' starting with them fails too.
-                                                   Dim RegWord As New Text.RegularExpressions.Regex("(^[а-яА-Я])|(^[a-zA-Z])") 'Одинаковые раскладки слова
+                                                   ' message. Ё and ё lie outside а-я, so they are
+                                                   ' listed separately.
+                                                   Dim RegWord As New Text.RegularExpressions.Regex("(^[а-яА-ЯёЁ])|(^[a-zA-Z])") 'Одинаковые раскладки слова
                                                    ' The whole string must use one alphabet plus
                                                    ' underscore and digits. "Иван_2" and "Ivan_2" pass,
                                                    ' while "Иvan" fails. A space or hyphen also fails,
                                                    ' and the same rule applies to surname, name and
                                                    ' patronymic.
-                                                   Dim RegWordRaz As New Text.RegularExpressions.Regex("(^[а-яА-Я_0-9]+$)|(^[a-zA-Z_0-9]+$)") 'Одинаковые раскладки слова
+                                                   Dim RegWordRaz As New Text.RegularExpressions.Regex("(^[а-яА-ЯёЁ_0-9]+$)|(^[a-zA-Z_0-9]+$)") 'Одинаковые раскладки слова
 
                                                    Dim R As Text.RegularExpressions.Regex
                                                    Dim M As Text.RegularExpressions.Match
@@ -265,11 +280,11 @@ Public Class Ab_ProfileEditor
                                                            Exit Sub
                                                        End If
                                                    End If
-                                                   ' The pattern is not anchored, so any text
-                                                   ' containing a dd.mm.yyyy run passes. Day 00 and
+                                                   ' The pattern is anchored, so the whole text must
+                                                   ' be a dd.mm.yyyy date. Day 00 and
                                                    ' months outside 01-12 fail, but the day is not
                                                    ' checked against the month, so 31.02.2000 passes.
-                                                   Dim RegWord2 As New Text.RegularExpressions.Regex("((0[1-9]|1[0-9]|2[0-9]|3[01])\.(0[1-9]|1[012])\.[0-9]{4})") 'Дата рождения
+                                                   Dim RegWord2 As New Text.RegularExpressions.Regex("^((0[1-9]|1[0-9]|2[0-9]|3[01])\.(0[1-9]|1[012])\.[0-9]{4})$") 'Дата рождения
 
                                                    Me.Dispatcher.Invoke(Sub() LoadData = Me.DateBirthBox.Text)
                                                    If LoadData <> "" Then
@@ -349,7 +364,8 @@ Public Class Ab_ProfileEditor
                                                        Dim LoadTCPFile As New FileWorkTCP.TCPFile(ModFS.GlobalDownMessageEl) With {.ResetEvent = LoadTCP}
                                                        ' The upload uses the name "uAv", the same name
                                                        ' Edit_Init loads when "Аватар" is "-1".
-                                                       LoadTCPFile.Send(ModFS.BufferTCPFiles, 6, 4, ModFS.UserClient.myID, 0, "uAv", newAvatarPath)
+                                                       Dim sentAvatarPath As String = newAvatarPath
+                                                       LoadTCPFile.Send(ModFS.BufferTCPFiles, 6, 4, ModFS.UserClient.myID, 0, "uAv", sentAvatarPath)
                                                        LoadTCP.WaitOne()
                                                        ' Only ErrorExec counts as failure. Any other status
                                                        ' is treated as a successful upload.
@@ -362,11 +378,12 @@ Public Class Ab_ProfileEditor
                                                            Exit Sub
 
                                                        End If
-                                                       ' This is cleared only after a successful upload.
+                                                       ' This is cleared only after a successful upload,
+                                                       ' and only if no other file was picked meanwhile.
                                                        ' After a failed upload the path is kept, so the
                                                        ' next Accept sends "-1" again and retries the same
                                                        ' file.
-                                                       newAvatarPath = ""
+                                                       Interlocked.CompareExchange(newAvatarPath, "", sentAvatarPath)
                                                    End If
 
                                                    Me.Dispatcher.Invoke(Sub() DataErr.Text = "Профиль сохранен!")
