@@ -115,6 +115,7 @@ Public Class Ab_Setting_ParamButton2
              If ReturnCode = tempStat Then Dispatcher.Invoke(
                                       Sub()
                                           Err.Text = "Переменная не изменена. " & buf
+                                          Err.Visibility = Visibility.Visible
                                       End Sub)
              Dispatcher.Invoke(
                         Sub()
