@@ -100,8 +100,7 @@ Public Class ActionPanel
                     ButtonAction2.Visibility = Visibility.Visible
 
 
-                ' This case sets no Tag and no hover or pressed colours, so the slot keeps those
-                ' from an earlier call, and a click reports that earlier Tag.
+                ' This case reuses the colours and tooltip of edit, with its own Content and Tag.
                 Case "editmoder"
                     ButtonAction2.Content = "RR"
                     ButtonAction2.Foreground = New SolidColorBrush(Color.FromRgb(226, 165, 52))
@@ -109,6 +108,7 @@ Public Class ActionPanel
                     ButtonAction2.ForegroundPressed = New SolidColorBrush(Color.FromRgb(249, 165, 41))
 
                     ButtonAction2.ToolTip = "Редактировать"
+                    ButtonAction2.Tag = ID_Action.ToLower
                     ButtonAction2.Visibility = Visibility.Visible
                 Case "delete"
                     ButtonAction4.Content = "S"
@@ -157,28 +157,33 @@ Public Class ActionPanel
                     ButtonAction4.Tag = ID_Action.ToLower
                     ButtonAction4.Visibility = Visibility.Visible
 
-                ' The material and dialogue cases set only Content, Foreground and Visibility. The
-                ' slot keeps the Tag, ToolTip and hover colours from whatever action used it
+                ' The material and dialogue cases set only Content, Foreground, Tag and Visibility.
+                ' The slot keeps the ToolTip and hover colours from whatever action used it
                 ' before.
                 Case "materialadd"
                     ButtonAction1.Content = "Добавить материал"
                     ButtonAction1.Foreground = New SolidColorBrush(Color.FromRgb(255, 100, 120))
+                    ButtonAction1.Tag = ID_Action.ToLower
                     ButtonAction1.Visibility = Visibility.Visible
                 Case "materialedit"
                     ButtonAction2.Content = "Редактирование"
                     ButtonAction2.Foreground = New SolidColorBrush(Color.FromRgb(70, 200, 255))
+                    ButtonAction2.Tag = ID_Action.ToLower
                     ButtonAction2.Visibility = Visibility.Visible
                 Case "materialuser"
                     ButtonAction3.Content = "Материалы пользователей"
                     ButtonAction3.Foreground = New SolidColorBrush(Color.FromRgb(100, 255, 255))
+                    ButtonAction3.Tag = ID_Action.ToLower
                     ButtonAction3.Visibility = Visibility.Visible
                 Case "newdialogue"
                     ButtonAction3.Content = "Новый диалог"
                     ButtonAction3.Foreground = New SolidColorBrush(Color.FromRgb(90, 255, 120))
+                    ButtonAction3.Tag = ID_Action.ToLower
                     ButtonAction3.Visibility = Visibility.Visible
                 Case "mydialogues"
                     ButtonAction1.Content = "Мои диалоги"
                     ButtonAction1.Foreground = New SolidColorBrush(Color.FromRgb(110, 255, 255))
+                    ButtonAction1.Tag = ID_Action.ToLower
                     ButtonAction1.Visibility = Visibility.Visible
             End Select
         Next
