@@ -402,7 +402,7 @@ Public Class WebImageEl
                 WDClient.Headers.Add("user-agent", WebClientHeader)
                 ' Assigning a WithEvents field moves the Handles bindings to the new client.
                 ' Only this latest client reports progress and completion.
-                WDClient.DownloadFileAsync(New Uri(ServerFS & pathRazdel & "/" & pathPodrazdel & "/" & pathOther & "/" & pathNameImage & pathExtension), pathRazdel & "/" & pathPodrazdel & "/" & pathOther & "/" & pathNameImage & pathExtension)
+                WDClient.DownloadFileAsync(New Uri(ServerFS & pathRazdel & "/" & pathPodrazdel & "/" & pathOther & "/" & pathNameImage & pathExtension), PathOfTempFiles & pathRazdel & "/" & pathPodrazdel & "/" & pathOther & "/" & pathNameImage & pathExtension)
 
             Catch ex As Exception
                 ' This covers only the cache check and the start of the download. Errors
@@ -443,7 +443,7 @@ Public Class WebImageEl
                 End If
                 WDClient = New WebClient
                 WDClient.Headers.Add("user-agent", WebClientHeader)
-                WDClient.DownloadFileAsync(New Uri(ServerFS & pathRazdel & "/" & pathPodrazdel & "/" & pathOther & "/" & pathNameImage & pathExtension), pathRazdel & "/" & pathPodrazdel & "/" & pathOther & "/" & pathNameImage & pathExtension)
+                WDClient.DownloadFileAsync(New Uri(ServerFS & pathRazdel & "/" & pathPodrazdel & "/" & pathOther & "/" & pathNameImage & pathExtension), PathOfTempFiles & pathRazdel & "/" & pathPodrazdel & "/" & pathOther & "/" & pathNameImage & pathExtension)
 
             Catch ex As Exception
                 Dispatcher.Invoke(Sub() myText.Text = "Изображение не загружено")
@@ -530,9 +530,9 @@ Public Class WebImageEl
         If myZoomToClick And myImageLoadComplete Then
             If myImageLoadComplete Then
                 If myZoomStatus Then
-                    myImage.Source = GetBitmap(pathRazdel & "/" & pathPodrazdel & "/" & pathOther & "/" & pathNameImage & pathExtension, imageResize)
+                    myImage.Source = GetBitmap(PathOfTempFiles & "/" & pathRazdel & "/" & pathPodrazdel & "/" & pathOther & "/" & pathNameImage & pathExtension, imageResize)
                 Else
-                    myImage.Source = GetBitmap(pathRazdel & "/" & pathPodrazdel & "/" & pathOther & "/" & pathNameImage & pathExtension, 0)
+                    myImage.Source = GetBitmap(PathOfTempFiles & "/" & pathRazdel & "/" & pathPodrazdel & "/" & pathOther & "/" & pathNameImage & pathExtension, 0)
                 End If
                 myZoomStatus = Not myZoomStatus
             End If
