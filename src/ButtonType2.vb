@@ -40,9 +40,9 @@ Public Class ButtonType2
                                               }}
         Children.Add(myBorder)
 
-        ' A radius of 50 on a 25 square renders as a circle. GradientStops(1) is the Red stop at
+        ' A radius of 50 on a 25 square renders as a circle. GradientStops(1) is the status stop at
         ' offset 0, the centre, because the index follows list order rather than offset. Until
-        ' StatusCheck is first set the centre stays red, not the gray that 0 maps to.
+        ' StatusCheck is first set the centre shows the gray that 0 maps to.
         RIndicator = New Shapes.Rectangle With {.HorizontalAlignment = HorizontalAlignment.Right,
                                                    .VerticalAlignment = VerticalAlignment.Center,
                                                    .Margin = New Thickness(0, 1, 5, 1),
@@ -54,7 +54,7 @@ Public Class ButtonType2
                                                    .Fill = New RadialGradientBrush With {.GradientStops = New GradientStopCollection From
                                                        {
                                                        New GradientStop(Colors.Black, 0.9),
-                                                       New GradientStop(Colors.Red, 0)
+                                                       New GradientStop(myStatusOFF, 0)
                                                        }
                                                        }
                                                }
