@@ -11,6 +11,8 @@ Public Class Button_Text
 
     Public Sub New()
         Cursor = System.Windows.Input.Cursors.Hand
+        Foreground = _ColorTNormal
+        Background = _ColorFNormal
     End Sub
 
 #Region "Свойства"
