@@ -67,7 +67,9 @@ Public Class CenterBrokenTagEl
         Else
             Dispatcher.Invoke(Sub() myDowmShowStat.IsChecked = True)
         End If
-        AddHandler myDowmShowStat.Click, AddressOf myDowmShowStat_Click
+        Dispatcher.Invoke(Sub()
+                              AddHandler myDowmShowStat.Click, AddressOf myDowmShowStat_Click
+                          End Sub)
 
         Dim myTag As TextBlock = Nothing
         ' myTag is shared across iterations. This works only because Invoke blocks until the
@@ -82,8 +84,10 @@ Public Class CenterBrokenTagEl
                                                               .Text = pTag,
                                                               .TextWrapping = TextWrapping.Wrap}
                               End Sub)
-            AddHandler myTag.MouseEnter, AddressOf Tag_MouseEnter
-            AddHandler myTag.MouseLeave, AddressOf Tag_MouseLeave
+            Dispatcher.Invoke(Sub()
+                                  AddHandler myTag.MouseEnter, AddressOf Tag_MouseEnter
+                                  AddHandler myTag.MouseLeave, AddressOf Tag_MouseLeave
+                              End Sub)
 
             Dispatcher.Invoke(Sub() myTagsPanel.Children.Add(myTag))
         Next
