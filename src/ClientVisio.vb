@@ -51,6 +51,7 @@ Public Class ClientVisio
             ' Flags are cleared before the attempt, so a failed connect leaves both False.
             ConnectStatus = False
             AutorizationStatus = False
+            If myClient IsNot Nothing Then myClient.Close()
             myClient = New TcpClient(Server, Port)
             Writer = New BinaryWriter(myClient.GetStream)
             ConnectStatus = True
@@ -73,8 +74,9 @@ Public Class ClientVisio
     ''' sender wrote for that type. Otherwise every later frame is misread.
     ''' </summary>
     Sub DoRead(obj As Object)
+        Dim Client As TcpClient = myClient
         Try
-            Dim Stream As NetworkStream = myClient.GetStream
+            Dim Stream As NetworkStream = Client.GetStream
             Dim Reader As BinaryReader = New BinaryReader(Stream)
             Dim NumberOfFile As Byte
             Dim LengthByteArray As Integer
@@ -153,7 +155,8 @@ Public Class ClientVisio
                 End Select
             Loop While Stream.CanRead
         Catch ex As Exception
-            Dispose("Сервер AMETHYST принудительно разорвал существующее подключение. Причина - " & ex.Message)
+            Client.Close()
+            If Client Is myClient Then Dispose("Сервер AMETHYST принудительно разорвал существующее подключение. Причина - " & ex.Message)
         End Try
 
     End Sub
