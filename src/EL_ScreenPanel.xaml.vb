@@ -71,7 +71,7 @@ Public Class El_ScreenPanel
         Dim thisIMG As TCPImage = sender
         Dim EI As Integer = Gen.Children.IndexOf(thisIMG), DEI As Integer = -1
         For I = 0 To ImagesList.Count - 1
-            If ImagesList(I).PositionNew = EI Then
+            If ImagesList(I).ThisImage Is thisIMG Then
                 Dim CurTag As El_EditLogo.ImageData = ImagesList(I)
                 ' Position -1 marks an image that was added locally and never uploaded. It is
                 ' dropped outright, while server images are only flagged for deletion on save.
@@ -100,16 +100,18 @@ Public Class El_ScreenPanel
     Private Sub Gen_MouseDown(sender As Object, e As MouseButtonEventArgs) Handles Gen.MouseDown
         ' In edit mode clicks start drags instead of opening the viewer.
         If Editor Then Exit Sub
-        Dim Gen As TCPImage = e.Source
+        Dim Gen As TCPImage = TryCast(e.Source, TCPImage)
         ' A thumbnail with no loaded picture is not opened in the viewer.
-        If String.IsNullOrEmpty(Gen.PathToPic) Then Exit Sub
+        If Gen Is Nothing OrElse String.IsNullOrEmpty(Gen.PathToPic) Then Exit Sub
         GlobalImageShowerEl.Show(Me.Gen.Children, Gen)
     End Sub
 #Region "Drag"
 
     Private Sub EditImages_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles Gen.MouseLeftButtonDown
         If Not Editor Then Exit Sub
-        Dim thisTCPI As New DataObject(DataFormats.Serializable, CType(e.Source, TCPImage))
+        Dim srcTCPI As TCPImage = TryCast(e.Source, TCPImage)
+        If srcTCPI Is Nothing Then Exit Sub
+        Dim thisTCPI As New DataObject(DataFormats.Serializable, srcTCPI)
         DragDrop.DoDragDrop(e.Source, thisTCPI, DragDropEffects.Move)
     End Sub
 
@@ -191,6 +193,11 @@ Public Class El_ScreenPanel
                 Next
                 For Each it In ThisListINT
                     ImagesList.Remove(it)
+                Next
+                For I = 0 To ImagesList.Count - 1
+                    Dim CurTag As El_EditLogo.ImageData = ImagesList(I)
+                    CurTag.isDelete = False
+                    ImagesList(I) = CurTag
                 Next
                 ButtonAddScr.Visibility = Visibility.Collapsed
                 ErrorText.Visibility = Visibility.Collapsed
@@ -299,7 +306,7 @@ Public Class El_ScreenPanel
                             CurTag.Position = CurTag.PositionNew
                             ImagesList(I) = CurTag
                         ElseIf ImagesList(I).Position = curIT.PositionNew Then
-                            If ImagesList(I).PositionNew = curIT.PositionNew Then
+                            If ImagesList(I).PositionNew = curIT.Position Then
                                 ImagesChangeSort.Remove(ImagesList(I))
                                 Dim CurTag As El_EditLogo.ImageData = ImagesList(I)
                                 CurTag.Position = CurTag.PositionNew
