@@ -53,12 +53,12 @@ Public Class EditEl_StringData
             End If
             ' Trims text set in code or pasted past MaxLength. Assigning Text raises this handler
             ' again.
-            If VisualEl.EditBox.Text.Length > VisualEl.EditBox.MaxLength Then
+            If VisualEl.EditBox.MaxLength > 0 AndAlso VisualEl.EditBox.Text.Length > VisualEl.EditBox.MaxLength Then
                 VisualEl.EditBox.Text = VisualEl.EditBox.Text.Remove(VisualEl.EditBox.MaxLength)
             End If
             ' ShowErrorStatus makes the warning appear once, when the limit is reached, until the
             ' text drops below it.
-            If VisualEl.EditBox.Text.Length = VisualEl.EditBox.MaxLength AndAlso Not ShowErrorStatus Then
+            If VisualEl.EditBox.MaxLength > 0 AndAlso VisualEl.EditBox.Text.Length = VisualEl.EditBox.MaxLength AndAlso Not ShowErrorStatus Then
                 ShowErrorStatus = True
                 ErrorsData.Text = "Максимальный размер текста в поле - " & VisualEl.EditBox.MaxLength & " символов."
                 ErrorsData.Visibility = Visibility.Visible
