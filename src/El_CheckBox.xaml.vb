@@ -237,7 +237,7 @@ Public Class El_CheckBox
                 ' AutoReverse. FillBehavior.Stop then drops the animation, so Height falls back to
                 ' its local 16. ActualHeight is 0 before the first layout pass.
                 Dim HAnimation As New DoubleAnimation(CheckView.ActualHeight, CheckView.ActualHeight - 3, TimeSpan.FromSeconds(0.1), FillBehavior.Stop) With {.AutoReverse = True}
-                CheckView.BeginAnimation(HeightProperty, HAnimation)
+                If CheckView.ActualHeight >= 3 Then CheckView.BeginAnimation(HeightProperty, HAnimation)
                 ' Passes the unselected colour first and the selected colour second. The deselect
                 ' branch swaps them.
                 CheckView.Background = A_FlashSolidColorBrushUI(TryCast(CheckViewUnselected, SolidColorBrush).Color, TryCast(CheckViewSelected, SolidColorBrush).Color, 0.2)
