@@ -252,6 +252,7 @@ Public Class El_ContentShower
                 ContentStack.Visibility = Visibility.Visible
                 ' Unbounded measure gives the full content height, which the ScrollViewer caps at
                 ' MaxHeightContent.
+                ContentStack.ClearValue(HeightProperty)
                 ContentStack.Measure(New Size(Double.PositiveInfinity, Double.PositiveInfinity))
 
                 ' Grows from 0 to the measured height, for example 0 to 120 px over 0.3 s.
