@@ -62,7 +62,7 @@ Public Class El_EditBoolOnOff
                 NameBool.Foreground = New SolidColorBrush(Color.FromRgb(&HE6, &HE6, &HE6))
                 ' Leaving edit mode throws away any clicks and returns to the default value.
                 BoolStatus = DefaultBoolStatus
-                Me.ToolTip = ToolTipSave
+                If ToolTipSave IsNot Nothing Then Me.ToolTip = ToolTipSave
             End If
         End Set
         Get
