@@ -163,12 +163,14 @@ Public Class El_EditDescrBox
                 End If
             Next
             ' Text left after the last tag closes the document. Runs already in ActParagraph are
-            ' added only together with such leftover text.
+            ' added with or without such leftover text.
             If String.IsNullOrEmpty(ActStr) = False Then
                 ActParagraph.Inlines.Add(New Run(HttpUtility.HtmlDecode(ActStr)) With {
                         .FontWeight = ActFont,
                         .FontStyle = ActFontStyle
                         })
+            End If
+            If ActParagraph.Inlines.Count > 0 Then
                 Result.Blocks.Add(ActParagraph)
             End If
             Return Result
@@ -181,8 +183,7 @@ Public Class El_EditDescrBox
 
     ''' <summary>
     ''' Inverse of CreateFlowFromHTML. It emits only p, ul/li, b, i and br, and HTML-encodes the run
-    ''' text. Any inline that is not a Run makes a cast throw, and the whole result becomes an empty
-    ''' string.
+    ''' text. A LineBreak inline becomes br, and other inlines contribute their plain text.
     ''' </summary>
     Public Shared Function CreateHTMLFromFlow(ByVal Doc As FlowDocument) As String
 
@@ -195,9 +196,9 @@ Public Class El_EditDescrBox
                 If TypeOf tBlock Is Paragraph Then
                     With DirectCast(tBlock, Paragraph)
                         ' Paragraphs that are empty, or whose first run has no text, are skipped.
-                        If .Inlines.Count > 0 AndAlso String.IsNullOrEmpty(DirectCast(.Inlines.First, Run).Text) = False Then
+                        If .Inlines.Count > 0 AndAlso String.IsNullOrEmpty(InlineText(.Inlines.First)) = False Then
                             Res += "<p>"
-                            For Each xitem As Run In .Inlines
+                            For Each xitem As Inline In .Inlines
                                 ' Tags are written only when weight or style changes between runs.
                                 ' For example, runs "a" regular, "b" bold, "c" regular give
                                 ' <p>a<b>b</b>c</p>.
@@ -217,7 +218,7 @@ Public Class El_EditDescrBox
                                         Res += "</i>"
                                     End If
                                 End If
-                                Res += HttpUtility.HtmlEncode(xitem.Text).Replace(vbCrLf, "<br>")
+                                Res += HttpUtility.HtmlEncode(InlineText(xitem)).Replace(vbCrLf, "<br>")
                             Next
                             ' FontWeights.Regular and FontWeights.Normal are the same weight. This
                             ' only closes a bold still open at paragraph end and resets state, so
@@ -240,7 +241,7 @@ Public Class El_EditDescrBox
                             For Each xitem As ListItem In .ListItems
                                 Res += "<li>"
                                 For Each xParagraph As Paragraph In xitem.Blocks
-                                    For Each xWord As Run In xParagraph.Inlines
+                                    For Each xWord As Inline In xParagraph.Inlines
                                         If ActFont <> xWord.FontWeight Then
                                             ActFont = xWord.FontWeight
                                             If ActFont = FontWeights.Bold Then
@@ -257,7 +258,7 @@ Public Class El_EditDescrBox
                                                 Res += "</i>"
                                             End If
                                         End If
-                                        Res += HttpUtility.HtmlEncode(xWord.Text).Replace(vbCrLf, "<br>")
+                                        Res += HttpUtility.HtmlEncode(InlineText(xWord)).Replace(vbCrLf, "<br>")
                                     Next
                                 Next
                                 If ActFont <> FontWeights.Normal Then
@@ -281,6 +282,12 @@ Public Class El_EditDescrBox
             Return ""
         End Try
 
+    End Function
+
+    Private Shared Function InlineText(ByVal x As Inline) As String
+        If TypeOf x Is Run Then Return DirectCast(x, Run).Text
+        If TypeOf x Is LineBreak Then Return vbCrLf
+        Return New TextRange(x.ContentStart, x.ContentEnd).Text
     End Function
 
 End Class
