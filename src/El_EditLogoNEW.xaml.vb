@@ -23,6 +23,7 @@ Public Class El_EditLogo
         Me.ImageCount = ImgCount
         Me.DecoderSize = SizePrew
         Me.PrefixImage = NameImg
+        Me.SelectedNum = 1
         ImagesList.Clear()
         ' All element work goes through Dispatcher.Invoke, so Init can be called off the UI
         ' thread.
@@ -54,7 +55,7 @@ Public Class El_EditLogo
                                                 ' slide and hover code selects elements by these
                                                 ' values.
                                                 If n < 3 Then Panel.SetZIndex(NewData.ThisImage, 3 - n) Else Panel.SetZIndex(NewData.ThisImage, 0)
-                                                NewData.ThisImage.Tag = n
+                                                NewData.ThisImage.Tag = n + 1
                                                 NewData.ThisImage.LoadImage(Me.Razdel, Me.Podrazdel, Me.MaterialID, Me.UserID, NameImg & n, Me.DecoderSize)
                                                 Me.ImagesList.Add(NewData)
                                                 Me.Gen.Children.Add(NewData.ThisImage)
@@ -107,7 +108,13 @@ Public Class El_EditLogo
                     End If
                 Next
                 For Each el In Delempty
+                    Me.EditImages.Children.Remove(el.ThisImage)
                     Me.ImagesList.Remove(el)
+                Next
+                For n As Integer = 0 To Me.ImagesList.Count - 1
+                    Dim ResetEl = Me.ImagesList(n)
+                    ResetEl.isDelete = False
+                    Me.ImagesList(n) = ResetEl
                 Next
                 If Me.ImagesList.Count = 0 Then
                     Dim NoLogo As New TCPImage
@@ -442,17 +449,17 @@ Public Class El_EditLogo
 
     Private Sub Gen_MouseDown(sender As Object, e As MouseButtonEventArgs) Handles Gen.MouseDown
         Dim el As TCPImage
-        el = CType(e.Source, TCPImage)
+        el = TryCast(e.Source, TCPImage)
 
         ' Opens the viewer only for images that have PathToPic set.
-        If Not String.IsNullOrEmpty(el.PathToPic) Then
+        If el IsNot Nothing AndAlso Not String.IsNullOrEmpty(el.PathToPic) Then
             ModFS.GlobalImageShowerEl.Show(Me.Gen.Children, el)
         End If
     End Sub
 
     ''' <summary>
-    ''' A right click removes an image from the edit panel. Its entry is found by a PositionNew
-    ''' equal to its index in the panel.
+    ''' A right click removes an image from the edit panel. Its entry is found by its TCPImage
+    ''' instance.
     ''' </summary>
     Private Sub EditImages_MouseRightButtonDown(sender As Object, e As MouseButtonEventArgs)
         If Not Me.Editor Then Return
@@ -461,7 +468,7 @@ Public Class El_EditLogo
         Dim NumInCont As Integer = Me.EditImages.Children.IndexOf(theElem)
         Dim ImageData_rem As Integer = -1
         For n As Integer = 0 To Me.ImagesList.Count - 1
-            If Me.ImagesList(n).PositionNew = NumInCont Then
+            If Me.ImagesList(n).ThisImage Is theElem Then
                 Dim EditEl = Me.ImagesList(n)
 
                 ' A new image has nothing on the server, so its entry is dropped. An uploaded one
@@ -493,7 +500,7 @@ Public Class El_EditLogo
     End Sub
 
     Private Sub EditImages_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles EditImages.MouseLeftButtonDown
-        If Not Me.Editor Then Return
+        If Not Me.Editor OrElse TypeOf e.Source IsNot TCPImage Then Return
         ' The TCPImage instance itself is the drag payload; DoDragDrop blocks until the drop ends.
         Dim dataObject = New DataObject(System.Windows.DataFormats.Serializable, CType(e.Source, TCPImage))
         DragDrop.DoDragDrop(CType(e.Source, DependencyObject), dataObject, DragDropEffects.Move)
@@ -668,7 +675,7 @@ Public Class El_EditLogo
 
             newImg.Remove(No)
             ' A "<>" key in the reply means the file that held the target name now carries No's
-            ' old name. If that entry already wants the target index, it leaves the queue as done.
+            ' old name. If that entry already wants No's old index, it leaves the queue as done.
             ' Otherwise its pending copy gets Position = No.Position, so its own rename starts
             ' from the new name.
             If Upd.InDataHash.ContainsKey("<>") Then
@@ -679,7 +686,7 @@ Public Class El_EditLogo
                             El1.Position = El1.PositionNew
                             Me.ImagesList(k) = El1
                         ElseIf Me.ImagesList(k).Position = No.PositionNew Then
-                            If Me.ImagesList(k).PositionNew = No.PositionNew Then
+                            If Me.ImagesList(k).PositionNew = No.Position Then
                                 newImg.Remove(Me.ImagesList(k))
                                 Dim El1 = Me.ImagesList(k)
                                 El1.Position = El1.PositionNew
