@@ -105,7 +105,7 @@ Public Class El_EditMPleer
             Exit Sub
         End If
         Dim num As Integer = 255
-        Integer.TryParse(EditBox.Text, num)
+        If Not Integer.TryParse(EditBox.Text, num) Then num = 255
         EditBox.Text = TextMPleerFromNum(num)
     End Sub
 
