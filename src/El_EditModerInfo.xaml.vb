@@ -76,7 +76,7 @@ Public Class El_EditModerInfo
     ''' into tData.
     ''' </summary>
     Public Sub SaveChanges()
-        DefaultText = Text
+        DefaultText = tData.Text
         Editor = False
     End Sub
     Public Property Text As String
