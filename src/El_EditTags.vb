@@ -111,9 +111,9 @@ Public Class El_EditTags
                 Text = "не добавлено тегов к материалу..."
             Else
                 Text = ""
-                ' Each required tag is added with a leading ", ", so {"A","B"} gives ", A, B".
+                ' Required tags are joined with ", ", so {"A","B"} gives "A, B".
                 For Each mTag In StaticTag
-                    Text += ", " & mTag
+                    If Text = "" Then Text = mTag Else Text += ", " & mTag
                 Next
             End If
         Else
