@@ -39,6 +39,7 @@ Public Class El_EditTime
             Else
                 Foreground = myColorDefault
                 Cursor = Cursors.Arrow
+                AllSeconds = AllSecondsOld
                 If AllSecondsOld = 0 Then
                     Text = "Не указано"
                 Else
