@@ -27,15 +27,16 @@ Public Class El_ImageShower
                 LoadImages.Add(NewImage.PathToPic)
             End If
         Next
+        LoadStatus = True
         ThreadPool.QueueUserWorkItem(Sub()
                                          ' While this is True, GoNext and GoPrew do nothing,
                                          ' because the child lists and Position are still being
                                          ' built.
                                          LoadStatus = True
                                          If SelectedImage IsNot Nothing AndAlso Not String.IsNullOrEmpty(SelectedImage.PathToPic) Then SelectImage = SelectedImage.PathToPic
-                                         ' LoadImages.First throws if no TCPImage with a path was
-                                         ' passed in.
-                                         If String.IsNullOrEmpty(SelectImage) Then SelectImage = LoadImages.First
+                                         ' LoadImages.FirstOrDefault gives Nothing if no TCPImage
+                                         ' with a path was passed in, and the loop adds nothing.
+                                         If String.IsNullOrEmpty(SelectImage) Then SelectImage = LoadImages.FirstOrDefault
                                          Position = 1
                                          Dim KeyFoundLoad As Boolean
                                          For Each ImagePath In LoadImages
@@ -44,9 +45,9 @@ Public Class El_ImageShower
                                              NewImage.SetImage(ImagePath, 80)
                                              Dispatcher.Invoke(Sub() NewImage.Width = 80)
 
-                                             ' Every entry whose path equals SelectImage is
-                                             ' treated as selected, including duplicate paths.
-                                             If SelectImage = ImagePath Then
+                                             ' Only the first entry whose path equals SelectImage
+                                             ' is treated as selected; later duplicates are not.
+                                             If SelectImage = ImagePath AndAlso Not KeyFoundLoad Then
                                                  Dispatcher.Invoke(Sub() NewImage.BorderVisible = True)
                                              Else
                                                  Dispatcher.Invoke(Sub() NewImage.Opacity = 0.5)
@@ -60,7 +61,7 @@ Public Class El_ImageShower
                                              Dispatcher.Invoke(Sub() NewImage = New TCPImage)
                                              Dispatcher.Invoke(Sub() ImageStack.Children.Add(NewImage))
 
-                                             If SelectImage = ImagePath Then
+                                             If SelectImage = ImagePath AndAlso Not KeyFoundLoad Then
                                                  NewImage.SetImage(ImagePath, 0)
                                                  Dispatcher.Invoke(Sub()
                                                                        ' The panel's left edge sits at the centre of a
