@@ -113,7 +113,7 @@ Public Class El_RatingStars
             If RatingOwn = 0 Then
                 If RatingAll <> 0 Then
                     Me.Dispatcher.Invoke(Sub() Me.ToolTip = Me.ToolTip.ToString() _
-                        & vbCrLf & "Вы еще не оценили." & RatingOwn.ToString)
+                        & vbCrLf & "Вы еще не оценили.")
                 End If
             Else
                 Me.Dispatcher.Invoke(Sub() Me.ToolTip = Me.ToolTip.ToString() _
