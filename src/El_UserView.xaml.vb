@@ -72,6 +72,7 @@ Public Class El_UserView
             Me.Dispatcher.Invoke(Sub() Me.Group.Visibility = Visibility.Hidden)
         End If
         If Data.ContainsKey("Дата последнего выхода") Then
+            Me.Dispatcher.Invoke(Sub() Me.StatusOnline.Visibility = Visibility.Visible)
             If String.IsNullOrEmpty(Data("Дата последнего выхода")) Then
                 Me.Dispatcher.Invoke(Sub() Me.StatusOnline.Text = "[скрыто]")
                 Me.Dispatcher.Invoke(Sub() Me.StatusOnline.Foreground = New SolidColorBrush(Color.FromRgb(120, 138, 255)))
