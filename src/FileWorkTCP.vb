@@ -154,6 +154,7 @@ Public Class FileWorkTCP
         Public Sub Load(BufferLoad As BufferLoads, R As Byte, PR As Byte, UID As Integer, MID As Integer, Name As String, Optional LocalResult As Boolean = False)
             FData = New LFData(R, PR, UID, MID, Name, "")
             WaitLocalComplete = LocalResult
+            LoadDataCount = 0
             ' Nothing on an enum is its zero value, so the status resets to Message.
             NowStatus = Nothing
             ' The handler is attached before LoadFile queues any work, so no early event is
@@ -243,6 +244,11 @@ Public Class FileWorkTCP
                     BufferTCPFiles.LoadThreadsContine(FData.IndexLoad)
                 End If
             Catch ex As Exception
+                StatusLoad = False
+                If fs IsNot Nothing Then fs.Close()
+                If RamStream IsNot Nothing Then RamStream.Close()
+                RemoveHandler Timer_1s.Tick, AddressOf TimerUp_tick
+                If BufferTCPFiles.LoadFilesClasses.ContainsKey(FData.IndexLoad) Then BufferTCPFiles.LoadThreadsContine(FData.IndexLoad)
                 BufferTCPFiles.RaiseNewEvent(Me, TypeEvent.ErrorExec, ex.Message)
                 Console.WriteConsole("Ошибка 23: " & ex.Message, 1, 0)
             End Try
@@ -391,9 +397,8 @@ Public Class FileWorkTCP
                 End If
                 FData.LocalPathFile = GetPath_FromTCPFile(Me)
                 FileIO.FileSystem.CreateDirectory(FData.LocalPathFile.Substring(0, FData.LocalPathFile.LastIndexOf("\")))
-                ' A leftover temp file is kept when LoadDataCount is above 0, and writing resumes
-                ' at that position below. A download starting from zero removes any old temp file
-                ' first.
+                ' Load resets LoadDataCount, so a download starts from zero and removes any old
+                ' temp file first.
                 If LoadDataCount = 0 And FileIO.FileSystem.FileExists(FData.LocalPathFile & "df") = True Then FileIO.FileSystem.DeleteFile(FData.LocalPathFile & "df")
                 ' An older copy under the final name is removed, because RenameFile throws when
                 ' the target name already exists.
@@ -533,9 +538,11 @@ Public Class FileWorkTCP
                         ' After every BlockOk blocks the sender waits for DataSended, which limits
                         ' unconfirmed data to BlockOk blocks.
                         If BlockSend = 0 Then
-                            DataSended.WaitOne()
+                            Do Until DataSended.WaitOne(1000) OrElse StatusExit
+                            Loop
                             BlockSend = BlockOk
                         End If
+                        PercentUpdNow -= 1
                         If PercentUpdNow = 0 Then
                             SendStatus(Me, TypeEvent.Percent, Int(SendLength / FileLength * 100).ToString)
                             PercentUpdNow = HowOftenPercentUpd
@@ -551,7 +558,13 @@ Public Class FileWorkTCP
                 End Using
                 ' Success is reported only after DataSended is set once more following the last
                 ' block.
-                DataSended.WaitOne()
+                Do Until DataSended.WaitOne(1000) OrElse StatusExit
+                Loop
+                If StatusExit = True Then
+                    StatusSend = False
+                    SendStatus(Me, TypeEvent.ErrorExec, "Ошибка отправки файла! Сервер не ответил вовремя.")
+                    Exit Sub
+                End If
                 StatusSend = False
                 StatusTimer = False
                 RemoveHandler Timer_1s.Tick, AddressOf TimerUp_tick
