@@ -52,6 +52,11 @@ Public Class ForumAmethyst
 	Private meCountMsg As Int32
 	Private meMsgFromPage As Int32
 	Private meNowPage As Int16 = 1
+	Private meDisposedHandler As ClientVisio.DisposedEventHandler
+	Private meConnectHandler As ClientVisio.ConnectToServerEventHandler
+	Private meLogOutHandler As UserAutorizationPanel.FSLogOutEventHandler
+	Private meLogInHandler As UserAutorizationPanel.FSLogInEventHandler
+	Private ReadOnly mePageLock As New Object
 	Public Sub New()
 
 		' Этот вызов является обязательным.
@@ -59,6 +64,8 @@ Public Class ForumAmethyst
 
 		' Добавьте все инициализирующие действия после вызова InitializeComponent().
 		AddHandler Me.SliderPage.ValueChanged, New RoutedPropertyChangedEventHandler(Of Double)(AddressOf mySliderPage_ValueChanged)
+		AddHandler Me.Loaded, New RoutedEventHandler(Sub(s, e) AttachHandlers())
+		AddHandler Me.Unloaded, New RoutedEventHandler(Sub(s, e) DetachHandlers())
 	End Sub
 	
 	Public Sub Init(ByVal NumR As Byte, ByVal NumPR As Byte, ByVal MaterialID As Int32, ByVal UserID As Int32, ByVal Type As String)
@@ -92,12 +99,13 @@ Public Class ForumAmethyst
 		Me.meUserID = UserID
 		Me.meType = Type
 
-		' These handlers hold a reference to this panel, so the panel stays reachable while
-		' UserClient and UPanel live. Each call to Init adds another set of them.
-		AddHandler UserClient.Disposed, New ClientVisio.DisposedEventHandler(Sub(a) Me.Dispatcher.Invoke(New Action(Sub() Me.Visibility = Visibility.Collapsed)))
-		AddHandler UserClient.ConnectToServer, New ClientVisio.ConnectToServerEventHandler(Sub() Me.Dispatcher.Invoke(New Action(Sub() Me.Visibility = Visibility.Visible)))
+		' These handlers hold a reference to this panel; they are attached while the panel is
+		' loaded and replaced by each call to Init.
+		DetachHandlers()
+		Me.meDisposedHandler = New ClientVisio.DisposedEventHandler(Sub(a) Me.Dispatcher.Invoke(New Action(Sub() Me.Visibility = Visibility.Collapsed)))
+		Me.meConnectHandler = New ClientVisio.ConnectToServerEventHandler(Sub() Me.Dispatcher.Invoke(New Action(Sub() Me.Visibility = Visibility.Visible)))
 		
-		AddHandler GlobalMainWindow.UPanel.FSLogOut, New UserAutorizationPanel.FSLogOutEventHandler(Sub(a)
+		Me.meLogOutHandler = New UserAutorizationPanel.FSLogOutEventHandler(Sub(a)
 			Me.Dispatcher.Invoke(New Action(Sub() Me.User.Text = "Вы сейчас гость и не можете отправлять сообщения :) Авторизуйтесь и получите больше возможностей!"))
 			Me.Dispatcher.Invoke(New Action(Sub() Me.User.Foreground = Brushes.LightGray))
 			Me.Dispatcher.Invoke(New Action(Sub() Me.UserDescr.Text = ""))
@@ -106,7 +114,7 @@ Public Class ForumAmethyst
 			Me.Dispatcher.Invoke(New Action(Sub() Me.SendMessageButton.Visibility = Visibility.Collapsed))
 		End Sub)
 		
-		AddHandler GlobalMainWindow.UPanel.FSLogIn, New UserAutorizationPanel.FSLogInEventHandler(Sub(a)
+		Me.meLogInHandler = New UserAutorizationPanel.FSLogInEventHandler(Sub(a)
 			Me.Dispatcher.Invoke(New Action(Sub() Me.UserDescr.Text = "Ваш ник:"))
 			Me.Dispatcher.Invoke(New Action(Sub() Me.User.Text = UserClient.myNick))
 			Me.Dispatcher.Invoke(New Action(Sub() Me.User.Foreground = Brushes.Chartreuse))
@@ -115,8 +123,25 @@ Public Class ForumAmethyst
 			Me.Dispatcher.Invoke(New Action(Sub() Me.SendMessageButton.Visibility = Visibility.Visible))
 		End Sub)
 		
+		AttachHandlers()
+		
 		' Runs after the fields are stored because the query is built from them.
 		GetPage(1)
+	End Sub
+	
+	Private Sub AttachHandlers()
+		DetachHandlers()
+		If Me.meDisposedHandler IsNot Nothing Then AddHandler UserClient.Disposed, Me.meDisposedHandler
+		If Me.meConnectHandler IsNot Nothing Then AddHandler UserClient.ConnectToServer, Me.meConnectHandler
+		If Me.meLogOutHandler IsNot Nothing Then AddHandler GlobalMainWindow.UPanel.FSLogOut, Me.meLogOutHandler
+		If Me.meLogInHandler IsNot Nothing Then AddHandler GlobalMainWindow.UPanel.FSLogIn, Me.meLogInHandler
+	End Sub
+	
+	Private Sub DetachHandlers()
+		If Me.meDisposedHandler IsNot Nothing Then RemoveHandler UserClient.Disposed, Me.meDisposedHandler
+		If Me.meConnectHandler IsNot Nothing Then RemoveHandler UserClient.ConnectToServer, Me.meConnectHandler
+		If Me.meLogOutHandler IsNot Nothing Then RemoveHandler GlobalMainWindow.UPanel.FSLogOut, Me.meLogOutHandler
+		If Me.meLogInHandler IsNot Nothing Then RemoveHandler GlobalMainWindow.UPanel.FSLogIn, Me.meLogInHandler
 	End Sub
 		
 	''' <summary>
@@ -168,13 +193,15 @@ Public Class ForumAmethyst
 		                                 					'Если пришли комментарии, то отправляем дальше!
 		                                 					Me.Dispatcher.Invoke(New Action(Sub() Me.ComCount.Text = Me.meTextsArray(Me.myTextType, 2) & Me.meCountMsg & ":"))
 		                                 					
-		                                 					Me.ShowMessages(getBlockFromMessages(PageQuery.InDataHash("Данные"), ChrW(3)))
+		                                 					SyncLock Me.mePageLock
+		                                 						Me.ShowMessages(getBlockFromMessages(PageQuery.InDataHash("Данные"), ChrW(3)))
+		                                 					End SyncLock
 		                                 					Me.Dispatcher.Invoke(New Action(Sub() Me.SliderPage.Visibility = Visibility.Visible))
 		                                 					Me.Dispatcher.Invoke(New Action(Sub() Me.PageNow.Visibility = Visibility.Visible))
 
-		                                 					' Integer division plus one: 25 messages at 10 per
-		                                 					' page give 25 \ 10 + 1 = 3 slider positions.
-		                                 					Me.Dispatcher.Invoke(New Action(Sub() Me.SliderPage.Maximum = (Me.meCountMsg \ Me.meMsgFromPage) + 1))
+		                                 					' Integer division rounded up: 25 messages at 10 per
+		                                 					' page give 3 slider positions, 20 give 2.
+		                                 					Me.Dispatcher.Invoke(New Action(Sub() Me.SliderPage.Maximum = (Me.meCountMsg + Me.meMsgFromPage - 1) \ Me.meMsgFromPage))
 		                                 				Else
 		                                 					Me.Dispatcher.Invoke(New Action(Sub() Me.ComCount.Text = Me.meTextsArray(Me.myTextType, 1)))
 		                                 					Me.Dispatcher.Invoke(New Action(Sub() Me.SliderPage.Visibility = Visibility.Collapsed))
