@@ -126,6 +126,8 @@ Public Class ForumAmetjhyst
     Private meType As String
     Private meCountMsg, meMsgFromPage As Integer
     Private meNowPage As Int16
+    Private meEventsHooked As Boolean
+    Private ReadOnly myPageLock As New Object
 
     Public Sub Init(ByVal NumR As Byte, ByVal NumPR As Byte, ByVal MaterialID As Integer, ByVal UserID As Integer, ByVal Type As String)
         ' Visibility is set directly here, so Init must run on the UI thread. There, each
@@ -164,7 +166,9 @@ Public Class ForumAmetjhyst
         meMaterialID = MaterialID
         meUserID = UserID
         meType = Type
-        ' These subscriptions are added on every call of Init, and this class never removes them.
+        ' These subscriptions are added on the first call of Init only, and this class never removes them.
+        If Not meEventsHooked Then
+        meEventsHooked = True
         AddHandler UserClient.Disposed, Sub()
                                             Dispatcher.Invoke(Sub()
                                                                   Visibility = Visibility.Collapsed
@@ -197,6 +201,7 @@ Public Class ForumAmetjhyst
                                                                               myUser.Foreground = Brushes.Chartreuse
                                                                           End Sub)
                                                     End Sub
+        End If
 
         ' If there is no connection, GetPage only updates the page label, and the count keeps
         ' showing "ЗАГРУЗКА...".
@@ -242,7 +247,9 @@ Public Class ForumAmetjhyst
                                                      Dispatcher.Invoke(Sub()
                                                                            myComCount.Text = meTextsArray(meTexts, 2) & meCountMsg & ":"
                                                                        End Sub)
-                                                     ShowMessages(getBlockFromMessages(Send.InDataHash("Данные"), ChrW(3)))
+                                                     SyncLock myPageLock
+                                                         ShowMessages(getBlockFromMessages(Send.InDataHash("Данные"), ChrW(3)))
+                                                     End SyncLock
                                                      Dispatcher.Invoke(Sub()
                                                                            mySliderPage.Visibility = Visibility.Visible
                                                                        End Sub)
@@ -250,10 +257,10 @@ Public Class ForumAmetjhyst
                                                                            myPageNow.Visibility = Visibility.Visible
                                                                        End Sub)
                                                      Dispatcher.Invoke(Sub()
-                                                                           ' One page is added to the whole-page quotient. For
-                                                                           ' example, 45 messages at 20 per page give 45 \ 20 +
-                                                                           ' 1 = 3 pages.
-                                                                           mySliderPage.Maximum = meCountMsg \ meMsgFromPage + 1
+                                                                           ' The quotient is rounded up to whole pages. For
+                                                                           ' example, 45 messages at 20 per page give
+                                                                           ' (45 + 19) \ 20 = 3 pages.
+                                                                           mySliderPage.Maximum = (meCountMsg + meMsgFromPage - 1) \ meMsgFromPage
                                                                        End Sub)
                                                  Else
                                                      Dispatcher.Invoke(Sub()
