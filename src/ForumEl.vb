@@ -227,9 +227,9 @@ Public Class ForumEl
             If Not meUpdateNow Then
                 Dispatcher.Invoke(Sub()
                                       ' On a full reload this removes Count - 5 children starting
-                                      ' at index 3. With only the five fixed children present that
+                                      ' at index 4. With only the five fixed children present that
                                       ' count is zero, so the first load removes nothing.
-                                      myStackData.Children.RemoveRange(3, (myStackData.Children.Count - 5))
+                                      myStackData.Children.RemoveRange(4, (myStackData.Children.Count - 5))
                                   End Sub)
 
                 'Получаем последнюю страницу
@@ -340,10 +340,9 @@ Public Class ForumEl
                             ComMess = ComMessRegex.Matches(strData.Value)(0).Value
                             ComMess = ComMess.Remove(0, ComMess.IndexOf(">") + 1)
                             ' Line breaks are converted before all tags are stripped; in the
-                            ' reverse order they would be lost. "<br.+?>" needs at least one
-                            ' character after br, so a bare "<br>" is only removed by the next
-                            ' line, without a break.
-                            ComMess = Regex.Replace(ComMess, "<br.+?>", vbCrLf)
+                            ' reverse order they would be lost. "<br[^>]*>" stays within one
+                            ' tag, so a bare "<br>" also becomes a break.
+                            ComMess = Regex.Replace(ComMess, "<br[^>]*>", vbCrLf)
                             ComMess = Regex.Replace(ComMess, "<(.|\s)+?>", "")
                             ComMess = ComMess.Trim
                         Else
@@ -369,10 +368,9 @@ Public Class ForumEl
                                               End Sub)
                         Else
                             Dispatcher.Invoke(Sub()
-                                                  ' New Uri needs an absolute address. A relative src
-                                                  ' throws and ends the load in the outer Catch,
-                                                  ' keeping the posts added so far.
-                                                  myAvatar = New Image With {.Height = getVSize(40), .Width = 40, .Source = New BitmapImage(New Uri(userAvatar))}
+                                                  ' A relative src is resolved against the thread
+                                                  ' link; an absolute one is used as it is.
+                                                  myAvatar = New Image With {.Height = getVSize(40), .Width = 40, .Source = New BitmapImage(New Uri(New Uri(meLink), userAvatar))}
                                               End Sub)
                         End If
                         Dispatcher.Invoke(Sub()
@@ -456,6 +454,8 @@ Public Class ForumEl
                 ' Shown only when a page older than the current one exists.
                 If meCountPages > 1 Then
                     Dispatcher.Invoke(Sub() myButtonMore.Visibility = Visibility.Visible)
+                Else
+                    Dispatcher.Invoke(Sub() myButtonMore.Visibility = Visibility.Hidden)
                 End If
 
                 ' The count text changes only on a full reload.
@@ -507,14 +507,16 @@ Public Class ForumEl
             request.ContentType = "application/x-www-form-urlencoded"
             Dim postBytes() As Byte = Text.Encoding.UTF8.GetBytes(QueryString)
             request.ContentLength = postBytes.Length
-            request.GetRequestStream.Write(postBytes, 0, postBytes.Length)
+            Using requestStream As IO.Stream = request.GetRequestStream
+                requestStream.Write(postBytes, 0, postBytes.Length)
+            End Using
 
-            Dim response As HttpWebResponse
-            response = request.GetResponse
-
-            Dim responseStream As New IO.StreamReader(response.GetResponseStream, Text.Encoding.UTF8)
-            Dim pageRequested = responseStream.ReadToEnd()
-            Return pageRequested
+            Using response As HttpWebResponse = request.GetResponse
+                Using responseStream As New IO.StreamReader(response.GetResponseStream, Text.Encoding.UTF8)
+                    Dim pageRequested = responseStream.ReadToEnd()
+                    Return pageRequested
+                End Using
+            End Using
         Catch ex As Exception
             Return String.Empty
         End Try
@@ -535,17 +537,18 @@ Public Class ForumEl
                 request.Headers.Add(HttpRequestHeader.Cookie, meCookies)
             End If
 
-            Dim response As HttpWebResponse = request.GetResponse
+            Using response As HttpWebResponse = request.GetResponse
+                Using responseStream As New IO.StreamReader(response.GetResponseStream, Text.Encoding.UTF8)
+                    ' Cleared first, so a response without Set-Cookie drops the earlier cookie.
+                    meCookies = ""
+                    If Not String.IsNullOrEmpty(response.Headers("Set-Cookie")) Then
+                        meCookies = response.Headers("Set-Cookie")
+                    End If
 
-            Dim responseStream As New IO.StreamReader(response.GetResponseStream, Text.Encoding.UTF8)
-            ' Cleared first, so a response without Set-Cookie drops the earlier cookie.
-            meCookies = ""
-            If Not String.IsNullOrEmpty(response.Headers("Set-Cookie")) Then
-                meCookies = response.Headers("Set-Cookie")
-            End If
-
-            Dim pageRequested = responseStream.ReadToEnd()
-            Return pageRequested
+                    Dim pageRequested = responseStream.ReadToEnd()
+                    Return pageRequested
+                End Using
+            End Using
         Catch ex As Exception
             Return String.Empty
         End Try
@@ -623,8 +626,10 @@ Public Class ForumEl
             Exit Sub
         End If
         If IdentifyPage(mePageData, QueryString) Then
-            ' The server reply is ignored.
-            Post_Data(meLink, ServerFS & "forum/?" & QueryString)
+            ' An empty reply means the post failed; the user is told and the typed text stays.
+            If String.IsNullOrEmpty(Post_Data(ServerFS & "forum/", QueryString)) Then
+                GlobalMessageEl.ShowMessage("Комментарий не отправлен. Попробуйте ещё раз.", "Ошибка FS Visio", 1, 0, "", 0)
+            End If
         End If
         ' Reloads in any case, so the list and the captcha image refresh even when nothing was
         ' posted.
