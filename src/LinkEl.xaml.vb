@@ -460,14 +460,15 @@ Public Class LinkEl : Inherits UserControl
                 If UserClient.ConnectStatus Then
                     Dim LocalFile As String = ""
                     Dim Extention As String = ""
-                    If FileWorkTCP.FileExist(Razdel, Podrazdel, UserID, MaterialID, "L" + LinkData("Номер ссылки")) Then
+                    Dim FilePrefix As String = If(DopLink, "LD", "L")
+                    If FileWorkTCP.FileExist(Razdel, Podrazdel, UserID, MaterialID, FilePrefix + LinkData("Номер ссылки")) Then
                         Me.Dispatcher.Invoke(Sub() GlobalMessageEl.ShowMessage("Файл уже был загружен ранее." & vbNewLine & "Выберите путь для сохранения этого файла (ДА) или загрузить повторно (НЕТ)?", "FS Visio " + Version, 3, 2, "", 0))
                         ' LastResult 0 is "ДА", which reuses the cached copy. Any other answer
                         ' leaves LocalFile empty, so the extension is queried and the file is
                         ' downloaded again.
                         If GlobalMessageEl.LastResult = 0 Then
-                            LocalFile = FileWorkTCP.GetPath_FromFileData(Razdel, Podrazdel, UserID, MaterialID, "L" + LinkData("Номер ссылки"))
-                            Extention = CacheFiles(CStr(Razdel) + CStr(Podrazdel) + CStr(UserID) + CStr(MaterialID) + "L" + LinkData("Номер ссылки")).Extention
+                            LocalFile = FileWorkTCP.GetPath_FromFileData(Razdel, Podrazdel, UserID, MaterialID, FilePrefix + LinkData("Номер ссылки"))
+                            Extention = CacheFiles(CStr(Razdel) + CStr(Podrazdel) + CStr(UserID) + CStr(MaterialID) + FilePrefix + LinkData("Номер ссылки")).Extention
                             AlreadyLoaded = True
                         End If
                     End If
@@ -476,7 +477,7 @@ Public Class LinkEl : Inherits UserControl
                         GetExtention.DataQuery.TryAdd("Раздел", Razdel.ToString)
                         GetExtention.DataQuery.TryAdd("Подраздел", Podrazdel.ToString)
                         GetExtention.DataQuery.TryAdd("Код материала", MaterialID.ToString)
-                        GetExtention.DataQuery.TryAdd("Имя", "L" + LinkData("Номер ссылки"))
+                        GetExtention.DataQuery.TryAdd("Имя", FilePrefix + LinkData("Номер ссылки"))
                         If Not GetExtention.SendQuery("GetExtentionFile") Then
                             Me.Dispatcher.Invoke(Sub() GlobalMessageEl.ShowMessage("Ошибка загрузки файла. Сервер прислал: " + GetExtention.ErrData, "Ошибка FS Visio", 1, 0, "", 0))
                             Return 0
@@ -507,7 +508,7 @@ Public Class LinkEl : Inherits UserControl
                         End If
                         Dim are As New AutoResetEvent(False)
                         Dim MyFile As New FileWorkTCP.TCPFile(ErrBlock) With {.ResetEvent = are}
-                        MyFile.Load(BufferTCPFiles, Razdel, Podrazdel, UserID, MaterialID, "L" + LinkData("Номер ссылки"), False)
+                        MyFile.Load(BufferTCPFiles, Razdel, Podrazdel, UserID, MaterialID, FilePrefix + LinkData("Номер ссылки"), False)
                         are.WaitOne()
                         If MyFile.NowStatus <> FileWorkTCP.TypeEvent.ErrorExec Then
                             Me.Dispatcher.Invoke(Sub() ErrBlock.ShowMessage("Файл загружен!", 3, Nothing))
@@ -609,23 +610,23 @@ Public Class LinkEl : Inherits UserControl
         SetEditor(Not StatusEdit)
     End Sub
     Private Sub SetEditor(StatusEditor As Boolean)
+        If StatusEditor = False AndAlso Not StatusNowSave Then
+            If StatusNewLink Then
+                ' LastResult 1 means "no", which keeps the editor open. Confirming removes the
+                ' unsaved element from its parent, which must be a StackPanel or the cast
+                ' throws.
+                GlobalMessageEl.ShowMessage("Отменить изменения и удалить ссылку?", "Редактор ссылки", 2, 2, "", 0)
+                If GlobalMessageEl.LastResult = 1 Then Exit Sub
+                CType(Me.Parent, StackPanel).Children.Remove(Me)
+                Exit Sub
+            End If
+            GlobalMessageEl.ShowMessage("Отменить изменения?", "Редактор ссылки", 2, 2, "", 0)
+            If GlobalMessageEl.LastResult = 1 Then Exit Sub
+        End If
         StatusEdit = StatusEditor
 
         MaterialDirector.InvokeMethod(DataEl, "SetEditor", New Object() {StatusEdit})
         If StatusEdit = False Then
-            If Not StatusNowSave Then
-                If StatusNewLink Then
-                    ' LastResult 1 means "no", which keeps the editor open. Confirming removes the
-                    ' unsaved element from its parent, which must be a StackPanel or the cast
-                    ' throws.
-                    GlobalMessageEl.ShowMessage("Отменить изменения и удалить ссылку?", "Редактор ссылки", 2, 2, "", 0)
-                    If GlobalMessageEl.LastResult = 1 Then Exit Sub
-                    CType(Me.Parent, StackPanel).Children.Remove(Me)
-                    Exit Sub
-                End If
-                GlobalMessageEl.ShowMessage("Отменить изменения?", "Редактор ссылки", 2, 2, "", 0)
-                If GlobalMessageEl.LastResult = 1 Then Exit Sub
-            End If
             ' In editor mode LinkImg and EditImg act as the apply and cancel buttons. Leaving
             ' editor mode restores their normal icons.
             EditImg.Source = New BitmapImage(New Uri("/TalmeLin;component/Images/Elements/EditIco.png", UriKind.Relative))
@@ -1018,7 +1019,6 @@ Public Class LinkEl : Inherits UserControl
                                                          ' Marking the adder as 1 hides the loyalty button on
                                                          ' reinit, so the same link cannot be rewarded twice
                                                          ' from this view.
-                                                         UserID = 1
                                                          LinkData("Код добавившего") = "1"
                                                          Init(Razdel, Podrazdel, MaterialID, UserID, VisibleNumberLink, LinkData, True)
                                                      Else
