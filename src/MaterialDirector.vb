@@ -85,6 +85,7 @@ Public Class MaterialDirector
                 CommonElFull.Init(Me, False)
             End If
             'Пробуем создать класс полного элемента для указанного раздела/подраздела
+            If Not FullEl Is Nothing Then CommonElFull.FullElStack.Children.Remove(FullEl)
             Dim FullElClass As Type
             FullElClass = Type.GetType("TalmeLin.R" & Razdel.ToString & "P" & Podrazdel.ToString & "_Full")
             FullEl = Activator.CreateInstance(FullElClass)
@@ -169,7 +170,7 @@ Public Class MaterialDirector
 
                 Dim Err As String = ""
                 If Not FullEl Is Nothing Then
-                    InvokeMethod(FullEl, "SetEditor", {StatusEditor})
+                    Err = InvokeMethod(FullEl, "SetEditor", {StatusEditor})
                 End If
 
                 '-------Обрабатываем ошибки-------
@@ -343,7 +344,7 @@ Public Class MaterialDirector
             'Обновляем полный элемент
             Dim Err As String = ""
             If Not FullEl Is Nothing Then
-                InvokeMethod(FullEl, "Init")
+                Err = InvokeMethod(FullEl, "Init")
             End If
             '-------Обрабатываем ошибки-------
             If Not String.IsNullOrEmpty(Err) Then Throw New Exception(Err)
