@@ -22,6 +22,11 @@ Public Class MenuPanelEl
 
     Private LockEnjoy As Boolean = False
 
+    ' Raised on every Init that passes the early return. A worker whose number is no longer
+    ' current adds nothing to GeneralStack.
+    Private LoadId As Integer
+    Private LoadFailed As Boolean = False
+
     Public Sub New()
         InitializeComponent()
 
@@ -34,11 +39,13 @@ Public Class MenuPanelEl
 
     Public Sub Init(ByVal R As Byte, ByVal PR As Byte, Optional ByVal SelectedM As String = "")
 
-        ' A repeat call for the same section does nothing, including one made while a load for it
-        ' is still running.
-        If PR = OldPR AndAlso R = OldR Then
+        ' A repeat call for the same section does nothing unless its last load failed, including
+        ' one made while a load for it is still running.
+        If PR = OldPR AndAlso R = OldR AndAlso Not LoadFailed Then
             Return
         Else
+            Dim LoadNo As Integer = Interlocked.Increment(LoadId)
+            LoadFailed = False
             If R = 0 Or Not R = OldR Or Not PR = OldPR Then
                 Dispatcher.Invoke(Sub()
                                       GeneralStack.Children.Clear()
@@ -78,6 +85,11 @@ Public Class MenuPanelEl
                                                       ' they are. An empty set still shows the fixed
                                                       ' entries.
                                                       If TempMenusData Is Nothing Then
+                                                          If LoadNo = LoadId Then LoadFailed = True
+                                                          Exit Sub
+                                                      End If
+
+                                                      If LoadNo <> LoadId Then
                                                           Exit Sub
                                                       End If
 
@@ -88,6 +100,7 @@ Public Class MenuPanelEl
                                                                                  End Sub)
 
                                                           Dispatcher.Invoke(Sub()
+                                                                                If LoadNo <> LoadId Then Exit Sub
                                                                                 Dim MenuEl As New MenuEl
                                                                                 MenuEl.Init(MFS_getMenuGeneralName(GlobalRPM.Razdel, GlobalRPM.Podrazdel), False)
                                                                                 AddHandler MenuEl.mClick, AddressOf OnMenuClick
@@ -136,7 +149,7 @@ Public Class MenuPanelEl
 
                                                               'ДЛЯ ПОЯВЛЕНИЯ
 
-                                                              Call MenuShow(TempArrayDop)
+                                                              Call MenuShow(TempArrayDop, LoadNo)
 
 
                                                           Else
@@ -147,7 +160,7 @@ Public Class MenuPanelEl
 
                                                               'ДЛЯ ПОЯВЛЕНИЯ
 
-                                                              Call MenuShow(TempMenusData)
+                                                              Call MenuShow(TempMenusData, LoadNo)
 
                                                           End If
 
@@ -156,7 +169,7 @@ Public Class MenuPanelEl
                                                           ' Add, because a WPF element can have only one
                                                           ' logical parent.
                                                           Call Dispatcher.Invoke(Sub()
-                                                                                     GeneralStack.Children.Add(SearchMenuEl)
+                                                                                     If LoadNo = LoadId Then GeneralStack.Children.Add(SearchMenuEl)
                                                                                  End Sub)
 
                                                           Call Dispatcher.Invoke(Sub()
@@ -184,7 +197,7 @@ Public Class MenuPanelEl
 
                                                       'ЗАГРУЖАЕМ КОЛИЧЕСТВО ЭЛЕМЕНТОВ В ПОРЯДОКЕ ОЧЕРЕДИ
 
-                                                      Call MenuCount_Load(GlobalRPM.Razdel, GlobalRPM.Podrazdel)
+                                                      If LoadNo = LoadId Then Call MenuCount_Load(GlobalRPM.Razdel, GlobalRPM.Podrazdel)
 
                                                   End Sub)
 
@@ -389,7 +402,7 @@ Public Class MenuPanelEl
 
     End Function
 
-    Private Sub MenuShow(ByVal MenusData() As Concurrent.ConcurrentDictionary(Of String, String))
+    Private Sub MenuShow(ByVal MenusData() As Concurrent.ConcurrentDictionary(Of String, String), ByVal LoadNo As Integer)
 
         Dim OldParent As String = ""
         Dim MargLeft As Integer = 0
@@ -491,7 +504,7 @@ Public Class MenuPanelEl
             If MenuEl.IsParent Then AddHandler MenuEl.mRightClick, AddressOf OnMenuRightClick
 
             Call Dispatcher.Invoke(Sub()
-                                       GeneralStack.Children.Add(MenuEl)
+                                       If LoadNo = LoadId Then GeneralStack.Children.Add(MenuEl)
                                    End Sub)
 
         Next
