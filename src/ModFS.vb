@@ -139,7 +139,7 @@ Module ModFS
     Public GlobalOptionPodrazdel As String = "", GlobalOptionPodrazdelMenu As String = "", GlobalOptionMenuParameters As String = "", GlobalSortSelected As String = "ДИ+", GlobalIDToChatting As String = ""
     Public GlobalFeedbackLastTime As Double = 0
     Public VersionsAll As Concurrent.ConcurrentDictionary(Of String, String)
-    Public RegexMenuString As String = "(^[а-яА-Я_&'0-9\|\(\)\-\s]+$)|(^[a-zA-Z_&'0-9\|\(\)\-\s]+$)"
+    Public RegexMenuString As String = "(^[а-яА-ЯёЁ_&'0-9\|\(\)\-\s]+$)|(^[a-zA-Z_&'0-9\|\(\)\-\s]+$)"
 
     Public Function getStringFromByte(ByteCount As Double, Optional RDigitKb As Byte = 1, Optional RDigitMb As Byte = 2, Optional RDigitGb As Byte = 2, Optional RDigitTb As Byte = 3, Optional RDigitPb As Byte = 4) As String
         Select Case ByteCount
@@ -418,16 +418,16 @@ Module ModFS
             If FileIO.FileSystem.FileExists(PathOfTempFiles & "System/WebData") Then FileIO.FileSystem.DeleteFile(PathOfTempFiles & "System/WebData")
             Dim WebRequestForFileSize = Net.WebRequest.Create(Url)
             WebRequestForFileSize.Method = "HEAD"
-            Dim FileSize As Integer
+            Dim FileSize As Long
             Using webResponse = WebRequestForFileSize.GetResponse
-                FileSize = webResponse.Headers.Get("Content-Length")
+                FileSize = webResponse.ContentLength
             End Using
             WebDownloaderClient = New Net.WebClient
             WebDownloaderClient.Headers.Add("user-agent", WebClientHeader)
             WebDownloaderClient.DownloadFileAsync(New Uri(Url), PathOfTempFiles & "System/WebData")
             WebClientComplitedAutoReset.WaitOne()
             WebDownloaderClient.Dispose()
-            If FileIO.FileSystem.GetFileInfo(PathOfTempFiles & "System/WebData").Length = FileSize Then
+            If FileSize < 0 OrElse FileIO.FileSystem.GetFileInfo(PathOfTempFiles & "System/WebData").Length = FileSize Then
                 FileIO.FileSystem.CopyFile(PathOfTempFiles & "System/WebData", Folder, Rewrite)
                 Return True
             End If
@@ -624,7 +624,7 @@ Module ModFS
         Dim fs As FileStream = File.OpenRead(path)
         Dim sfs As FileStream = File.Create(path & ".uf")
         Dim buffer As Byte() = New Byte(4096) {}
-
+        Try
         Using filestream As GZipStream = New GZipStream(fs, CompressionMode.Decompress)
             Dim i = filestream.Read(buffer, 0, buffer.Length)
             Do While i > 0
@@ -632,8 +632,10 @@ Module ModFS
                 i = filestream.Read(buffer, 0, buffer.Length)
             Loop
         End Using
+        Finally
         fs.Close()
         sfs.Close()
+        End Try
     End Sub
     ''' <summary>
     ''' Local parameters are kept and the rest go back to ParametersDefault; each non-local key
