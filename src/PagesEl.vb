@@ -144,6 +144,7 @@ Public Class PagesEl
             ' becomes page 4.
             If SavePageNubmer Then
                 If meNowPage > mePageCount Then meNowPage = mePageCount
+                If meNowPage < 1 Then meNowPage = 1
                 Me.Dispatcher.Invoke(New System.Action(Sub()
                                                            myPage.Text = meNowPage
                                                        End Sub))
@@ -406,9 +407,9 @@ Public Class PagesEl
                 If Not IsNumeric(myPage.Text) Then
                     myPage.Text = mePageCount
                 Else
-                    If CInt(myPage.Text) > mePageCount Then
+                    If CDbl(myPage.Text) > mePageCount Then
                         myPage.Text = mePageCount
-                    ElseIf CInt(myPage.Text) < 1 Then
+                    ElseIf CDbl(myPage.Text) < 1 Then
                         myPage.Text = "1"
                     End If
                 End If
