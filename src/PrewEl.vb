@@ -25,8 +25,8 @@ Public Class PrewEl : Inherits UserControl
                               MDClass.PrewEl = Activator.CreateInstance(PrewElClass)
                           End Sub)
 
-        '-Передаем объект материал(this) в элемент-
-        MaterialDirector.ChangePropertyValue(MDClass.PrewEl, "MDClass", Me)
+        '-Передаем объект материал(MDClass) в элемент-
+        MaterialDirector.ChangePropertyValue(MDClass.PrewEl, "MDClass", MDClass)
 
         '-Инициализируем элемент наполнением данными-
         Dim Err As String = ""
