@@ -64,18 +64,17 @@ Public Class R1P2_Full
                                              OtherInfo.Text = MDClass.Data("Дополнительная информация")
                                          End Sub)
 
-                    ' Empty fields hide their panels in view mode. SetEditor(True) makes them
-                    ' visible again.
-                    If MDClass.Data("Описание") = "" Then Me.Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Collapsed)
-                    If MDClass.Data("Список композиций") = "" Then Me.Dispatcher.Invoke(Sub() CompListPanel.Visibility = Visibility.Collapsed)
-                    If MDClass.Data("Дополнительная информация") = "" Then Me.Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Collapsed)
+                    ' Empty fields hide their panels in view mode, and filled ones show them.
+                    If MDClass.Data("Описание") = "" Then Me.Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Collapsed) Else Me.Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Visible)
+                    If MDClass.Data("Список композиций") = "" Then Me.Dispatcher.Invoke(Sub() CompListPanel.Visibility = Visibility.Collapsed) Else Me.Dispatcher.Invoke(Sub() CompListPanel.Visibility = Visibility.Visible)
+                    If MDClass.Data("Дополнительная информация") = "" Then Me.Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Collapsed) Else Me.Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Visible)
 
 
                     If MDClass.Data.ContainsKey("Рейтинг") Then
                         RateView.MaterialID = MDClass.MaterialID
                         Me.Dispatcher.Invoke(Sub() RateView.Init(MDClass.Data("Рейтинг"), MDClass.Data("Проголосовало"), MDClass.Data("Рейтинг свой")))
                     Else
-                        RateView.Visibility = Visibility.Collapsed
+                        Me.Dispatcher.Invoke(Sub() RateView.Visibility = Visibility.Collapsed)
                     End If
 
                     Me.Dispatcher.Invoke(Sub()
@@ -87,13 +86,13 @@ Public Class R1P2_Full
                                              Duration.Init(MDClass.Data("Продолжительность"), 1)
                                          End Sub)
 
-                    If String.IsNullOrEmpty(MDClass.Data("Тематика")) Then Me.Dispatcher.Invoke(Sub() GenrePanel.Visibility = Visibility.Collapsed)
+                    If String.IsNullOrEmpty(MDClass.Data("Тематика")) Then Me.Dispatcher.Invoke(Sub() GenrePanel.Visibility = Visibility.Collapsed) Else Me.Dispatcher.Invoke(Sub() GenrePanel.Visibility = Visibility.Visible)
                     ' In VB, comparing a string with "" is also true for Nothing.
-                    If MDClass.Data("Исполнитель") = "" Then Me.Dispatcher.Invoke(Sub() SingerGroupPanel.Visibility = Visibility.Collapsed)
-                    If MDClass.Data("Год релиза") = "" Then Me.Dispatcher.Invoke(Sub() YearPanel.Visibility = Visibility.Collapsed)
-                    If MDClass.Data("Треков") = "" Then Me.Dispatcher.Invoke(Sub() TrackCountPanel.Visibility = Visibility.Collapsed)
+                    If MDClass.Data("Исполнитель") = "" Then Me.Dispatcher.Invoke(Sub() SingerGroupPanel.Visibility = Visibility.Collapsed) Else Me.Dispatcher.Invoke(Sub() SingerGroupPanel.Visibility = Visibility.Visible)
+                    If MDClass.Data("Год релиза") = "" Then Me.Dispatcher.Invoke(Sub() YearPanel.Visibility = Visibility.Collapsed) Else Me.Dispatcher.Invoke(Sub() YearPanel.Visibility = Visibility.Visible)
+                    If MDClass.Data("Треков") = "" Then Me.Dispatcher.Invoke(Sub() TrackCountPanel.Visibility = Visibility.Collapsed) Else Me.Dispatcher.Invoke(Sub() TrackCountPanel.Visibility = Visibility.Visible)
                     ' Duration is stored as text, and "0" means no duration was set.
-                    If MDClass.Data("Продолжительность") = "0" Then Me.Dispatcher.Invoke(Sub() DurationPanel.Visibility = Visibility.Collapsed)
+                    If MDClass.Data("Продолжительность") = "0" Then Me.Dispatcher.Invoke(Sub() DurationPanel.Visibility = Visibility.Collapsed) Else Me.Dispatcher.Invoke(Sub() DurationPanel.Visibility = Visibility.Visible)
                     ScreenShots.Init(MDClass.Razdel, MDClass.Podrazdel, MDClass.Data("Код добавившего"), MDClass.MaterialID, MDClass.Data("Количество скриншотов"), 160, "")
 
                     BufferTCPFiles.ResetFilesPriority()
