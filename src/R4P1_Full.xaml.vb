@@ -71,17 +71,15 @@ Public Class R4P1_Full
                 RateView.MaterialID = MDClass.MaterialID
                 Dispatcher.Invoke(Sub() RateView.Init(MDClass.Data("Рейтинг"), MDClass.Data("Проголосовало"), MDClass.Data("Рейтинг свой")))
             Else
-                RateView.Visibility = Visibility.Collapsed
+                Dispatcher.Invoke(Sub() RateView.Visibility = Visibility.Collapsed)
             End If
             Dispatcher.Invoke(Sub()
                                   Descr.Text = MDClass.Data("Описание")
                                   MyName.Text = MDClass.Data("Название")
                                   OrigName.Text = MDClass.Data("Оригинальное название")
                               End Sub)
-            ' These two only collapse and never re-show, unlike the panels below that set both
-            ' states.
-            If MDClass.Data("Описание") = "" Then Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Collapsed)
-            If MDClass.Data("Оригинальное название") = "" Then Dispatcher.Invoke(Sub() OrigNamePanel.Visibility = Visibility.Collapsed)
+            If MDClass.Data("Описание") = "" Then Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Collapsed) Else Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Visible)
+            If MDClass.Data("Оригинальное название") = "" Then Dispatcher.Invoke(Sub() OrigNamePanel.Visibility = Visibility.Collapsed) Else Dispatcher.Invoke(Sub() OrigNamePanel.Visibility = Visibility.Visible)
             Dispatcher.Invoke(Sub()
                                   Genre.Init(MDClass.Data("Тематика"), MDClass.Razdel, MDClass.Podrazdel)
                               End Sub)
