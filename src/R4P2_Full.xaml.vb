@@ -52,8 +52,7 @@ Public Class R4P2_Full
 
     ''' <summary>
     ''' Editor mode shows every optional panel. View mode only collapses the panels whose field is
-    ''' empty and never shows one. A filled field whose panel was hidden earlier stays hidden until
-    ''' editor mode is turned on. NamePanel is never hidden.
+    ''' empty and never shows one. NamePanel is never hidden.
     ''' </summary>
     Public Sub SetEditor(StatusEditor As Boolean)
         If StatusEditor Then
@@ -285,17 +284,15 @@ Public Class R4P2_Full
                 RateView.MaterialID = MDClass.MaterialID
                 Dispatcher.Invoke(Sub() RateView.Init(MDClass.Data("Рейтинг"), MDClass.Data("Проголосовало"), MDClass.Data("Рейтинг свой")))
             Else
-                RateView.Visibility = Visibility.Collapsed
+                Dispatcher.Invoke(Sub() RateView.Visibility = Visibility.Collapsed)
             End If
             Dispatcher.Invoke(Sub()
                                   Descr.Text = MDClass.Data("Описание")
                                   MyName.Text = MDClass.Data("Название")
                                   OrigName.Text = MDClass.Data("Оригинальное название")
                               End Sub)
-            ' Description and original name panels are only collapsed here, never shown again.
-            ' SetEditor(True) is what brings them back.
-            If MDClass.Data("Описание") = "" Then Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Collapsed)
-            If MDClass.Data("Оригинальное название") = "" Then Dispatcher.Invoke(Sub() OrigNamePanel.Visibility = Visibility.Collapsed)
+            If MDClass.Data("Описание") = "" Then Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Collapsed) Else Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Visible)
+            If MDClass.Data("Оригинальное название") = "" Then Dispatcher.Invoke(Sub() OrigNamePanel.Visibility = Visibility.Collapsed) Else Dispatcher.Invoke(Sub() OrigNamePanel.Visibility = Visibility.Visible)
 
             Dispatcher.Invoke(Sub() Genre.Init(MDClass.Data("Тематика"), MDClass.Razdel, MDClass.Podrazdel))
             Dispatcher.Invoke(Sub()
