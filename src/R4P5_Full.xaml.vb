@@ -83,7 +83,7 @@ Public Class R4P5_Full
                 ' allows 0 to 255); the Catch below reports it.
                 Dispatcher.Invoke(Sub() RateView.Init(CInt(MDClass.Data("Рейтинг")), CInt(MDClass.Data("Проголосовало")), CByte(MDClass.Data("Рейтинг свой"))))
             Else
-                RateView.Visibility = Visibility.Collapsed
+                Dispatcher.Invoke(Sub() RateView.Visibility = Visibility.Collapsed)
             End If
             Dispatcher.Invoke(Sub()
                                   Descr.Document = El_EditDescrBox.CreateFlowFromHTML(MDClass.Data("Описание"))
@@ -193,6 +193,7 @@ Public Class R4P5_Full
             CreateDatePanel.Visibility = Visibility.Visible
             LinkSourcePanel.Visibility = Visibility.Visible
         Else
+            If String.IsNullOrWhiteSpace(New Documents.TextRange(Descr.Document.ContentStart, Descr.Document.ContentEnd).Text) Then DescrPanel.Visibility = Visibility.Collapsed
             If String.IsNullOrEmpty(OtherInfo.tData.Text) Then OtherInfoPanel.Visibility = Visibility.Collapsed
             ' Genre is judged by DefaultText, while the other fields use tData.Text.
             If String.IsNullOrEmpty(Genre.DefaultText) Then GenrePanel.Visibility = Visibility.Collapsed
@@ -290,11 +291,11 @@ Public Class R4P5_Full
                               dData.TryAdd("Дополнительная информация", OtherInfo.Text)
                               dData.TryAdd("Частота", Fps.Text)
                               dData.TryAdd("Разрешение", Resolutions.Text)
-                              dData.TryAdd("Видеокодек", Codec.ToString)
+                              dData.TryAdd("Видеокодек", Codec.Text)
                               dData.TryAdd("Автор", Author.Text)
-                              dData.TryAdd("Альфа", Alpha.ToString)
-                              dData.TryAdd("Цикл", Cycle.ToString)
-                              dData.TryAdd("Длина", Times.ToString)
+                              dData.TryAdd("Альфа", Alpha.Text)
+                              dData.TryAdd("Цикл", Cycle.Text)
+                              dData.TryAdd("Длина", Times.Text)
                               ' Written with ICult, the culture _Init parses it with, so the
                               ' number reads back the same way.
                               dData.TryAdd("Дата создания", CreateDate.MyDateOA.ToString(ICult))
