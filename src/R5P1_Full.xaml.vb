@@ -81,18 +81,17 @@ Public Class R5P1_Full
                                                                       FuncProg.Text = MDClass.Data("Возможности")
                                                                       OtherInfo.Text = MDClass.Data("Дополнительная информация")
                                                                   End Sub)
-                                             ' Empty sections are hidden here. Only
-                                             ' SetEditor(True) makes them visible again.
-                                             If MDClass.Data("Описание") = "" Then Me.Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Hidden)
-                                             If MDClass.Data("Возможности") = "" Then Me.Dispatcher.Invoke(Sub() FuncProgPanel.Visibility = Visibility.Hidden)
-                                             If MDClass.Data("Дополнительная информация") = "" Then Me.Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Hidden)
+                                             ' Empty sections are hidden here.
+                                             If MDClass.Data("Описание") = "" Then Me.Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Hidden) Else Me.Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Visible)
+                                             If MDClass.Data("Возможности") = "" Then Me.Dispatcher.Invoke(Sub() FuncProgPanel.Visibility = Visibility.Hidden) Else Me.Dispatcher.Invoke(Sub() FuncProgPanel.Visibility = Visibility.Visible)
+                                             If MDClass.Data("Дополнительная информация") = "" Then Me.Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Hidden) Else Me.Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Visible)
 
                                              'Мнение посетителей
                                              If MDClass.Data.ContainsKey("Рейтинг") Then
                                                  RateView.MaterialID = MDClass.MaterialID
                                                  Me.Dispatcher.Invoke(Sub() RateView.Init(MDClass.Data("Рейтинг"), MDClass.Data("Проголосовало"), MDClass.Data("Рейтинг свой")))
                                              Else
-                                                 RateView.Visibility = Visibility.Hidden
+                                                 Me.Dispatcher.Invoke(Sub() RateView.Visibility = Visibility.Hidden)
                                              End If
                                              ScreenShots.Init(MDClass.Razdel, MDClass.Podrazdel, MDClass.Data("Код добавившего"), MDClass.MaterialID, MDClass.Data("Количество скриншотов"), 160, "")
                                              Me.Dispatcher.Invoke(Sub()
@@ -104,11 +103,11 @@ Public Class R5P1_Full
                                                                       Creator.Text = MDClass.Data("Разработчик")
                                                                       Site.Text = MDClass.Data("Сайт")
                                                                   End Sub)
-                                             If String.IsNullOrEmpty(MDClass.Data("Тематика")) Then Me.Dispatcher.Invoke(Sub() GenrePanel.Visibility = Visibility.Hidden)
-                                             If MDClass.Data("Система") = "" Then Me.Dispatcher.Invoke(Sub() SystemsPanel.Visibility = Visibility.Hidden)
-                                             If MDClass.Data("Язык") = "" Then Me.Dispatcher.Invoke(Sub() LangPanel.Visibility = Visibility.Hidden)
-                                             If MDClass.Data("Разработчик") = "" Then Me.Dispatcher.Invoke(Sub() CreatorPanel.Visibility = Visibility.Hidden)
-                                             If MDClass.Data("Сайт") = "" Then Me.Dispatcher.Invoke(Sub() SitePanel.Visibility = Visibility.Hidden)
+                                             If String.IsNullOrEmpty(MDClass.Data("Тематика")) Then Me.Dispatcher.Invoke(Sub() GenrePanel.Visibility = Visibility.Hidden) Else Me.Dispatcher.Invoke(Sub() GenrePanel.Visibility = Visibility.Visible)
+                                             If MDClass.Data("Система") = "" Then Me.Dispatcher.Invoke(Sub() SystemsPanel.Visibility = Visibility.Hidden) Else Me.Dispatcher.Invoke(Sub() SystemsPanel.Visibility = Visibility.Visible)
+                                             If MDClass.Data("Язык") = "" Then Me.Dispatcher.Invoke(Sub() LangPanel.Visibility = Visibility.Hidden) Else Me.Dispatcher.Invoke(Sub() LangPanel.Visibility = Visibility.Visible)
+                                             If MDClass.Data("Разработчик") = "" Then Me.Dispatcher.Invoke(Sub() CreatorPanel.Visibility = Visibility.Hidden) Else Me.Dispatcher.Invoke(Sub() CreatorPanel.Visibility = Visibility.Visible)
+                                             If MDClass.Data("Сайт") = "" Then Me.Dispatcher.Invoke(Sub() SitePanel.Visibility = Visibility.Hidden) Else Me.Dispatcher.Invoke(Sub() SitePanel.Visibility = Visibility.Visible)
                                              BufferTCPFiles.ResetFilesPriority()
                                          Catch ex As Exception
                                              Console.WriteConsole("Ошибка 155: Показ содержания материала в подразделе '" & getNameRorPR(GlobalRPM.Razdel, GlobalRPM.Podrazdel) & "' завершилось с ошибкой. Причина - " & ex.ToString, 1, 0)
