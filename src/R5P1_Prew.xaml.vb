@@ -156,7 +156,7 @@ Partial Public Class R5P1_Prew
             End If
             ' Colours match the lower-cased value, so case does not matter; unknown licences are
             ' grey.
-            Select Case value.ToLower
+            Select Case If(value, "").ToLower
                 Case "freeware"
                     Ptype.Foreground = New SolidColorBrush(Color.FromRgb(0, 220, 0))
                 Case "shareware"
