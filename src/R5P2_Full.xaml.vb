@@ -69,21 +69,27 @@ Public Class R5P2_Full
                                                                    SysInfo.Text = MDClass.Data("Системные требования")
                                                                    OtherInfo.Text = MDClass.Data("Дополнительная информация")
                                                                End Sub)
-                                             ' Panels are only collapsed here, never made visible
-                                             ' again. SetEditor(True) is what shows them all again
-                                             ' for editing. In VB, = "" is also true for Nothing,
-                                             ' so a null field collapses its panel too.
+                                             ' In VB, = "" is also true for Nothing, so a null
+                                             ' field collapses its panel too.
                                              If MDClass.Data("Описание") = "" Then
                                                  Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Collapsed)
+                                             Else
+                                                 Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Visible)
                                              End If
                                              If MDClass.Data("Изменения") = "" Then
                                                  Dispatcher.Invoke(Sub() FuncProgPanel.Visibility = Visibility.Collapsed)
+                                             Else
+                                                 Dispatcher.Invoke(Sub() FuncProgPanel.Visibility = Visibility.Visible)
                                              End If
                                              If MDClass.Data("Системные требования") = "" Then
                                                  Dispatcher.Invoke(Sub() SysInfoPanel.Visibility = Visibility.Collapsed)
+                                             Else
+                                                 Dispatcher.Invoke(Sub() SysInfoPanel.Visibility = Visibility.Visible)
                                              End If
                                              If MDClass.Data("Дополнительная информация") = "" Then
                                                  Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Collapsed)
+                                             Else
+                                                 Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Visible)
                                              End If
                                              ' Rating keys are read only when "Рейтинг" is
                                              ' present. An entry without rating data has the
@@ -92,7 +98,7 @@ Public Class R5P2_Full
                                                  RateView.MaterialID = MDClass.MaterialID
                                                  Dispatcher.Invoke(Sub() RateView.Init(MDClass.Data("Рейтинг"), MDClass.Data("Проголосовало"), MDClass.Data("Рейтинг свой")))
                                              Else
-                                                 RateView.Visibility = Visibility.Collapsed
+                                                 Dispatcher.Invoke(Sub() RateView.Visibility = Visibility.Collapsed)
                                              End If
 
                                              ScreenShots.Init(MDClass.Razdel, MDClass.Podrazdel, MDClass.Data("Код добавившего"), MDClass.MaterialID, MDClass.Data("Количество скриншотов"), 160, "")
@@ -111,24 +117,38 @@ Public Class R5P2_Full
 
                                              If String.IsNullOrEmpty(MDClass.Data("Тематика")) Then
                                                  Dispatcher.Invoke(Sub() GenrePanel.Visibility = Visibility.Collapsed)
+                                             Else
+                                                 Dispatcher.Invoke(Sub() GenrePanel.Visibility = Visibility.Visible)
                                              End If
                                              If MDClass.Data("Разрядность") = "" Then
                                                  Dispatcher.Invoke(Sub() SystemsBitPanel.Visibility = Visibility.Collapsed)
+                                             Else
+                                                 Dispatcher.Invoke(Sub() SystemsBitPanel.Visibility = Visibility.Visible)
                                              End If
                                              If MDClass.Data("Редакции") = "" Then
                                                  Dispatcher.Invoke(Sub() SystemEditionsPanel.Visibility = Visibility.Collapsed)
+                                             Else
+                                                 Dispatcher.Invoke(Sub() SystemEditionsPanel.Visibility = Visibility.Visible)
                                              End If
                                              If MDClass.Data("Язык") = "" Then
                                                  Dispatcher.Invoke(Sub() LangPanel.Visibility = Visibility.Collapsed)
+                                             Else
+                                                 Dispatcher.Invoke(Sub() LangPanel.Visibility = Visibility.Visible)
                                              End If
                                              If MDClass.Data("Разработчик") = "" Then
                                                  Dispatcher.Invoke(Sub() CreatorPanel.Visibility = Visibility.Collapsed)
+                                             Else
+                                                 Dispatcher.Invoke(Sub() CreatorPanel.Visibility = Visibility.Visible)
                                              End If
                                              If MDClass.Data("Сборка от") = "" Then
                                                  Dispatcher.Invoke(Sub() RepackFromPanel.Visibility = Visibility.Collapsed)
+                                             Else
+                                                 Dispatcher.Invoke(Sub() RepackFromPanel.Visibility = Visibility.Visible)
                                              End If
                                              If MDClass.Data("Сайт") = "" Then
                                                  Dispatcher.Invoke(Sub() SitePanel.Visibility = Visibility.Collapsed)
+                                             Else
+                                                 Dispatcher.Invoke(Sub() SitePanel.Visibility = Visibility.Visible)
                                              End If
                                              BufferTCPFiles.ResetFilesPriority()
                                          Catch ex As Exception
