@@ -143,7 +143,7 @@ Public Class R5P2_Prew
     Property RepackFromData As String
         Get
             ' Strips the three-character "by " prefix added by the setter.
-            Return RepackFrom.Text.Substring(3)
+            Return If(RepackFrom.Text.Length >= 3, RepackFrom.Text.Substring(3), "")
         End Get
         Set(value As String)
 
@@ -154,7 +154,7 @@ Public Class R5P2_Prew
             End If
 
             ' The match ignores case, so "Microsoft" also gets the blue brush.
-            Select Case value.ToLower
+            Select Case If(value, "").ToLower
                 Case "microsoft"
                     RepackFrom.Foreground = New SolidColorBrush(Color.FromRgb(0, 110, 220))
                 Case Else
