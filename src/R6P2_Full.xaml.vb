@@ -68,7 +68,7 @@ Public Class R6P2_Full
                                                                                     RateView.Init(CInt(MDClass.Data("Рейтинг")), CInt(MDClass.Data("Проголосовало")), CByte(MDClass.Data("Рейтинг свой")))
                                                                                 End Sub)
                                                        Else
-                                                           RateView.Visibility = Windows.Visibility.Collapsed
+                                                           Me.Dispatcher.Invoke(Sub() RateView.Visibility = Windows.Visibility.Collapsed)
                                                        End If
                                                        Me.Dispatcher.Invoke(Sub()
                                                                                 Descr.Document = El_EditDescrBox.CreateFlowFromHTML(MDClass.Data("Описание"))
@@ -185,8 +185,7 @@ Public Class R6P2_Full
     End Sub
     ''' <summary>
     ''' Editor mode shows every panel so that empty fields can be filled in. Leaving it only
-    ''' collapses panels whose field is empty. It never makes a panel visible, and it leaves
-    ''' DescrPanel as it is.
+    ''' collapses panels whose field is empty. It never makes a panel visible.
     ''' </summary>
     Public Sub SetEditor(StatusEditor As Boolean)
         If StatusEditor Then
@@ -201,6 +200,7 @@ Public Class R6P2_Full
             CreateDatePanel.Visibility = Visibility.Visible
             LinkSourcePanel.Visibility = Visibility.Visible
         Else
+            If String.IsNullOrWhiteSpace(New Documents.TextRange(Descr.Document.ContentStart, Descr.Document.ContentEnd).Text) Then DescrPanel.Visibility = Visibility.Collapsed
             If String.IsNullOrEmpty(OtherInfo.tData.Text) Then OtherInfoPanel.Visibility = Visibility.Collapsed
             If String.IsNullOrEmpty(Genre.DefaultText) Then GenrePanel.Visibility = Visibility.Collapsed
             If String.IsNullOrEmpty(Author.tData.Text) Then AuthorPanel.Visibility = Visibility.Collapsed
