@@ -74,7 +74,7 @@ Class R6P2_Prew : Inherits PrewEl
         ' FillBehavior.Stop drops the animation when it ends, so the base Opacity set below is
         ' what remains. Starting from the current Opacity keeps an interrupted fade from jumping.
         MyRectangleFon.BeginAnimation(OpacityProperty, New DoubleAnimation(MyRectangleFon.Opacity, 1, TimeSpan.FromSeconds(0.2), FillBehavior.Stop))
-        MyRectangleBorder.Stroke = A_FlashSolidColorBrushUI(CType(MyRectangleBorder.Stroke, SolidColorBrush).Color, Color.FromRgb(CByte(Rnd(80) + 100), CByte(Rnd(80) + 100), CByte(Rnd(80) + 100)), 0.4)
+        MyRectangleBorder.Stroke = A_FlashSolidColorBrushUI(CType(MyRectangleBorder.Stroke, SolidColorBrush).Color, Color.FromRgb(CByte(Rnd() * 80 + 100), CByte(Rnd() * 80 + 100), CByte(Rnd() * 80 + 100)), 0.4)
         MyRectangleFon.Opacity = 1
     End Sub
     Private Sub RP_Prew_MouseLeave(sender As Object, e As MouseEventArgs) Handles Me.MouseLeave
