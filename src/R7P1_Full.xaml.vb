@@ -96,7 +96,7 @@ Public Class R7P1_Full
                                                  RateView.MaterialID = MDClass.MaterialID
                                                  Dispatcher.Invoke(Sub() RateView.Init(MDClass.Data("Рейтинг"), MDClass.Data("Проголосовало"), MDClass.Data("Рейтинг свой")))
                                              Else
-                                                 RateView.Visibility = Visibility.Collapsed
+                                                 Dispatcher.Invoke(Sub() RateView.Visibility = Visibility.Collapsed)
                                              End If
                                              Dispatcher.Invoke(Sub()
                                                                    ' Description and system requirements are stored as
@@ -107,13 +107,10 @@ Public Class R7P1_Full
                                                                    OtherInfo.Text = MDClass.Data("Дополнительная информация")
                                                                    SystemReq.Document = El_EditDescrBox.CreateFlowFromHTML(MDClass.Data("Системные"))
                                                                End Sub)
-                                             ' These four panels are only collapsed here, never
-                                             ' shown again. SetEditor(True) is what brings them
-                                             ' back.
-                                             If MDClass.Data("Описание") = "" Then Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Collapsed)
-                                             If MDClass.Data("Особенности") = "" Then Dispatcher.Invoke(Sub() OsobPanel.Visibility = Visibility.Collapsed)
-                                             If MDClass.Data("Дополнительная информация") = "" Then Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Collapsed)
-                                             If MDClass.Data("Системные") = "" Then Dispatcher.Invoke(Sub() SystemPanel.Visibility = Visibility.Collapsed)
+                                             If MDClass.Data("Описание") = "" Then Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Collapsed) Else Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Visible)
+                                             If MDClass.Data("Особенности") = "" Then Dispatcher.Invoke(Sub() OsobPanel.Visibility = Visibility.Collapsed) Else Dispatcher.Invoke(Sub() OsobPanel.Visibility = Visibility.Visible)
+                                             If MDClass.Data("Дополнительная информация") = "" Then Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Collapsed) Else Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Visible)
+                                             If MDClass.Data("Системные") = "" Then Dispatcher.Invoke(Sub() SystemPanel.Visibility = Visibility.Collapsed) Else Dispatcher.Invoke(Sub() SystemPanel.Visibility = Visibility.Visible)
                                              ScreenShots.Init(MDClass.Razdel, MDClass.Podrazdel, MDClass.Data("Код добавившего"), MDClass.MaterialID, MDClass.Data("Количество скриншотов"), 160, "")
                                              ' "1" flags a micro-trailer. The video is addressed
                                              ' by section 7, subsection 1, the uploader's id, the
@@ -216,8 +213,7 @@ Public Class R7P1_Full
     End Sub
     ''' <summary>
     ''' True shows every field panel so empty ones can be filled, and it turns editing on. False
-    ''' collapses panels whose field is empty. The description and system-requirements panels are
-    ''' not changed by False.
+    ''' collapses panels whose field is empty.
     ''' </summary>
     Public Sub SetEditor(StatusEditor As Boolean)
         If StatusEditor = True Then
@@ -239,7 +235,9 @@ Public Class R7P1_Full
             YearRusPanel.Visibility = Visibility.Visible
             UserDescrPanel.Visibility = Visibility.Visible
         Else
+            If String.IsNullOrWhiteSpace(New Documents.TextRange(Descr.Document.ContentStart, Descr.Document.ContentEnd).Text) Then DescrPanel.Visibility = Visibility.Collapsed
             If String.IsNullOrEmpty(Osob.tData.Text) Then OsobPanel.Visibility = Visibility.Collapsed
+            If String.IsNullOrWhiteSpace(New Documents.TextRange(SystemReq.Document.ContentStart, SystemReq.Document.ContentEnd).Text) Then SystemPanel.Visibility = Visibility.Collapsed
             If String.IsNullOrEmpty(OtherInfo.tData.Text) Then OtherInfoPanel.Visibility = Visibility.Collapsed
             If String.IsNullOrEmpty(OrigName.tData.Text) Then OrigNamePanel.Visibility = Visibility.Collapsed
             If String.IsNullOrEmpty(Genre.DefaultText) Then GenrePanel.Visibility = Visibility.Collapsed
