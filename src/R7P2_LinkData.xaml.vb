@@ -217,12 +217,12 @@ Public Class R7P2_LinkData
     End Sub
 
     ''' <summary>
-    ''' Needs CommonClass to be set. The earlier value is restored from "Язык озвучки" when present,
+    ''' Needs CommonClass to be set. The earlier value is restored from "Озвучка" when present,
     ''' otherwise from the control's default text.
     ''' </summary>
     Private Sub LangSoundOff_Unchecked(sender As Object, e As RoutedEventArgs) Handles SoundLangOff.Unchecked
-        If CommonClass.LinkData.ContainsKey("Язык озвучки") Then
-            SoundLang.Text = CommonClass.LinkData("Язык озвучки")
+        If CommonClass.LinkData.ContainsKey("Озвучка") Then
+            SoundLang.Text = CommonClass.LinkData("Озвучка")
         Else
             SoundLang.Text = SoundLang.DefaultText
         End If
