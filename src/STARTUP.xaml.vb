@@ -132,7 +132,10 @@ Public Class STARTUP
                             Dim encoder As New BmpBitmapEncoder
                             encoder.Frames.Add(BitmapFrame.Create(ifm))
                             encoder.Save(RamImg)
-                            getImg = New System.Drawing.Bitmap(RamImg)
+                            RamImg.Position = 0
+                            Using tmpImg As New System.Drawing.Bitmap(RamImg)
+                                getImg = New System.Drawing.Bitmap(tmpImg)
+                            End Using
                         End Sub)
                 End Using
 
@@ -189,7 +192,8 @@ Public Class STARTUP
                     If Not FileIO.FileSystem.DirectoryExists(PathOfTempFiles & "System") Then FileIO.FileSystem.CreateDirectory(PathOfTempFiles & "System")
                 Catch ex As Exception
                     MsgBox("Инициализация системной директории не завершена. Причина: " & vbNewLine & ex.Message)
-                    Me.Close()
+                    Me.Dispatcher.Invoke(Sub() Me.Close())
+                    Exit Sub
                 End Try
                 Try
                     Me.Dispatcher.Invoke(Sub() Text_LoadStatus.Text = "Инициализация консоли...")
@@ -198,7 +202,8 @@ Public Class STARTUP
                     Console.WriteConsole("Инициализация", 0, 0)
                 Catch ex As Exception
                     MsgBox("Инициализация консоли не завершена. Причина: " & vbNewLine & ex.Message)
-                    Me.Close()
+                    Me.Dispatcher.Invoke(Sub() Me.Close())
+                    Exit Sub
                 End Try
                 Try
                     Me.Dispatcher.Invoke(Sub() Text_LoadStatus.Text = "Загрузка данных клиента...")
@@ -207,7 +212,8 @@ Public Class STARTUP
                 Catch ex As Exception
                     MsgBox("Данные клиента не загружены. Причина: " & vbNewLine & ex.Message)
                     Console.WriteConsole("Ошибка загрузки данных! " & ex.Message, 0, 0)
-                    Me.Close()
+                    Me.Dispatcher.Invoke(Sub() Me.Close())
+                    Exit Sub
                 End Try
 
                 If Environment.CommandLine.ToLower.Contains("(debug)") Then
@@ -581,9 +587,9 @@ Public Class STARTUP
                 WaitLoadTrigger.WaitOne()
                 If Load.NowStatus <> FileWorkTCP.TypeEvent.ErrorExec Then
                     Console.WriteConsole("'" & NameAfterLoad & "' получен с сервера AMETHYST", 0, 0)
-                    If NameFile <> NameAfterLoad Then
-                        If FileIO.FileSystem.FileExists(PathOfTempFiles & "System/UPD/" & NameAfterLoad) Then FileIO.FileSystem.DeleteFile(PathOfTempFiles & "System/UPD/" & NameAfterLoad)
-                        FileIO.FileSystem.RenameFile(PathOfTempFiles & "System/UPD/" & NameFile, NameAfterLoad)
+                    If IO.Path.GetFullPath(PathOfTempFiles & "System/UPD/" & NameFile) <> IO.Path.GetFullPath(PathTo & NameAfterLoad) Then
+                        If FileIO.FileSystem.FileExists(PathTo & NameAfterLoad) Then FileIO.FileSystem.DeleteFile(PathTo & NameAfterLoad)
+                        FileIO.FileSystem.MoveFile(PathOfTempFiles & "System/UPD/" & NameFile, PathTo & NameAfterLoad)
                     End If
                     Return True
                 Else
@@ -610,6 +616,10 @@ Public Class STARTUP
     Public Sub FSWindows_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
         If e.Key = Key.LeftShift And Not statusWaitComands Then statusWaitComands = True : Text_WaitComands.Visibility = Visibility.Visible
         If e.Key = Key.Escape And Not statusUpdateCancel And statusWaitComands Then statusUpdateCancel = True : Text_CancelUpd.Visibility = Visibility.Visible
+    End Sub
+
+    Private Sub STARTUP_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+        RemoveHandler FSWebPercentDownloadChanged, AddressOf onFSPercentDownloadChanged
     End Sub
 
     Private Sub STARTUP_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles Me.MouseLeftButtonDown
