@@ -163,6 +163,7 @@ Public Class SizeEditWi
 
     Private Sub mySizeDrop_Drop(sender As Object, e As DragEventArgs) Handles mySizeDrop.Drop
         Dim filePaths() As String = e.Data.GetData(DataFormats.FileDrop)
+        If filePaths Is Nothing Then Exit Sub
         ' Paths are taken inside the drop event. Summing runs on a pool thread so that large
         ' folders do not block the dialog.
         System.Threading.ThreadPool.QueueUserWorkItem(
@@ -181,9 +182,14 @@ Public Class SizeEditWi
                         Fact4.IsEnabled = True
                     End Sub)
                 End If
-                For Each Path In filePaths
-                    TotalSize += getSizeOfPaths(Path)
-                Next
+                Try
+                    For Each Path In filePaths
+                        TotalSize += getSizeOfPaths(Path)
+                    Next
+                Catch ex As Exception
+                    ModFS.Console.WriteConsole("Не удалось подсчитать размер перетащенных объектов. Причина - " & ex.Message, 1, 0)
+                    Exit Sub
+                End Try
                 Me.Dispatcher.Invoke(
                 Sub()
                     ' Int drops any fraction of the total.
