@@ -19,6 +19,9 @@ Public Class TestWin
         ' FFME reads this folder when media is opened, so it must be set before any Open call.
         Library.FFmpegDirectory = "E:\FF"
     End Sub
+    Private Sub TestWin_Closed(sender As Object, e As EventArgs) Handles MyBase.Closed
+        RemoveHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf AppDomain_AssemblyResolve
+    End Sub
     Private Function AppDomain_AssemblyResolve(sender As Object, e As System.ResolveEventArgs) As System.Reflection.Assembly
         Try
             ' Only these three libraries are served from embedded resources. Any other name falls
@@ -233,6 +236,7 @@ Public Class TestWin
     Private Sub RTFTEST_LOAD_Click(sender As Object, e As RoutedEventArgs) Handles RTFTEST_LOAD.Click
         ' The Save button must run first to fill tmpStrRtf. TryCast gives Nothing if the root
         ' element is not a FlowDocument.
+        If tmpStrRtf Is Nothing Then Return
         RTF_data.Document = TryCast(XamlReader.Parse(tmpStrRtf), FlowDocument)
     End Sub
 
