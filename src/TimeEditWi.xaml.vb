@@ -63,7 +63,7 @@ Public Class TimeEditWi
         If Not IsNumeric(myDays.Text) Then
             myDays.Text = ""
         Else
-            myDaysDescr.Text = getDescrTimeFromNumber(myDays.Text, 1)
+            myDaysDescr.Text = getDescrTimeFromNumber(CInt(myDays.Text) Mod 100, 1)
         End If
         ' Two characters move focus to the next box; a trailing space, which IsNumeric accepts, is
         ' trimmed first.
