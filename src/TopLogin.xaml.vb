@@ -24,7 +24,7 @@ Public Class TopLogin
         If String.IsNullOrEmpty(Login.Text) Then Exit Sub
         'Анализ ввода логина (эл. почты)
         Try
-            Dim TestMail As New Text.RegularExpressions.Regex("[a-zA-Z_0-9]+(@)[a-zA-Z]+\.[a-zA-Z]+")
+            Dim TestMail As New Text.RegularExpressions.Regex("^[^@\s]+(@)[a-zA-Z0-9-]+(\.[a-zA-Z0-9-]+)+$")
             Dim MailResult = TestMail.Match(Login.Text)
             If Not MailResult.Success Then Throw New Exception("Некорректный адрес электронной почты!")
             EmailStat.Foreground = New SolidColorBrush(Color.FromRgb(0, 255, 70))
@@ -72,9 +72,9 @@ Public Class TopLogin
         If String.IsNullOrEmpty(CheckCode.Text) Then Exit Sub
         'Анализ ввода кода проверки
         Try
-            If CheckCode.Text.Length < 6 Then Throw New Exception("Длина кода проверки - 6 цифр")
+            If CheckCode.Text.Length <> 6 Then Throw New Exception("Длина кода проверки - 6 цифр")
             Dim TestCheckCodeRes As Integer
-            If Not Integer.TryParse(CheckCode.Text, TestCheckCodeRes) Then Throw New Exception("Код проверки должен быть числом!")
+            If Not Integer.TryParse(CheckCode.Text, TestCheckCodeRes) OrElse Not Text.RegularExpressions.Regex.IsMatch(CheckCode.Text, "^[0-9]+$") Then Throw New Exception("Код проверки должен быть числом!")
             CodeStat.Foreground = New SolidColorBrush(Color.FromRgb(0, 255, 70))
             CodeStat.Text = "D"
             CodeStat.Visibility = Visibility.Visible
@@ -227,7 +227,7 @@ Public Class TopLogin
         If String.IsNullOrEmpty(LoginForgot.Text) Then Exit Sub
         'Анализ ввода логина (эл. почты)
         Try
-            Dim TestMail As New Text.RegularExpressions.Regex("[a-zA-Z_0-9]+(@)[a-zA-Z]+\.[a-zA-Z]+")
+            Dim TestMail As New Text.RegularExpressions.Regex("^[^@\s]+(@)[a-zA-Z0-9-]+(\.[a-zA-Z0-9-]+)+$")
             Dim MailResult = TestMail.Match(LoginForgot.Text)
             If Not MailResult.Success Then Throw New Exception("Некорректный адрес электронной почты!")
             EmailReStat.Foreground = New SolidColorBrush(Color.FromRgb(0, 255, 70))
@@ -252,9 +252,9 @@ Public Class TopLogin
         If String.IsNullOrEmpty(CheckReCode.Text) Then Exit Sub
         'Анализ ввода кода проверки
         Try
-            If CheckReCode.Text.Length < 9 Then Throw New Exception("Длина кода восстановления - 9 цифр")
+            If CheckReCode.Text.Length <> 9 Then Throw New Exception("Длина кода восстановления - 9 цифр")
             Dim TestCheckReCodeRest As Integer
-            If Not Integer.TryParse(CheckReCode.Text, TestCheckReCodeRest) Then Throw New Exception("Код восстановления должен быть числом!")
+            If Not Integer.TryParse(CheckReCode.Text, TestCheckReCodeRest) OrElse Not Text.RegularExpressions.Regex.IsMatch(CheckReCode.Text, "^[0-9]+$") Then Throw New Exception("Код восстановления должен быть числом!")
             CodeReStat.Foreground = New SolidColorBrush(Color.FromRgb(0, 255, 70))
             CodeReStat.Text = "D"
             CodeReStat.Visibility = Visibility.Visible
