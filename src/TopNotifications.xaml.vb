@@ -123,12 +123,12 @@ Public Class TopNotifications
     End Sub
 
     Private Sub TopNotifications_MouseLeave(sender As Object, e As MouseEventArgs) Handles Me.MouseLeave
-        If NotifCount = 0 Then Exit Sub
-        DirectCast(RectFon.Stroke, LinearGradientBrush).GradientStops(0).Color = Colors.White
-        DirectCast(RectFon.Stroke, LinearGradientBrush).GradientStops(3).Color = Colors.White
         ' This must match TCount's Foreground in the XAML, #FF01D0DA, or leaving changes the
         ' resting color.
         TCount.Foreground = New SolidColorBrush(Color.FromRgb(1, 208, 218))
+        If NotifCount = 0 Then Exit Sub
+        DirectCast(RectFon.Stroke, LinearGradientBrush).GradientStops(0).Color = Colors.White
+        DirectCast(RectFon.Stroke, LinearGradientBrush).GradientStops(3).Color = Colors.White
     End Sub
 
     Sub onEventReceived(sender As ClientVisio, TypeEvent As Byte)
