@@ -25,8 +25,8 @@ Public Class TopRegister
         Try
             If Nick.Text.Length < 3 Then Throw New Exception("Минимальная длинна ника - 3 символа")
 
-            Dim CheckNick As New Regex("(^[а-яА-Я])|(^[a-zA-Z])")
-            Dim ReCheck As New Regex("(^[а-яА-Я_0-9]+$)|(^[a-zA-Z_0-9]+$)")
+            Dim CheckNick As New Regex("(^[а-яА-ЯёЁ])|(^[a-zA-Z])")
+            Dim ReCheck As New Regex("(^[а-яА-ЯёЁ_0-9]+$)|(^[a-zA-Z_0-9]+$)")
             Dim CheckSymbolAndEn As New Regex("\W")
 
             Dim Match As Match = CheckNick.Match(Nick.Text)
@@ -65,7 +65,7 @@ Public Class TopRegister
         If String.IsNullOrEmpty(Login.Text) Then Exit Sub
 
         Try
-            Dim CheckEmail As New Regex("[a-zA-Z_0-9]+(@)[a-zA-Z]+\.[a-zA-Z]+")
+            Dim CheckEmail As New Regex("^[^@\s]+(@)[a-zA-Z0-9-]+(\.[a-zA-Z0-9-]+)+$")
             Dim Match As Match = CheckEmail.Match(Login.Text)
             If Match.Success = False Then Throw New Exception("Некорректный адрес электронной почты!")
 
@@ -118,10 +118,10 @@ Public Class TopRegister
         If String.IsNullOrEmpty(CheckCode.Text) Then Exit Sub
 
         Try
-            If CheckCode.Text.Length < 6 Then Throw New Exception("Длина кода проверки - 6 цифр")
+            If CheckCode.Text.Length <> 6 Then Throw New Exception("Длина кода проверки - 6 цифр")
             Dim S As String = CheckCode.Text
             Dim I As Integer = 0
-            If Integer.TryParse(S, I) = False Then Throw New Exception("Код проверки должен быть числом!")
+            If Integer.TryParse(S, I) = False OrElse Regex.IsMatch(S, "^[0-9]+$") = False Then Throw New Exception("Код проверки должен быть числом!")
 
             CodeStat.Foreground = New SolidColorBrush(Color.FromRgb(0, 255, 70))
             CodeStat.Text = "D"
