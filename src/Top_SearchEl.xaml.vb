@@ -556,7 +556,8 @@ Public Class Top_SearchEl
                         ErrorSearching(Metas.ErrData, 0)
                         Exit Sub
                     End If
-                    Dim CodesMess As String() = Metas.InDataHash("Коды").Split(","c)
+                    Dim CodesMess As String() = Metas.InDataHash("Коды").Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
+                    If CodesMess.Count = 0 Then Exit While
                     For Each Element In CodesMess
                         If Not String.IsNullOrEmpty(Element) Then
                             ' Same per-hit handling as in StartSearching_OneWay.
@@ -633,7 +634,7 @@ Public Class Top_SearchEl
                     End If
                     ' An empty "Коды" reply ends the search without further requests.
                     If String.IsNullOrEmpty(FindMeta.InDataHash("Коды")) Then Exit While
-                    Dim CodesMess As String() = FindMeta.InDataHash("Коды").Split(","c)
+                    Dim CodesMess As String() = FindMeta.InDataHash("Коды").Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
                     For Each Element In CodesMess
                         If Not String.IsNullOrEmpty(Element) Then
                             ' Same per-hit handling as in StartSearching_OneWay.
