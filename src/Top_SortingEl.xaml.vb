@@ -130,8 +130,9 @@ Partial Public Class Top_SortingEl
         ' Removing the selected entry leaves nothing selected, so the selection falls back to the
         ' first entry.
         If SortBox.SelectedItem Is Nothing Then
-            SortBox.SelectedIndex = 0
             NonReloadFlag = True
+            SortBox.SelectedIndex = 0
+            NonReloadFlag = False
         Else
             ' The tag string is the sort key, and reselecting the same key raises nothing.
             If GlobalSortSelected <> CType(SortBox.SelectedItem, TextBlock).Tag.ToString Then
