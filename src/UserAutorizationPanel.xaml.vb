@@ -79,7 +79,7 @@ Public Class UserAutorizationPanel
                         Me.Dispatcher.Invoke(Sub() GlobalMessageEl.ShowMessage($"Найдена новая версия программы!{vbCrLf}Если вы видите это сообщение, значит клиент FS visio не смог обновится автоматически,{vbCrLf}либо отключено автоматическое обновление программы.{vbCrLf}Включите автоматическое обновление в настройках или перейдите на сайт программы для ручного обновления.{vbCrLf}Без обновлений стабильная работа программы не гарантирована!{vbCrLf}{vbCrLf}В новых версиях будут изменения только в лучшую сторону :)", "НОВАЯ ВЕРСИЯ!", 2, 0, "", 0))
                     End If
                 Catch ex As Exception
-                    GlobalMessageEl.ShowMessage($"Ошибка 33: невозможно проверить наличие обновлений. Причина - {ex.Message}{vbCrLf}Cтабильная работа программы не гарантирована!", "Ошибка FS Visio", 1, 0, "", 0)
+                    Me.Dispatcher.Invoke(Sub() GlobalMessageEl.ShowMessage($"Ошибка 33: невозможно проверить наличие обновлений. Причина - {ex.Message}{vbCrLf}Cтабильная работа программы не гарантирована!", "Ошибка FS Visio", 1, 0, "", 0))
                     Console.WriteConsole("Ошибка 33: " & ex.Message, 1, 0)
                 End Try
 
