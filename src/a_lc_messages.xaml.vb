@@ -3,6 +3,7 @@ Imports System.Windows
 Imports System.Windows.Input
 
 Public Class A_LC_Messages
+    Private _loadGen As Integer
     Public Sub New()
         InitializeComponent()
         ' Add any initialization after the InitializeComponent() call.
@@ -27,8 +28,9 @@ Public Class A_LC_Messages
 
     End Sub
     Public Sub Init(Optional Page As Integer = 1)
-        ' Every path below removes the "Dialogue" message again, so set and remove must stay
-        ' paired.
+        ' Every path below, except a load replaced by a newer one, removes the "Dialogue" message
+        ' again, so set and remove must stay paired.
+        Dim myGen = Interlocked.Increment(_loadGen)
         Dispatcher.Invoke(Sub() ModFS.GlobalDownMessageEl.SetMessage("Dialogue", "Загрузка...", 20, 235, 255, 240))
         ThreadPool.QueueUserWorkItem(Sub()
                                          If Not ModFS.UserClient.AutorizationStatus Then
@@ -49,7 +51,7 @@ Public Class A_LC_Messages
                                          tempClientTCP.DataQuery.TryAdd("Страница", Page.ToString())
                                          tempClientTCP.DataQuery.TryAdd("Поиск", "")
                                          If Not tempClientTCP.SendQuery("getDlgFromPage") Then
-                                             If WaitBlock.IsVisible Then
+                                             If Dispatcher.Invoke(Of Boolean)(Function() WaitBlock.IsVisible) Then
                                                  Dispatcher.Invoke(Sub() WaitBlock.Text = "Ошибка получения сообщений: " & tempClientTCP.InDataHash("Ошибка"))
                                                  Dispatcher.Invoke(Sub() ModFS.GlobalDownMessageEl.RemoveMessage("Dialogue"))
                                              Else
@@ -98,8 +100,9 @@ Public Class A_LC_Messages
                                                                        End Sub)
                                                      AddHandler DialogEl.MouseLeftButtonDown, AddressOf OnDialog_MouseLeftButtonDown
                                                      Dispatcher.Invoke(Sub()
-                                                                           ContentPanel.Children.Add(DialogEl)
+                                                                           If myGen = Volatile.Read(_loadGen) Then ContentPanel.Children.Add(DialogEl)
                                                                        End Sub)
+                                                     If myGen <> Volatile.Read(_loadGen) Then Exit Sub
                                                      ' Pausing 100 ms after each dialog makes the list
                                                      ' fill in gradually. A page of 20 dialogs therefore
                                                      ' takes at least 2 seconds to finish.
