@@ -38,8 +38,8 @@ Public Class A_LC_ModerGenre
 
         ' Each size from XAML is passed through ModFS.getVSize once, at construction.
         tb1.FontSize = ModFS.getVSize(tb1.FontSize)
-        tb2.FontSize = ModFS.getVSize(tb1.FontSize)
-        tb3.FontSize = ModFS.getVSize(tb1.FontSize)
+        tb2.FontSize = ModFS.getVSize(tb2.FontSize)
+        tb3.FontSize = ModFS.getVSize(tb3.FontSize)
         SubTitle.FontSize = ModFS.getVSize(SubTitle.FontSize)
         AddButton1.Height = ModFS.getVSize(AddButton1.Height)
         AddButton2.Height = ModFS.getVSize(AddButton2.Height)
@@ -173,13 +173,10 @@ Public Class A_LC_ModerGenre
         Me.Dispatcher.Invoke(Sub() ModFS.GlobalDownMessageEl.SetMessage("ModerGenre", "Загружаем подразделы...", 10, 235, 255, 240))
 
         loadLock = True
-        selectR = DirectCast(sender, Button_ModerGenreEl).myTitle.Text
-        selectColor = DirectCast(sender, Button_ModerGenreEl).ColorEl
-        RSelect.Text = "Выбран раздел """ & selectR & """"
 
         ' The check compares the button caption, which must match exactly. The section is refused
         ' and the lock released before any request is made.
-        If selectR = "Design" Then
+        If DirectCast(sender, Button_ModerGenreEl).myTitle.Text = "Design" Then
             ModFS.GlobalMessageEl.ShowMessage("В текущей версии нельзя изменять меню в данном разделе." &
                                               vbCrLf & "Доступны:" &
                                               vbCrLf & "Music > Lossless" &
@@ -190,9 +187,13 @@ Public Class A_LC_ModerGenre
                                               vbCrLf & "Soft > Образы систем" &
                                               vbCrLf & "Picture > 3D модели" &
                                               vbCrLf & "Games > Игры на ПК", "Информация FS Visio", 2, 0, "", 0)
+            ModFS.GlobalDownMessageEl.RemoveMessage("ModerGenre")
             loadLock = False
             Exit Sub
         End If
+        selectR = DirectCast(sender, Button_ModerGenreEl).myTitle.Text
+        selectColor = DirectCast(sender, Button_ModerGenreEl).ColorEl
+        RSelect.Text = "Выбран раздел """ & selectR & """"
 
 
         ' Reset so the subsection caption and both lists fade in again once a subsection of the
@@ -369,8 +370,8 @@ Public Class A_LC_ModerGenre
             Me.Dispatcher.Invoke(Sub() ModFS.GlobalDownMessageEl.RemoveMessage("ModerGenre"))
 
         Catch ex As Exception
-            ModFS.Console.WriteConsole("Ошибка 140: Загрузка элементов для редактирования меню подраздела '" & ModFS.getNameRorPR(ModFS.GlobalRPM.Razdel, ModFS.GlobalRPM.Podrazdel) & "' завершилась с ошибкой. Причина - " & ex.Message, 1, 0)
-            Me.Dispatcher.Invoke(Sub() ModFS.GlobalMessageEl.ShowMessage("Ошибка 140: Загрузка элементов для редактирования меню подраздела '" & ModFS.getNameRorPR(ModFS.GlobalRPM.Razdel, ModFS.GlobalRPM.Podrazdel) & "' завершилась с ошибкой. Причина - " & ex.Message, "Ошибка FS Visio", 1, 0, "", 0))
+            ModFS.Console.WriteConsole("Ошибка 140: Загрузка элементов для редактирования меню подраздела '" & selectPR & "' завершилась с ошибкой. Причина - " & ex.Message, 1, 0)
+            Me.Dispatcher.Invoke(Sub() ModFS.GlobalMessageEl.ShowMessage("Ошибка 140: Загрузка элементов для редактирования меню подраздела '" & selectPR & "' завершилась с ошибкой. Причина - " & ex.Message, "Ошибка FS Visio", 1, 0, "", 0))
             Me.Dispatcher.Invoke(Sub() ModFS.GlobalDownMessageEl.SetMessage("ModerGenre", "Ошибка!", 3, 255, 180, 180))
 
         End Try
