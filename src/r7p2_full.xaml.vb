@@ -79,9 +79,21 @@ Public Class R7P2_Full
                                   Osob.Text = MDClass.Data("Особенности")
                                   OtherInfo.Text = MDClass.Data("Дополнительная информация")
                               End Sub)
-            If MDClass.Data("Описание") = "" Then Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Collapsed)
-            If MDClass.Data("Особенности") = "" Then Dispatcher.Invoke(Sub() OsobPanel.Visibility = Visibility.Collapsed)
-            If MDClass.Data("Дополнительная информация") = "" Then Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Collapsed)
+            If MDClass.Data("Описание") = "" Then
+                Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Collapsed)
+            Else
+                Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Visible)
+            End If
+            If MDClass.Data("Особенности") = "" Then
+                Dispatcher.Invoke(Sub() OsobPanel.Visibility = Visibility.Collapsed)
+            Else
+                Dispatcher.Invoke(Sub() OsobPanel.Visibility = Visibility.Visible)
+            End If
+            If MDClass.Data("Дополнительная информация") = "" Then
+                Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Collapsed)
+            Else
+                Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Visible)
+            End If
             '-------Обновляем скриншоты
             ScreenShots.Init(MDClass.Razdel, MDClass.Podrazdel, CType(MDClass.Data("Код добавившего"), Integer), MDClass.MaterialID, CType(MDClass.Data("Количество скриншотов"), Byte), 160, "")
 
