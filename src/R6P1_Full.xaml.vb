@@ -84,6 +84,7 @@ Public Class R6P1_Full
             ' In view mode this only collapses empty panels. Panels with data are made visible by
             ' ShowProc.
             If String.IsNullOrEmpty(MyName.tData.Text) Then NamePanel.Visibility = Visibility.Collapsed
+            If String.IsNullOrWhiteSpace(New Documents.TextRange(Descr.Document.ContentStart, Descr.Document.ContentEnd).Text) Then DescrPanel.Visibility = Visibility.Collapsed
 
             If String.IsNullOrEmpty(OtherInfo.tData.Text) Then OtherInfoPanel.Visibility = Visibility.Collapsed
             ' Genre is checked through DefaultText rather than tData.
@@ -133,7 +134,7 @@ Public Class R6P1_Full
                 RateView.MaterialID = MDClass.MaterialID
                 Dispatcher.Invoke(Sub() RateView.Init(MDClass.Data("Рейтинг"), MDClass.Data("Проголосовало"), MDClass.Data("Рейтинг свой")))
             Else
-                RateView.Visibility = Visibility.Collapsed
+                Dispatcher.Invoke(Sub() RateView.Visibility = Visibility.Collapsed)
             End If
 
             Dispatcher.Invoke(Sub()
