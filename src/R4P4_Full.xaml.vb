@@ -200,8 +200,7 @@ Public Class R4P4_Full
 
     ''' <summary>
     ''' True shows every optional panel. False only collapses panels whose fields are now empty and
-    ''' never makes a panel visible again. DescrPanel and NamePanel are not changed by the False
-    ''' branch.
+    ''' never makes a panel visible again. NamePanel is not changed by the False branch.
     ''' </summary>
     Public Sub SetEditor(ByVal StatusEditor As Boolean)
 
@@ -222,6 +221,7 @@ Public Class R4P4_Full
 
         Else
 
+            If String.IsNullOrWhiteSpace(New Documents.TextRange(Descr.Document.ContentStart, Descr.Document.ContentEnd).Text) Then Me.DescrPanel.Visibility = Visibility.Collapsed
             If String.IsNullOrEmpty(OtherInfo.tData.Text) Then Me.OtherInfoPanel.Visibility = Visibility.Collapsed
 
             ' The genre panel is judged by DefaultText, while validation and scoring use TextData.
