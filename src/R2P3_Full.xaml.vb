@@ -62,11 +62,14 @@ Public Class R2P3_Full
                                                                       ' culture's month name.
                                                                       DateAdded.Text = DateTime.FromOADate(Double.Parse(MDClass.Data("Дата изменения"), ICult)).ToString("dd MMMM yyyy")
                                                                   End Sub)
-                                             ' An empty author hides the panel; SetEditor(True)
-                                             ' shows it again.
+                                             ' An empty author hides the panel.
                                              If MDClass.Data("Автор") = "" Then
                                                  Me.Dispatcher.Invoke(Sub()
                                                                           AutorPanel.Visibility = Visibility.Collapsed
+                                                                      End Sub)
+                                             Else
+                                                 Me.Dispatcher.Invoke(Sub()
+                                                                          AutorPanel.Visibility = Visibility.Visible
                                                                       End Sub)
                                              End If
                                              Me.Dispatcher.Invoke(Sub()
