@@ -32,6 +32,7 @@ Public Class El_EditSize
             Else
                 Foreground = myColorDefault
                 Cursor = Cursors.Arrow
+                NewSize = DefaultSize
                 Text = ModFS.getStringFromByte(DefaultSize, 1, 2, 2, 3, 4)
             End If
         End Set
