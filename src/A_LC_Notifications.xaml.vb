@@ -120,10 +120,13 @@ Public Class A_LC_Notifications
         End If
     End Sub
 
+    Private LoadGeneration As Integer = 0
+
     Private Sub LoadNotif(Page As Integer)
+        Dim myGen As Integer = System.Threading.Interlocked.Increment(LoadGeneration)
         System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                    Dispatcher.Invoke(Sub()
-                                                                         ContentPanel.Children.Clear()
+                                                                         If System.Threading.Thread.VolatileRead(LoadGeneration) = myGen Then ContentPanel.Children.Clear()
                                                                      End Sub)
 
                                                    Dim Result As New LoadUpdTCP
@@ -168,8 +171,9 @@ Public Class A_LC_Notifications
                                                                                      Notif.DataNotification = Double.Parse(Tr("Дата"), ICult)
                                                                                  End Sub)
                                                                Dispatcher.Invoke(Sub()
-                                                                                     ContentPanel.Children.Add(Notif)
+                                                                                     If System.Threading.Thread.VolatileRead(LoadGeneration) = myGen Then ContentPanel.Children.Add(Notif)
                                                                                  End Sub)
+                                                               If System.Threading.Thread.VolatileRead(LoadGeneration) <> myGen Then Exit Sub
                                                            Next
 
                                                            Dispatcher.Invoke(Sub()
