@@ -12,6 +12,8 @@ Public Class A_LC_Friends
 
     Private FriendsCount As Integer
 
+    Private LoadGeneration As Integer = 0
+
     Public myIDFrom As Integer
 
     ''' <summary>
@@ -121,6 +123,7 @@ Public Class A_LC_Friends
         ' Kept so that search, MyFriends and Stop query the same user again.
         myIDFrom = IDFrom
 
+        Dim myGen As Integer = Interlocked.Increment(LoadGeneration)
         Dispatcher.Invoke(Sub() ContentPanel.Children.Clear())
         Dispatcher.Invoke(Sub() ContentPanel.Visibility = Visibility.Hidden)
         Dispatcher.Invoke(Sub() ErrTextBlock.Text = "")
@@ -199,7 +202,7 @@ Public Class A_LC_Friends
                 Dispatcher.Invoke(Sub() myAb_Friend = New Ab_Friend With {.Margin = New Thickness(10, 5, 10, 5), .MinWidth = 350})
                 Dispatcher.Invoke(Sub() myAb_Friend.Init(SortOut))
                 If StcIDShow = 1 Then myAb_Friend.statIDShow = True Else myAb_Friend.statIDShow = False
-                Dispatcher.Invoke(Sub() ContentPanel.Children.Add(myAb_Friend))
+                Dispatcher.Invoke(Sub() If Thread.VolatileRead(LoadGeneration) = myGen Then ContentPanel.Children.Add(myAb_Friend))
             Next
             Dispatcher.Invoke(Sub() GlobalDownMessageEl.RemoveMessage("FriendsLoad"))
 
@@ -220,6 +223,7 @@ Public Class A_LC_Friends
         ' Needs both a connection and authorization. FirstInit has already shown the reason for
         ' the refusal.
         If Not UserClient.ConnectStatus Or Not UserClient.AutorizationStatus Then Exit Sub
+        Dim myGen As Integer = Interlocked.Increment(LoadGeneration)
         Dispatcher.Invoke(Sub() ContentPanel.Children.Clear())
         Dispatcher.Invoke(Sub() ContentPanel.Visibility = Visibility.Hidden)
         Dispatcher.Invoke(Sub() SearchFriend.Visibility = Visibility.Hidden)
@@ -268,7 +272,7 @@ Public Class A_LC_Friends
                 Dispatcher.Invoke(Sub() myAb_Friend = New Ab_Friend With {.Margin = New Thickness(10, 5, 10, 5), .MinWidth = 350})
                 Dispatcher.Invoke(Sub() myAb_Friend.Init(SortOut))
                 If StcIDShow = 1 Then myAb_Friend.statIDShow = True Else myAb_Friend.statIDShow = False
-                Dispatcher.Invoke(Sub() ContentPanel.Children.Add(myAb_Friend))
+                Dispatcher.Invoke(Sub() If Thread.VolatileRead(LoadGeneration) = myGen Then ContentPanel.Children.Add(myAb_Friend))
             Next
             Dispatcher.Invoke(Sub() GlobalDownMessageEl.RemoveMessage("AccListLoad"))
         Catch ex As Exception
@@ -285,6 +289,7 @@ Public Class A_LC_Friends
         selectedMode = 2
         If Not UserClient.ConnectStatus Or Not UserClient.AutorizationStatus Then Exit Sub
 
+        Dim myGen As Integer = Interlocked.Increment(LoadGeneration)
         Dispatcher.Invoke(Sub() ContentPanel.Children.Clear())
         Dispatcher.Invoke(Sub() ContentPanel.Visibility = Visibility.Hidden)
         Dispatcher.Invoke(Sub() SearchFriend.Visibility = Visibility.Hidden)
@@ -330,7 +335,7 @@ Public Class A_LC_Friends
                 Dispatcher.Invoke(Sub() myAb_Friend = New Ab_Friend With {.Margin = New Thickness(10, 5, 10, 5), .MinWidth = 350})
                 Dispatcher.Invoke(Sub() myAb_Friend.Init(SortOut))
                 If StcIDShow = 1 Then myAb_Friend.statIDShow = True Else myAb_Friend.statIDShow = False
-                Dispatcher.Invoke(Sub() ContentPanel.Children.Add(myAb_Friend))
+                Dispatcher.Invoke(Sub() If Thread.VolatileRead(LoadGeneration) = myGen Then ContentPanel.Children.Add(myAb_Friend))
             Next
             Dispatcher.Invoke(Sub() GlobalDownMessageEl.RemoveMessage("AccMyListLoad"))
         Catch ex As Exception
@@ -349,6 +354,7 @@ Public Class A_LC_Friends
             Exit Sub
         End If
 
+        Dim myGen As Integer = Interlocked.Increment(LoadGeneration)
         Dispatcher.Invoke(Sub() ContentPanel.Children.Clear())
         Dispatcher.Invoke(Sub() ContentPanel.Visibility = Visibility.Hidden)
         Dispatcher.Invoke(Sub() ErrTextBlock.Text = "")
@@ -402,7 +408,7 @@ Public Class A_LC_Friends
                 Dispatcher.Invoke(Sub() myAb_Friend = New Ab_Friend With {.Margin = New Thickness(10, 5, 10, 5), .MinWidth = 350})
                 Dispatcher.Invoke(Sub() myAb_Friend.Init(SortOut))
                 If StcIDShow = 1 Then myAb_Friend.statIDShow = True Else myAb_Friend.statIDShow = False
-                Dispatcher.Invoke(Sub() ContentPanel.Children.Add(myAb_Friend))
+                Dispatcher.Invoke(Sub() If Thread.VolatileRead(LoadGeneration) = myGen Then ContentPanel.Children.Add(myAb_Friend))
             Next
             Dispatcher.Invoke(Sub() GlobalDownMessageEl.RemoveMessage("UserListLoad"))
         Catch ex As Exception
@@ -467,6 +473,7 @@ Public Class A_LC_Friends
     ''' </summary>
     Private Sub mySimpleSearchEl_StartSearchFriend_Thread(ByVal IDFrom As Integer, ByVal SearchText As String, ByVal SearchParameter As String, ByVal SearchConst As String)
 
+        Dim myGen As Integer = Interlocked.Increment(LoadGeneration)
         Dispatcher.Invoke(Sub() ContentPanel.Children.Clear())
         Dispatcher.Invoke(Sub() ErrTextBlock.Text = "")
         Dispatcher.Invoke(Sub() GlobalDownMessageEl.SetMessage("FindFriends", "Получение списка друзей", 10, 235, 255, 240))
@@ -536,7 +543,7 @@ Public Class A_LC_Friends
                 Dispatcher.Invoke(Sub() myAb_Friend = New Ab_Friend)
                 Dispatcher.Invoke(Sub() myAb_Friend.Init(SortOut))
                 If StcIDShow = 1 Then myAb_Friend.statIDShow = True Else myAb_Friend.statIDShow = False
-                Dispatcher.Invoke(Sub() ContentPanel.Children.Add(myAb_Friend))
+                Dispatcher.Invoke(Sub() If Thread.VolatileRead(LoadGeneration) = myGen Then ContentPanel.Children.Add(myAb_Friend))
             Next
 
             Dispatcher.Invoke(Sub() SearchFriend.mySearchText.Text = "Поиск завершен!")
@@ -557,6 +564,7 @@ Public Class A_LC_Friends
     ''' </summary>
     Private Sub mySimpleSearchEl_StartSearchUser_Thread(ByVal SearchText As String, ByVal SearchParameter As String, ByVal SearchConst As String)
 
+        Dim myGen As Integer = Interlocked.Increment(LoadGeneration)
         Dispatcher.Invoke(Sub() ContentPanel.Children.Clear())
         Dispatcher.Invoke(Sub() ErrTextBlock.Text = "")
         Dispatcher.Invoke(Sub() GlobalDownMessageEl.SetMessage("FindUsers", "Получение списка пользователей", 10, 235, 255, 240))
@@ -614,7 +622,7 @@ Public Class A_LC_Friends
                 Dispatcher.Invoke(Sub() myAb_Friend = New Ab_Friend)
                 Dispatcher.Invoke(Sub() myAb_Friend.Init(SortOut))
                 If StcIDShow = 1 Then myAb_Friend.statIDShow = True Else myAb_Friend.statIDShow = False
-                Dispatcher.Invoke(Sub() ContentPanel.Children.Add(myAb_Friend))
+                Dispatcher.Invoke(Sub() If Thread.VolatileRead(LoadGeneration) = myGen Then ContentPanel.Children.Add(myAb_Friend))
             Next
 
             Dispatcher.Invoke(Sub() SearchFriend.mySearchText.Text = "Поиск завершен!")
