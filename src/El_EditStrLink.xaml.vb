@@ -23,7 +23,7 @@ Public Class El_EditStrLink
                 tError.Visibility = Visibility.Hidden
             End If
         End If
-        If EditBox.Text.Length = EditBox.MaxLength Then
+        If EditBox.MaxLength > 0 AndAlso EditBox.Text.Length = EditBox.MaxLength Then
             If Not staterrShow Then
                 staterrShow = True
                 tError.Text = "Максимальный размер текста в поле - " & EditBox.MaxLength & " символов."
