@@ -46,10 +46,10 @@ Public Class EditEl_NumberData
             End If
             ' Setting Text here raises TextChanged again. The nested call shows the warning and
             ' Edit_TextChanged fires twice.
-            If VisualEl.EditBox.Text.Length > VisualEl.EditBox.MaxLength Then VisualEl.EditBox.Text = VisualEl.EditBox.Text.Remove(VisualEl.EditBox.MaxLength)
+            If VisualEl.EditBox.MaxLength > 0 AndAlso VisualEl.EditBox.Text.Length > VisualEl.EditBox.MaxLength Then VisualEl.EditBox.Text = VisualEl.EditBox.Text.Remove(VisualEl.EditBox.MaxLength)
             ' The warning shows on reaching MaxLength exactly, not only on overflow. With
             ' MaxLength 100, typing the 100th character shows it.
-            If VisualEl.EditBox.Text.Length = VisualEl.EditBox.MaxLength AndAlso Not ShowErrorStatus Then
+            If VisualEl.EditBox.MaxLength > 0 AndAlso VisualEl.EditBox.Text.Length = VisualEl.EditBox.MaxLength AndAlso Not ShowErrorStatus Then
                 ShowErrorStatus = True
                 ErrorsData.Text = "Максимальный размер текста в поле - " & VisualEl.EditBox.MaxLength & " символов."
                 ErrorsData.Visibility = Visibility.Visible
