@@ -74,11 +74,10 @@ Public Class El_EditUserInfo
     End Property
     ''' <summary>
     ''' The order matters: DefaultText must be updated before Editor = False, because that setter
-    ''' copies DefaultText into tData. A placeholder is saved as "", so an empty note is displayed
-    ''' blank after saving.
+    ''' copies DefaultText into tData.
     ''' </summary>
     Public Sub SaveChanges()
-        DefaultText = Text
+        DefaultText = tData.Text
         Editor = False
     End Sub
     Public Property Text As String
