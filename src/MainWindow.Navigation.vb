@@ -103,7 +103,7 @@ Partial Public Class MainWindow
 #End Region
 
 #Region "Титульная страница"
-    Private Sub MainWindow5_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+    Private Sub TitlePage_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         MediaPlayer.Source = New Uri(PathOfTempFiles & "Sounds\CrystalLight.mp3")
         FoneMediaPlayer.Source = New Uri(PathOfTempFiles & "Sounds\StartTitle.mp3")
         If GlobalRPM.Razdel = 0 Then FoneMediaPlayer.Play()
