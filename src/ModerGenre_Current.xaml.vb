@@ -101,42 +101,42 @@ Public Class ModerGenre_Current
         Else
             ' An empty field falls back to the current value, so clearing a field means
             ' "unchanged" rather than "remove".
-            Dim ckn As String = NameGenre.Text.Trim()
-            If String.IsNullOrEmpty(ckn) Then ckn = NameG
-            Dim cko As String = NameParent.Text.Trim()
-            If String.IsNullOrEmpty(cko) Then cko = NameP
+            Dim newName As String = NameGenre.Text.Trim()
+            If String.IsNullOrEmpty(newName) Then newName = NameG
+            Dim newParent As String = NameParent.Text.Trim()
+            If String.IsNullOrEmpty(newParent) Then newParent = NameP
             ' When nothing changed, edit mode closes with no confirmation and no server request.
-            If NameG = ckn And NameP = cko And oldFavorite = Favorite Then
+            If NameG = newName And NameP = newParent And oldFavorite = Favorite Then
                 isLock = False
                 Edit = False
                 Exit Sub
             End If
             If isLock Then Exit Sub
             isLock = True
-            Dim fauns As String, atyar As String
-            ' fauns is the new state and atyar the old one. They can only differ when the star
+            Dim newUnique As String, oldUnique As String
+            ' newUnique is the new state and oldUnique the old one. They can only differ when the star
             ' changed, so turning it on shows "Уникальное: нет >> да".
             If isFavorite Then
-                fauns = "да"
-                atyar = "нет"
+                newUnique = "да"
+                oldUnique = "нет"
             Else
-                fauns = "нет"
-                atyar = "да"
+                newUnique = "нет"
+                oldUnique = "да"
             End If
             Dim TitleEdit As String = ""
-            If NameG <> ckn Then TitleEdit = "Наименование: " & NameG & " >> " & ckn
-            If NameP <> cko Then
+            If NameG <> newName Then TitleEdit = "Наименование: " & NameG & " >> " & newName
+            If NameP <> newParent Then
                 If String.IsNullOrEmpty(TitleEdit) Then
-                    TitleEdit = "Родитель: " & NameP & " >> " & cko
+                    TitleEdit = "Родитель: " & NameP & " >> " & newParent
                 Else
-                    TitleEdit &= ", Родитель: " & NameP & " >> " & cko
+                    TitleEdit &= ", Родитель: " & NameP & " >> " & newParent
                 End If
             End If
             If oldFavorite <> Favorite Then
                 If String.IsNullOrEmpty(TitleEdit) Then
-                    TitleEdit = "Уникальное: " & atyar & " >> " & fauns
+                    TitleEdit = "Уникальное: " & oldUnique & " >> " & newUnique
                 Else
-                    TitleEdit &= ", Уникальное: " & atyar & " >> " & fauns
+                    TitleEdit &= ", Уникальное: " & oldUnique & " >> " & newUnique
                 End If
             End If
             ' For example, "Принять изменения? [Наименование: A >> B, Уникальное: нет >> да]".
@@ -146,14 +146,14 @@ Public Class ModerGenre_Current
                 isLock = False
                 Exit Sub
             End If
-            If String.IsNullOrEmpty(ckn) Then
+            If String.IsNullOrEmpty(newName) Then
                 GlobalMessageEl.ShowMessage("Вы не ввели название элемента меню!", "Изменение элемента меню", 1, 0, "", 0)
                 isLock = False
                 Exit Sub
             End If
             ' The same pattern validates both the new name and the parent name.
             Dim regexString As New Text.RegularExpressions.Regex(RegexMenuString)
-            Dim matchString As Text.RegularExpressions.Match = regexString.Match(ckn)
+            Dim matchString As Text.RegularExpressions.Match = regexString.Match(newName)
             If Not matchString.Success Then
                 GlobalMessageEl.ShowMessage("Неверно указано название. Не чередуйте языки и не используйте в названии символы.", "Изменение элемента меню", 1, 0, "", 0)
                 isLock = False
@@ -162,9 +162,9 @@ Public Class ModerGenre_Current
             Dim Duplicate As Boolean = False
             ' The uniqueness check runs only on a rename, so this row's own unchanged name never
             ' counts as a duplicate.
-            If NameG <> ckn Then
+            If NameG <> newName Then
                 For Each i As ModerGenre_Current In CType(Me.Parent, Controls.StackPanel).Children.OfType(Of ModerGenre_Current)()
-                    If i.NameG = ckn Then
+                    If i.NameG = newName Then
                         Duplicate = True
                         Exit For
                     End If
@@ -176,8 +176,8 @@ Public Class ModerGenre_Current
                 End If
             End If
             ' A non-empty parent must match the current name of some row in the same panel.
-            If Not String.IsNullOrEmpty(cko) Then
-                matchString = regexString.Match(cko)
+            If Not String.IsNullOrEmpty(newParent) Then
+                matchString = regexString.Match(newParent)
                 If Not matchString.Success Then
                     GlobalMessageEl.ShowMessage("Неверно указано название родителя. Не чередуйте языки и не используйте в названии символы.", "Изменение элемента меню", 1, 0, "", 0)
                     isLock = False
@@ -185,7 +185,7 @@ Public Class ModerGenre_Current
                 End If
                 Duplicate = False
                 For Each i As ModerGenre_Current In CType(Me.Parent, Controls.StackPanel).Children.OfType(Of ModerGenre_Current)()
-                    If i.NameG = cko Then
+                    If i.NameG = newParent Then
                         Duplicate = True
                         Exit For
                     End If
@@ -197,7 +197,7 @@ Public Class ModerGenre_Current
                 End If
             End If
             GlobalDownMessageEl.SetMessage("ModerEditGenre", "Изменение элемента", 10, 235, 255, 240)
-            Dim qr = New System.Threading.WaitCallback(Sub() EditGenreThr(ckn, cko))
+            Dim qr = New System.Threading.WaitCallback(Sub() EditGenreThr(newName, newParent))
             System.Threading.ThreadPool.QueueUserWorkItem(qr)
         End If
     End Sub
@@ -205,12 +205,12 @@ Public Class ModerGenre_Current
     ''' The old NameG identifies the entry on the server. The new name, the parent and the star
     ''' state isFavorite (read when the request is sent) go with it.
     ''' </summary>
-    Private Sub EditGenreThr(ByVal ckn As String, ByVal cko As String)
+    Private Sub EditGenreThr(ByVal newName As String, ByVal newParent As String)
         Dim l As LoadUpdTCP = Nothing
         Me.Dispatcher.Invoke(Sub() l = New LoadUpdTCP())
         l.DataQuery.TryAdd("Жанр", NameG)
-        l.DataQuery.TryAdd("ЖанрНов", ckn)
-        l.DataQuery.TryAdd("РодНов", cko)
+        l.DataQuery.TryAdd("ЖанрНов", newName)
+        l.DataQuery.TryAdd("РодНов", newParent)
         l.DataQuery.TryAdd("Уникальное", isFavorite.ToString())
         l.DataQuery.TryAdd("Раздел", R.ToString)
         l.DataQuery.TryAdd("Подраздел", PR.ToString)
@@ -224,16 +224,16 @@ Public Class ModerGenre_Current
             If l.InDataHash.ContainsKey("Отказ") Then
                 Me.Dispatcher.Invoke(Sub() GlobalMessageEl.ShowMessage(l.InDataHash("Отказ"), "Изменение элемента меню", 1, 0, "", 0))
             Else
-                ' Local state changes only after the server accepts, and lvr keeps the old name
+                ' Local state changes only after the server accepts, and oldName keeps the old name
                 ' for the message.
                 oldFavorite = isFavorite
                 Me.Dispatcher.Invoke(Sub() NameGenre.SaveEdit())
                 Me.Dispatcher.Invoke(Sub() NameParent.SaveEdit())
-                Dim lvr As String = NameG
-                NameG = ckn
-                NameP = cko
+                Dim oldName As String = NameG
+                NameG = newName
+                NameP = newParent
                 Me.Dispatcher.Invoke(Sub() Edit = False)
-                Me.Dispatcher.Invoke(Sub() GlobalMessageEl.ShowMessage("Элемент меню '" & lvr & "' изменен!", "Изменение элемента меню", 3, 0, "", 0))
+                Me.Dispatcher.Invoke(Sub() GlobalMessageEl.ShowMessage("Элемент меню '" & oldName & "' изменен!", "Изменение элемента меню", 3, 0, "", 0))
             End If
             isLock = False
             Me.Dispatcher.Invoke(Sub() GlobalDownMessageEl.RemoveMessage("ModerEditGenre"))
