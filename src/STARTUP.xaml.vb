@@ -61,7 +61,7 @@ Public Class STARTUP
     End Sub
 
     Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-        Dim ifm As BitmapImage = Nothing
+        Dim startImage As BitmapImage = Nothing
         Try
 
             Dim infCulture As Globalization.CultureInfo = CType(Globalization.CultureInfo.CurrentCulture.Clone(), Globalization.CultureInfo)
@@ -84,9 +84,9 @@ Public Class STARTUP
             Randomize()
 
             Dim img As New Uri("/TalmeLin;component/Images/Startup/" & CInt(Rnd() * 7 + 1) & ".jpg", UriKind.RelativeOrAbsolute)
-            ifm = New BitmapImage(img)
-            ImageTEST.Source = ifm
-            FonImage.Fill = New ImageBrush(ifm)
+            startImage = New BitmapImage(img)
+            ImageTEST.Source = startImage
+            FonImage.Fill = New ImageBrush(startImage)
 
             Version = My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor & My.Application.Info.Version.Build & "а r" & My.Application.Info.Version.Revision
             Text_Version.Text = "Версия " & Version
@@ -109,18 +109,18 @@ Public Class STARTUP
 
         Timer_1s.Start()
 
-        Dim fml1 As New ColorAnimation() With {.From = Color.FromRgb(150, 150, 150), .To = Colors.White, .RepeatBehavior = RepeatBehavior.Forever, .AutoReverse = True, .Duration = TimeSpan.FromSeconds(2)}
-        DirectCast(Text_FS.Foreground, RadialGradientBrush).GradientStops(0).BeginAnimation(GradientStop.ColorProperty, fml1)
-        fml1 = New ColorAnimation() With {.From = Color.FromRgb(100, 100, 100), .To = Color.FromRgb(220, 220, 220), .RepeatBehavior = RepeatBehavior.Forever, .AutoReverse = True, .Duration = TimeSpan.FromSeconds(2)}
-        DirectCast(Text_FS.Foreground, RadialGradientBrush).GradientStops(1).BeginAnimation(GradientStop.ColorProperty, fml1)
+        Dim colorAnim As New ColorAnimation() With {.From = Color.FromRgb(150, 150, 150), .To = Colors.White, .RepeatBehavior = RepeatBehavior.Forever, .AutoReverse = True, .Duration = TimeSpan.FromSeconds(2)}
+        DirectCast(Text_FS.Foreground, RadialGradientBrush).GradientStops(0).BeginAnimation(GradientStop.ColorProperty, colorAnim)
+        colorAnim = New ColorAnimation() With {.From = Color.FromRgb(100, 100, 100), .To = Color.FromRgb(220, 220, 220), .RepeatBehavior = RepeatBehavior.Forever, .AutoReverse = True, .Duration = TimeSpan.FromSeconds(2)}
+        DirectCast(Text_FS.Foreground, RadialGradientBrush).GradientStops(1).BeginAnimation(GradientStop.ColorProperty, colorAnim)
 
-        fml1 = New ColorAnimation() With {.From = Color.FromRgb(128, 233, 255), .To = Colors.White, .RepeatBehavior = RepeatBehavior.Forever, .AutoReverse = True, .Duration = TimeSpan.FromSeconds(2)}
-        DirectCast(Text_Visio.Foreground, LinearGradientBrush).GradientStops(1).BeginAnimation(GradientStop.ColorProperty, fml1)
-        DirectCast(Text_Version.Foreground, LinearGradientBrush).GradientStops(1).BeginAnimation(GradientStop.ColorProperty, fml1)
+        colorAnim = New ColorAnimation() With {.From = Color.FromRgb(128, 233, 255), .To = Colors.White, .RepeatBehavior = RepeatBehavior.Forever, .AutoReverse = True, .Duration = TimeSpan.FromSeconds(2)}
+        DirectCast(Text_Visio.Foreground, LinearGradientBrush).GradientStops(1).BeginAnimation(GradientStop.ColorProperty, colorAnim)
+        DirectCast(Text_Version.Foreground, LinearGradientBrush).GradientStops(1).BeginAnimation(GradientStop.ColorProperty, colorAnim)
 
-        fml1 = New ColorAnimation() With {.From = Color.FromRgb(0, 63, 255), .To = Color.FromRgb(128, 233, 255), .RepeatBehavior = RepeatBehavior.Forever, .AutoReverse = True, .Duration = TimeSpan.FromSeconds(2)}
-        DirectCast(Text_Visio.Foreground, LinearGradientBrush).GradientStops(0).BeginAnimation(GradientStop.ColorProperty, fml1)
-        DirectCast(Text_Version.Foreground, LinearGradientBrush).GradientStops(0).BeginAnimation(GradientStop.ColorProperty, fml1)
+        colorAnim = New ColorAnimation() With {.From = Color.FromRgb(0, 63, 255), .To = Color.FromRgb(128, 233, 255), .RepeatBehavior = RepeatBehavior.Forever, .AutoReverse = True, .Duration = TimeSpan.FromSeconds(2)}
+        DirectCast(Text_Visio.Foreground, LinearGradientBrush).GradientStops(0).BeginAnimation(GradientStop.ColorProperty, colorAnim)
+        DirectCast(Text_Version.Foreground, LinearGradientBrush).GradientStops(0).BeginAnimation(GradientStop.ColorProperty, colorAnim)
 
         ThreadPool.QueueUserWorkItem(
             Sub()
@@ -130,7 +130,7 @@ Public Class STARTUP
                     Me.Dispatcher.Invoke(
                         Sub()
                             Dim encoder As New BmpBitmapEncoder
-                            encoder.Frames.Add(BitmapFrame.Create(ifm))
+                            encoder.Frames.Add(BitmapFrame.Create(startImage))
                             encoder.Save(RamImg)
                             RamImg.Position = 0
                             Using tmpImg As New System.Drawing.Bitmap(RamImg)
@@ -179,10 +179,10 @@ Public Class STARTUP
                 Me.Dispatcher.Invoke(
                 Sub()
 
-                    fml1 = New ColorAnimation() With {.From = Color.FromRgb(a1, a2, a3), .To = Color.FromRgb(b1, b2, b3), .RepeatBehavior = RepeatBehavior.Forever, .AutoReverse = True, .Duration = TimeSpan.FromSeconds(4)}
-                    DirectCast(Text_Load.Foreground, LinearGradientBrush).GradientStops(0).BeginAnimation(GradientStop.ColorProperty, fml1)
-                    fml1 = New ColorAnimation() With {.From = Color.FromRgb(b1, b2, b3), .To = Color.FromRgb(a1, a2, a3), .RepeatBehavior = RepeatBehavior.Forever, .AutoReverse = True, .Duration = TimeSpan.FromSeconds(4)}
-                    DirectCast(Text_Load.Foreground, LinearGradientBrush).GradientStops(1).BeginAnimation(GradientStop.ColorProperty, fml1)
+                    colorAnim = New ColorAnimation() With {.From = Color.FromRgb(a1, a2, a3), .To = Color.FromRgb(b1, b2, b3), .RepeatBehavior = RepeatBehavior.Forever, .AutoReverse = True, .Duration = TimeSpan.FromSeconds(4)}
+                    DirectCast(Text_Load.Foreground, LinearGradientBrush).GradientStops(0).BeginAnimation(GradientStop.ColorProperty, colorAnim)
+                    colorAnim = New ColorAnimation() With {.From = Color.FromRgb(b1, b2, b3), .To = Color.FromRgb(a1, a2, a3), .RepeatBehavior = RepeatBehavior.Forever, .AutoReverse = True, .Duration = TimeSpan.FromSeconds(4)}
+                    DirectCast(Text_Load.Foreground, LinearGradientBrush).GradientStops(1).BeginAnimation(GradientStop.ColorProperty, colorAnim)
 
                 End Sub)
                 '================================================================================================
@@ -264,8 +264,8 @@ Public Class STARTUP
 
                     Try
 
-                        Dim fn2$ = ""
-                        If IntPtr.Size = 4 Then fn2 = "ffmpeg-32" Else fn2 = "ffmpeg-64"
+                        Dim ffmpegName$ = ""
+                        If IntPtr.Size = 4 Then ffmpegName = "ffmpeg-32" Else ffmpegName = "ffmpeg-64"
                         Dim ListFiles As New List(Of String)
                         ListFiles.Add("avcodec-58.dll")
                         ListFiles.Add("avdevice-58.dll")
@@ -294,10 +294,10 @@ Public Class STARTUP
                                         Exit While
                                     Else
 
-                                        Me.Dispatcher.Invoke(Sub() Text_LoadStatus.Text = "Файлы 'System\" & fn2 & "' не найдены...")
-                                        If MultiloadUPD(fn2 & ".zip", PathOfTempFiles & "System\", fn2 & ".zip") Then
+                                        Me.Dispatcher.Invoke(Sub() Text_LoadStatus.Text = "Файлы 'System\" & ffmpegName & "' не найдены...")
+                                        If MultiloadUPD(ffmpegName & ".zip", PathOfTempFiles & "System\", ffmpegName & ".zip") Then
                                             CompositeText("Извлекаем файлы...", 0)
-                                            ZipFile.ExtractToDirectory(PathOfTempFiles & "System\" & fn2 & ".zip", PathOfTempFiles & "System\" & fn2 & "\")
+                                            ZipFile.ExtractToDirectory(PathOfTempFiles & "System\" & ffmpegName & ".zip", PathOfTempFiles & "System\" & ffmpegName & "\")
 
                                             FFMPEGLoaded = True
                                             ToCheck = True
@@ -502,22 +502,22 @@ Public Class STARTUP
                         End If
                     End If
 
-                    Dim fml As MainWindow = Nothing
-                    Me.Dispatcher.Invoke(Sub() fml = New MainWindow With {.IsNewVersionAvalible = StartupQueryHelp, .IsNotifyExist = NotifyText})
-                    Me.Dispatcher.Invoke(Sub() GlobalMainWindow = fml)
-                    Me.Dispatcher.Invoke(Sub() GlobalStatusPanelEl = fml.StatusPanel)
-                    Me.Dispatcher.Invoke(Sub() GlobalDownMessageEl = fml.DownStatus)
-                    Me.Dispatcher.Invoke(Sub() GlobalMenuPanelEl = fml.Razdel_MenuPanel)
-                    Me.Dispatcher.Invoke(Sub() GlobalImageShowerEl = fml.ImageShower)
-                    Me.Dispatcher.Invoke(Sub() GlobalMessageEl = New MessageVisioEl With {.UIElFromPoint = fml.GeneralGrid})
+                    Dim newMainWindow As MainWindow = Nothing
+                    Me.Dispatcher.Invoke(Sub() newMainWindow = New MainWindow With {.IsNewVersionAvalible = StartupQueryHelp, .IsNotifyExist = NotifyText})
+                    Me.Dispatcher.Invoke(Sub() GlobalMainWindow = newMainWindow)
+                    Me.Dispatcher.Invoke(Sub() GlobalStatusPanelEl = newMainWindow.StatusPanel)
+                    Me.Dispatcher.Invoke(Sub() GlobalDownMessageEl = newMainWindow.DownStatus)
+                    Me.Dispatcher.Invoke(Sub() GlobalMenuPanelEl = newMainWindow.Razdel_MenuPanel)
+                    Me.Dispatcher.Invoke(Sub() GlobalImageShowerEl = newMainWindow.ImageShower)
+                    Me.Dispatcher.Invoke(Sub() GlobalMessageEl = New MessageVisioEl With {.UIElFromPoint = newMainWindow.GeneralGrid})
                     ' The new window is the application's main window from now on (owner of dialogs).
-                    Me.Dispatcher.Invoke(Sub() Application.Current.MainWindow = fml)
+                    Me.Dispatcher.Invoke(Sub() Application.Current.MainWindow = newMainWindow)
                     Console.WriteConsole("Клиент запущен!", 0, 0)
 
                     'Новая команда запуска
                     Me.Dispatcher.Invoke(Sub() Text_LoadStatus.Text = "Ок! ;)")
 
-                    Me.Dispatcher.Invoke(Sub() fml.Show())
+                    Me.Dispatcher.Invoke(Sub() newMainWindow.Show())
                     Me.Dispatcher.Invoke(Sub() Me.Close())
 
                 Catch ex As Exception
@@ -771,19 +771,19 @@ Public Class STARTUP
         'Загрузка пользовательских параметров
         If FileIO.FileSystem.FileExists(PathOfTempFiles & "UserParameters.dat") Then
 
-            Dim pm As Boolean
+            Dim paramsLoaded As Boolean
             Try
                 Dim userParams As XElement = XElement.Load(PathOfTempFiles & "UserParameters.dat")
                 Parameters = (From x In userParams.Descendants("item") Select key = x.Attribute("id").Value, Parameter = New ParametersDataStructure With {
                                                   .Value = x.Attribute("value").Value, .StrValue = x.Attribute("strvalue").Value, .Min = x.Attribute("min").Value,
                                                   .Max = x.Attribute("max").Value, .Descr = x.Attribute("descr").Value, .DateChanged = Double.Parse(x.Attribute("datechanged").Value, ICult),
                                                   .isLocal = x.Attribute("islocal").Value}).ToDictionary(Function(x) x.key, Function(x) x.Parameter)
-                pm = True
+                paramsLoaded = True
             Catch ex As Exception
-                pm = False
+                paramsLoaded = False
                 Console.WriteConsole("Обнаружена проблема в загрузке UserParameters.dat - " & ex.Message, 0, 0)
             End Try
-            If pm Then
+            If paramsLoaded Then
                 For Each nameVariable In ParametersDefault.Keys
                     If Parameters.ContainsKey(nameVariable) = False Then Parameters.Add(nameVariable, ParametersDefault.Item(nameVariable))
                 Next
@@ -798,17 +798,17 @@ Public Class STARTUP
             Console.WriteConsole("Параметры созданы!", 0, 0)
         End If
 
-        Dim cm = False
+        Dim cacheLoaded = False
         If FileIO.FileSystem.FileExists(PathOfTempFiles & "Cache.dat") Then
             Try
                 Dim CacheFilesL As XElement = XElement.Load(PathOfTempFiles & "Cache.dat")
                 CacheFiles = (From x In CacheFilesL.Descendants("item") Select key = x.Attribute("id").Value, Cache = New CacheDataStructure With {
                                                   .Extention = x.Attribute("extention").Value, .SizeByte = x.Attribute("sizebyte").Value, .MD5 = x.Attribute("MD5").Value}).ToDictionary(Function(x) x.key, Function(x) x.Cache)
-                cm = True
+                cacheLoaded = True
             Catch ex As Exception
-                cm = False
+                cacheLoaded = False
             End Try
-            If cm Then
+            If cacheLoaded Then
                 Console.WriteConsole("Кэш файл подключен!", 0, 0)
             Else
                 CacheFiles = New Dictionary(Of String, CacheDataStructure)
