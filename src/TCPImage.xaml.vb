@@ -50,54 +50,54 @@ Partial Public Class TCPImage
             If Not FileIO.FileSystem.FileExists(PathTo) Then Throw New Exception("Не найден файл")
 
             If FileIO.FileSystem.GetFileInfo(PathTo).Extension.ToLower = ".gif" Then
-                Dim bi3 As BitmapImage = Nothing
+                Dim bitmap As BitmapImage = Nothing
                 ' The GIF bitmap is built on the dispatcher thread because it is never frozen, and
                 ' an unfrozen WPF object can only be used on the thread that created it. SetImage
                 ' is also called from the load callback.
                 Me.Dispatcher.Invoke(Sub()
-                                         bi3 = New BitmapImage()
-                                         bi3.BeginInit()
+                                         bitmap = New BitmapImage()
+                                         bitmap.BeginInit()
                                          ' OnLoad reads the whole file during EndInit, so nothing
                                          ' stays open afterwards.
-                                         bi3.CacheOption = BitmapCacheOption.OnLoad
-                                         bi3.UriSource = New Uri(PathTo)
+                                         bitmap.CacheOption = BitmapCacheOption.OnLoad
+                                         bitmap.UriSource = New Uri(PathTo)
                                          ' Only the width is set, so the decoder scales the height
                                          ' to keep the aspect ratio.
-                                         If Resize <> 0 Then bi3.DecodePixelWidth = Resize
-                                         bi3.EndInit()
+                                         If Resize <> 0 Then bitmap.DecodePixelWidth = Resize
+                                         bitmap.EndInit()
 
 
                                      End Sub)
                 ' MaxHeight is the natural pixel height plus 3. When resized, it is 1.5 times the
                 ' width plus 3, e.g. Resize 200 gives 303.
-                If Resize = 0 Then Me.Dispatcher.Invoke(Sub() MaxHeight = bi3.PixelHeight + 3) Else Me.Dispatcher.Invoke(Sub() MaxHeight = Resize * 1.5 + 3)
+                If Resize = 0 Then Me.Dispatcher.Invoke(Sub() MaxHeight = bitmap.PixelHeight + 3) Else Me.Dispatcher.Invoke(Sub() MaxHeight = Resize * 1.5 + 3)
                 Me.Dispatcher.Invoke(Sub()
-                                         MaxWidth = bi3.PixelWidth + 3
-                                         ImageBehavior.SetAnimatedSource(myImage, bi3)
+                                         MaxWidth = bitmap.PixelWidth + 3
+                                         ImageBehavior.SetAnimatedSource(myImage, bitmap)
                                      End Sub)
 
             Else
 
-                Dim bi3 As New BitmapImage()
+                Dim bitmap As New BitmapImage()
                 ' With OnLoad the pixels are read before End Using closes the stream.
                 Using fs = New FileStream(PathTo, FileMode.Open, FileAccess.Read, FileShare.Read)
-                    bi3.BeginInit()
-                    bi3.CacheOption = BitmapCacheOption.OnLoad
-                    bi3.StreamSource = fs
-                    If Resize <> 0 Then bi3.DecodePixelWidth = Resize
-                    bi3.EndInit()
+                    bitmap.BeginInit()
+                    bitmap.CacheOption = BitmapCacheOption.OnLoad
+                    bitmap.StreamSource = fs
+                    If Resize <> 0 Then bitmap.DecodePixelWidth = Resize
+                    bitmap.EndInit()
                 End Using
                 ' Freezing lets the dispatcher thread use a bitmap that was created on the calling
                 ' thread.
-                bi3.Freeze()
+                bitmap.Freeze()
                 If Resize = 0 Then
-                    Me.Dispatcher.Invoke(Sub() MaxHeight = bi3.PixelHeight + 3)
+                    Me.Dispatcher.Invoke(Sub() MaxHeight = bitmap.PixelHeight + 3)
                 Else
                     Me.Dispatcher.Invoke(Sub() MaxHeight = Resize * 1.5 + 3)
                 End If
                 Me.Dispatcher.Invoke(Sub()
-                                         MaxWidth = bi3.PixelWidth + 3
-                                         myImage.Source = bi3
+                                         MaxWidth = bitmap.PixelWidth + 3
+                                         myImage.Source = bitmap
                                      End Sub)
 
 
