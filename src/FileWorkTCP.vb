@@ -386,11 +386,11 @@ Public Class FileWorkTCP
                 ' initialization error.
                 If FData.Razdel <> 0 Then
                     If CacheFiles.ContainsKey(FData.ID) = True Then
-                        Dim indTtt As CacheDataStructure = CacheFiles.Item(FData.ID)
-                        indTtt.SizeByte = QueryData.InDataHash.Item("Размер")
-                        indTtt.Extention = QueryData.InDataHash.Item("Расширение")
-                        indTtt.MD5 = FData.MD5
-                        CacheFiles.Item(FData.ID) = indTtt
+                        Dim cacheEntry As CacheDataStructure = CacheFiles.Item(FData.ID)
+                        cacheEntry.SizeByte = QueryData.InDataHash.Item("Размер")
+                        cacheEntry.Extention = QueryData.InDataHash.Item("Расширение")
+                        cacheEntry.MD5 = FData.MD5
+                        CacheFiles.Item(FData.ID) = cacheEntry
                     Else
                         CacheFiles.Add(FData.ID, New CacheDataStructure With {.SizeByte = QueryData.InDataHash.Item("Размер"), .Extention = QueryData.InDataHash.Item("Расширение"), .MD5 = FData.MD5})
                     End If
@@ -549,10 +549,10 @@ Public Class FileWorkTCP
                         End If
                     Next i
                     timeTickFree = 0
-                    Dim ost As Integer = fs.Length Mod 1024
-                    If ost <> 0 Then
-                        Dim tempData(ost - 1) As Byte
-                        fs.Read(tempData, 0, ost)
+                    Dim remainder As Integer = fs.Length Mod 1024
+                    If remainder <> 0 Then
+                        Dim tempData(remainder - 1) As Byte
+                        fs.Read(tempData, 0, remainder)
                         UserClient.SendFPart(FData.IndexLoad, tempData)
                     End If
                 End Using
