@@ -53,18 +53,18 @@ Public Class A_Info_AboutZensaZo
         If UserClient.ConnectStatus Then
             Dim LoadUpdServ = New LoadUpdTCP
             If LoadUpdServ.SendQuery("GetHistVer") Then
-                Dim itTrue As Boolean = True
+                Dim isFirst As Boolean = True
                 ' Entries are shown in the server's order: the first fills NowVersionDescr as the
                 ' newest, and the rest are appended below it.
                 For Each el In getBlockFromMessages(LoadUpdServ.InDataHash("Данные"), ChrW(3))
-                    If itTrue Then
-                        Dim vn$ = el("Версия").ToString + "      (" + el("Дата").ToString + ")"
-                        Dim vd$ = el("Краткое описание").ToString()
-                        Dim vds$ = el("Полное описание").ToString()
+                    If isFirst Then
+                        Dim versionName$ = el("Версия").ToString + "      (" + el("Дата").ToString + ")"
+                        Dim shortDescr$ = el("Краткое описание").ToString()
+                        Dim fullDescr$ = el("Полное описание").ToString()
                         Dispatcher.Invoke(Sub()
-                                              NowVersionDescr.init(vn, vd, vds, False)
+                                              NowVersionDescr.init(versionName, shortDescr, fullDescr, False)
                                           End Sub)
-                        itTrue = False
+                        isFirst = False
                     Else
                         ' WPF controls belong to the thread that creates them, so the element is
                         ' built on the UI thread and only the text is prepared here.
@@ -72,11 +72,11 @@ Public Class A_Info_AboutZensaZo
                         Dispatcher.Invoke(Sub()
                                               ver = New Ab_VersionEl()
                                           End Sub)
-                        Dim vn$ = el("Версия").ToString + "      (" + el("Дата").ToString + ")"
-                        Dim vd$ = el("Краткое описание").ToString()
-                        Dim vds$ = el("Полное описание").ToString()
+                        Dim versionName$ = el("Версия").ToString + "      (" + el("Дата").ToString + ")"
+                        Dim shortDescr$ = el("Краткое описание").ToString()
+                        Dim fullDescr$ = el("Полное описание").ToString()
                         Dispatcher.Invoke(Sub()
-                                              ver.init(vn, vd, vds, False)
+                                              ver.init(versionName, shortDescr, fullDescr, False)
                                           End Sub)
                         Dispatcher.Invoke(Sub()
                                               BottomStack.Children.Add(ver)
