@@ -23,14 +23,14 @@ Public Class El_HelpToSetPR
         ' The sequence pauses with Thread.Sleep, so it runs on a pool thread to keep the UI
         ' responsive. Each call starts its own sequence, and overlapping calls interleave on the
         ' same elements.
-        System.Threading.ThreadPool.QueueUserWorkItem(Sub() app())
+        System.Threading.ThreadPool.QueueUserWorkItem(Sub() ShowProc())
     End Sub
 
     ''' <summary>
     ''' This runs off the UI thread, so every element access goes through Dispatcher.Invoke, which
     ''' blocks until the UI thread has run it.
     ''' </summary>
-    Private Sub app()
+    Private Sub ShowProc()
 
         Dim Left_Anim As Animation.ThicknessAnimation
 

@@ -48,7 +48,7 @@ Partial Public Class MainWindow
 
         ' Loaded can fire more than once, adding the handler again; each extra copy reapplies the
         ' same values.
-        AddHandler StateChanged, AddressOf afsc
+        AddHandler StateChanged, AddressOf MainWindow_StateChanged
 
         Me.OptionCopy_Path.deleteItem.Visibility = Visibility.Collapsed
     End Sub
@@ -64,7 +64,7 @@ Partial Public Class MainWindow
     ''' vs 38) and the admin button is smaller (43x32 vs 49x36). The TopPanel left margin and
     ''' textUser offset are also smaller. Column width and button heights match in both states.
     ''' </summary>
-    Private Sub afsc(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub MainWindow_StateChanged(ByVal sender As Object, ByVal e As EventArgs)
         If ModFS.GlobalMainWindow.WindowState = WindowState.Maximized Then
             ' Padding is a raw value, not scaled through getHSize/getVSize.
             ModFS.GlobalMainWindow.Border_MainWindow.Padding = New Thickness(7.75)
@@ -108,10 +108,10 @@ Partial Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' Sizes the window chrome for the start state; afsc runs again on every StateChanged.
+    ''' Sizes the window chrome for the start state; MainWindow_StateChanged runs again on every StateChanged.
     ''' </summary>
     Private Sub UpdLayout()
-        afsc(Me, EventArgs.Empty)
+        MainWindow_StateChanged(Me, EventArgs.Empty)
     End Sub
 
     ''' <summary>

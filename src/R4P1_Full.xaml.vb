@@ -44,14 +44,14 @@ Public Class R4P1_Full
         MDClass.NameExistBlock = NameExistBlock
         MDClass.LogoEl = Logo
         MDClass.ScreensEl = ScreenShots
-        ThreadPool.QueueUserWorkItem(AddressOf aus)
+        ThreadPool.QueueUserWorkItem(AddressOf ShowProc)
     End Sub
 
     ''' <summary>
     ''' Runs on a thread pool thread, so control updates are marshalled through Dispatcher.Invoke.
     ''' Any exception is logged and shown as error 155 rather than escaping the worker.
     ''' </summary>
-    Private Sub aus()
+    Private Sub ShowProc()
         Try
             Dim TitleText As String
             ' The original title goes into both the header and GlobalRPM.MaterialName only when
@@ -171,7 +171,7 @@ Public Class R4P1_Full
         Else
             If String.IsNullOrEmpty(Descr.tData.Text) Then DescrPanel.Visibility = Visibility.Collapsed
             If String.IsNullOrEmpty(OrigName.tData.Text) Then OrigNamePanel.Visibility = Visibility.Collapsed
-            ' The genre panel is hidden only here, never in aus.
+            ' The genre panel is hidden only here, never in ShowProc.
             If String.IsNullOrEmpty(Genre.DefaultText) Then GenrePanel.Visibility = Visibility.Collapsed
             If String.IsNullOrEmpty(Creator.tData.Text) Then CreatorPanel.Visibility = Visibility.Collapsed
             If String.IsNullOrEmpty(Year.tData.Text) Then YearPanel.Visibility = Visibility.Collapsed
@@ -266,7 +266,7 @@ Public Class R4P1_Full
             Return Nothing
         End If
 
-        ' Keys match those read from MDClass.Data in aus, so a saved record reloads into the same
+        ' Keys match those read from MDClass.Data in ShowProc, so a saved record reloads into the same
         ' fields.
         Dim cont As New ConcurrentDictionary(Of String, String)
         Dispatcher.Invoke(Sub()

@@ -41,13 +41,13 @@ Public Class R4P2_Full
 
     ''' <summary>
     ''' MDClass and its Data must be filled before this call. The load itself runs on a pool thread
-    ''' in ato, so this returns at once.
+    ''' in ShowProc, so this returns at once.
     ''' </summary>
     Public Sub Init()
         MDClass.NameExistBlock = NameExistBlock
         MDClass.LogoEl = Logo
         MDClass.ScreensEl = ScreenShots
-        ThreadPool.QueueUserWorkItem(AddressOf ato)
+        ThreadPool.QueueUserWorkItem(AddressOf ShowProc)
     End Sub
 
     ''' <summary>
@@ -261,7 +261,7 @@ Public Class R4P2_Full
     ''' that step and leaves the later fields as they were. The exception is logged in full to the
     ''' console, and its message is shown to the user.
     ''' </summary>
-    Private Sub ato()
+    Private Sub ShowProc()
         Try
             'Начинаем загрузку материала из БД
             Dim TitleText As String

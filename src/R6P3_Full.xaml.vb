@@ -41,12 +41,12 @@ Public Class R6P3_Full
         MDClass.NameExistBlock = NameExistBlock
         MDClass.LogoEl = Logo
         MDClass.ScreensEl = ScreenShots
-        ' Loading runs on a pool thread. Every control change in bdu is marshalled through
+        ' Loading runs on a pool thread. Every control change in ShowProc is marshalled through
         ' Dispatcher.Invoke.
-        ThreadPool.QueueUserWorkItem(Sub() bdu())
+        ThreadPool.QueueUserWorkItem(Sub() ShowProc())
     End Sub
 
-    Private Sub bdu()
+    Private Sub ShowProc()
         Try
             ' Example: MaterialID 42 and name "Chair" give "[42]:   Chair".
             Dim TitleText As String = "[" & MDClass.MaterialID & "]:   " & MDClass.Data("Название")

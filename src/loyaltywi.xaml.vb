@@ -23,12 +23,12 @@ Public Class LoyaltyWi
         End If
 
         InfoBox.Text = returnMessage
-        ' The balance request runs on a thread-pool thread, so every control change inside apl
+        ' The balance request runs on a thread-pool thread, so every control change inside LoadFreeCoins
         ' must go through Dispatcher.Invoke.
-        ThreadPool.QueueUserWorkItem(Sub() apl())
+        ThreadPool.QueueUserWorkItem(Sub() LoadFreeCoins())
     End Sub
 
-    Private Sub apl()
+    Private Sub LoadFreeCoins()
         Try
             Dim LoadUpd As New LoadUpdTCP
             If LoadUpd.SendQuery("GetFreeCoins") Then
