@@ -99,20 +99,20 @@ Module ModUserClient
     ''' </summary>
     Public Function getStatusExistOfMaterial(Dispatcher As Windows.Threading.Dispatcher, Razdel As Byte, Podrazdel As Byte, Name As String, Optional OrigName As String = "") As Byte
         Try
-            Dim shold As LoadUpdTCP = Nothing
+            Dim checkQuery As LoadUpdTCP = Nothing
             Dispatcher.Invoke(Sub()
-                                  shold = New LoadUpdTCP
+                                  checkQuery = New LoadUpdTCP
                               End Sub)
-            shold.DataQuery.TryAdd("Раздел", Razdel.ToString)
-            shold.DataQuery.TryAdd("Подраздел", Podrazdel.ToString)
-            shold.DataQuery.TryAdd("N", Name)
+            checkQuery.DataQuery.TryAdd("Раздел", Razdel.ToString)
+            checkQuery.DataQuery.TryAdd("Подраздел", Podrazdel.ToString)
+            checkQuery.DataQuery.TryAdd("N", Name)
             ' "ON" is sent only when an original name is given.
-            If not String.IsNullOrEmpty( OrigName ) Then shold.DataQuery.TryAdd("ON", OrigName)
-            If shold.SendQuery("CheckNameOfMaterial") Then
-                If shold.InDataHash.ContainsKey("YES") Then Return 1
+            If not String.IsNullOrEmpty( OrigName ) Then checkQuery.DataQuery.TryAdd("ON", OrigName)
+            If checkQuery.SendQuery("CheckNameOfMaterial") Then
+                If checkQuery.InDataHash.ContainsKey("YES") Then Return 1
                 Return 0
             Else
-                Console.WriteConsole("Ошибка сверки имени материала на сервере: " & shold.ErrData, 1)
+                Console.WriteConsole("Ошибка сверки имени материала на сервере: " & checkQuery.ErrData, 1)
                 Return 2
             End If
         Catch ex As Exception
@@ -128,19 +128,19 @@ Module ModUserClient
     ''' </summary>
     Public Function GetStatusExistDataOfMaterial(Dispatcher As Windows.Threading.Dispatcher, Razdel As Byte, Podrazdel As Byte, DataCheck As String, ColownName As String) As Byte
         Try
-            Dim shold As LoadUpdTCP = Nothing
+            Dim checkQuery As LoadUpdTCP = Nothing
             Dispatcher.Invoke(Sub()
-                                  shold = New LoadUpdTCP
+                                  checkQuery = New LoadUpdTCP
                               End Sub)
-            shold.DataQuery.TryAdd("Раздел", Razdel.ToString)
-            shold.DataQuery.TryAdd("Подраздел", Podrazdel.ToString)
-            shold.DataQuery.TryAdd("D", DataCheck)
-            shold.DataQuery.TryAdd("Col", ColownName)
-            If shold.SendQuery("CheckDataOfMaterial") Then
-                If shold.InDataHash.ContainsKey("YES") Then Return 1
+            checkQuery.DataQuery.TryAdd("Раздел", Razdel.ToString)
+            checkQuery.DataQuery.TryAdd("Подраздел", Podrazdel.ToString)
+            checkQuery.DataQuery.TryAdd("D", DataCheck)
+            checkQuery.DataQuery.TryAdd("Col", ColownName)
+            If checkQuery.SendQuery("CheckDataOfMaterial") Then
+                If checkQuery.InDataHash.ContainsKey("YES") Then Return 1
                 Return 0
             Else
-                Console.WriteConsole("Ошибка сверки данных материала на сервере: " & shold.ErrData, 1)
+                Console.WriteConsole("Ошибка сверки данных материала на сервере: " & checkQuery.ErrData, 1)
                 Return 2
             End If
         Catch ex As Exception
