@@ -336,33 +336,33 @@ Public Class Ab_Friend
     Private Sub Action2_Click(sender As Object, e As RoutedEventArgs) Handles Action2.Click
         System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                    Dispatcher.Invoke(Sub() CType(sender, Button).IsEnabled = False)
-                                                   Dim farf As FroendAcceptWi = Nothing
+                                                   Dim acceptWin As FroendAcceptWi = Nothing
                                                    Dispatcher.Invoke(Sub()
                                                                          ' ShowDialog runs inside Dispatcher.Invoke, which
                                                                          ' blocks this pool thread until the dialog closes.
-                                                                         ' That is why farf can be read right after.
-                                                                         farf = New FroendAcceptWi() With {.Owner = My.Application.MainWindow}
-                                                                         farf.Init(myNick)
-                                                                         farf.ShowDialog()
+                                                                         ' That is why acceptWin can be read right after.
+                                                                         acceptWin = New FroendAcceptWi() With {.Owner = My.Application.MainWindow}
+                                                                         acceptWin.Init(myNick)
+                                                                         acceptWin.ShowDialog()
                                                                      End Sub)
                                                    ' If the dialog is cancelled, nothing is sent and
                                                    ' only the button is re-enabled.
-                                                   If farf.statusOk = True Then
+                                                   If acceptWin.statusOk = True Then
                                                        ' The cleaned text is what the server receives and
                                                        ' also what the tooltip shows below.
-                                                       farf.returnInfo = RemoveSendChars(farf.returnInfo)
-                                                       Dim CQ As New LoadUpdTCP()
-                                                       CQ.DataQuery.TryAdd("Код", myID.ToString)
-                                                       CQ.DataQuery.TryAdd("Заявка", farf.returnInfo)
-                                                       If CQ.SendQuery("SetFriend_Add") = False Then
-                                                           Dispatcher.Invoke(Sub() GlobalMessageEl.ShowMessage("Заявка не отправлена: " & vbNewLine & CQ.ErrData, "Добавление друзей", 1, 0, "", 0))
+                                                       acceptWin.returnInfo = RemoveSendChars(acceptWin.returnInfo)
+                                                       Dim addQuery As New LoadUpdTCP()
+                                                       addQuery.DataQuery.TryAdd("Код", myID.ToString)
+                                                       addQuery.DataQuery.TryAdd("Заявка", acceptWin.returnInfo)
+                                                       If addQuery.SendQuery("SetFriend_Add") = False Then
+                                                           Dispatcher.Invoke(Sub() GlobalMessageEl.ShowMessage("Заявка не отправлена: " & vbNewLine & addQuery.ErrData, "Добавление друзей", 1, 0, "", 0))
                                                        Else
                                                            Dispatcher.Invoke(Sub() Action2.Visibility = Visibility.Hidden)
                                                            ' A "+" key in the reply means the other user had
                                                            ' already asked, so they are now friends. The card
                                                            ' switches to the remove button and the friend list
                                                            ' is notified.
-                                                           If CQ.InDataHash.ContainsKey("+") Then
+                                                           If addQuery.InDataHash.ContainsKey("+") Then
                                                                Dispatcher.Invoke(Sub() Action3.Visibility = Visibility.Visible)
                                                                Dispatcher.Invoke(Sub() GlobalMessageEl.ShowMessage("Этот человек совсем недавно подал заявку и тоже хотел добавить вас в друзья :)" & vbNewLine & "Заявка не потребовалась!", "Добавление друзей", 3, 0, "", 0))
                                                                Call ping_FSOptionFriendAdd(Me)
@@ -371,7 +371,7 @@ Public Class Ab_Friend
                                                                ' outgoing-request state that Init builds: withdraw
                                                                ' button and request tooltip.
                                                                Dispatcher.Invoke(Sub() Action6.Visibility = Visibility.Visible)
-                                                               Dispatcher.Invoke(Sub() UserInfo.ToolTip = "Ваша заявка в друзья:" & vbNewLine & farf.returnInfo)
+                                                               Dispatcher.Invoke(Sub() UserInfo.ToolTip = "Ваша заявка в друзья:" & vbNewLine & acceptWin.returnInfo)
                                                                Dispatcher.Invoke(Sub() UserInfo.Visibility = Visibility.Visible)
                                                            End If
                                                        End If
