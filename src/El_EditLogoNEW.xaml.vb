@@ -509,15 +509,15 @@ Public Class El_EditLogo
 
     Private Sub EditImages_DragEnter(sender As Object, e As DragEventArgs) Handles EditImages.DragEnter
         If Not Me.Editor Then Return
-        Dim ToI As TCPImage = CType(e.Data.GetData(DataFormats.Serializable), TCPImage)
-        Dim ToN As Integer = Me.EditImages.Children.IndexOf(CType(e.Source, UIElement))
-        Dim DragN As Integer = Me.EditImages.Children.IndexOf(ToI)
-        If DragN = ToN Then Return
+        Dim dragImage As TCPImage = CType(e.Data.GetData(DataFormats.Serializable), TCPImage)
+        Dim targetIndex As Integer = Me.EditImages.Children.IndexOf(CType(e.Source, UIElement))
+        Dim DragN As Integer = Me.EditImages.Children.IndexOf(dragImage)
+        If DragN = targetIndex Then Return
 
         ' Remove first, then insert at the target's index. With children A B C D, dragging A onto
         ' C gives B C A D, and dragging D onto B gives A D B C.
         Me.EditImages.Children.RemoveAt(DragN)
-        Me.EditImages.Children.Insert(ToN, ToI)
+        Me.EditImages.Children.Insert(targetIndex, dragImage)
         Return
 
     End Sub
@@ -736,11 +736,11 @@ Public Class El_EditLogo
         For Each el In newFiles
             countUpd += 1
             Me.Dispatcher.Invoke(Sub() ModFS.GlobalDownMessageEl.SetMessage("ElSave", "Сохраняем логотип " & countUpd & "/" & newFiles.Count & "...", 250, 235, 255, 240))
-            Dim Rend As New System.Threading.AutoResetEvent(False)
-            Dim Snd As New FileWorkTCP.TCPFile(ModFS.GlobalDownMessageEl) With {.ResetEvent = Rend}
+            Dim sendDone As New System.Threading.AutoResetEvent(False)
+            Dim Snd As New FileWorkTCP.TCPFile(ModFS.GlobalDownMessageEl) With {.ResetEvent = sendDone}
             Snd.Send(ModFS.BufferTCPFiles, Me.Razdel, Me.Podrazdel, Me.UserID, Me.MaterialID, Me.PrefixImage & el.PositionNew, el.PathTo)
-            ' Blocks until Rend is set.
-            Rend.WaitOne()
+            ' Blocks until sendDone is set.
+            sendDone.WaitOne()
             If Snd.NowStatus = FileWorkTCP.TypeEvent.ErrorExec Then
                 Me.Dispatcher.Invoke(Sub()
                                          ModFS.GlobalDownMessageEl.SetMessage("ElSave", "Ошибка сохранения логотипа!", 3, 255, 180, 180)
