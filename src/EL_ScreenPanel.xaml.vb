@@ -69,14 +69,14 @@ Public Class El_ScreenPanel
     Private Sub EditImages_MouseRightButtonDown(sender As Object, e As MouseButtonEventArgs)
         If Not Editor Then Exit Sub
         Dim thisIMG As TCPImage = sender
-        Dim EI As Integer = Gen.Children.IndexOf(thisIMG), DEI As Integer = -1
+        Dim clickedIndex As Integer = Gen.Children.IndexOf(thisIMG), removeIndex As Integer = -1
         For I = 0 To ImagesList.Count - 1
             If ImagesList(I).ThisImage Is thisIMG Then
                 Dim CurTag As El_EditLogo.ImageData = ImagesList(I)
                 ' Position -1 marks an image that was added locally and never uploaded. It is
                 ' dropped outright, while server images are only flagged for deletion on save.
                 If CurTag.Position = -1 Then
-                    DEI = I
+                    removeIndex = I
                 Else
                     CurTag.isDelete = True
                 End If
@@ -85,11 +85,11 @@ Public Class El_ScreenPanel
                 ImagesList(I) = CurTag
             End If
         Next
-        If DEI <> -1 Then ImagesList.RemoveAt(DEI)
+        If removeIndex <> -1 Then ImagesList.RemoveAt(removeIndex)
         ' Indices after the removed child shift down by one, so PositionNew is kept in step with
         ' Gen.Children.
         For I = 0 To ImagesList.Count - 1
-            If ImagesList(I).PositionNew > EI Then
+            If ImagesList(I).PositionNew > clickedIndex Then
                 Dim CurTag As El_EditLogo.ImageData = ImagesList(I)
                 CurTag.PositionNew -= 1
                 ImagesList(I) = CurTag
