@@ -128,9 +128,9 @@ Public Class TopLogin
                     Me.Dispatcher.Invoke(Sub() LoadAnim.StopAnimation())
                 Else
                     Me.Dispatcher.Invoke(Sub() DescrBlock.Text = "Авторизация успешна!")
-                    Dim ckb As Boolean? = Nothing
-                    Me.Dispatcher.Invoke(Sub() ckb = SaveJoinData.IsChecked)
-                    If ckb = True Then
+                    Dim saveChecked As Boolean? = Nothing
+                    Me.Dispatcher.Invoke(Sub() saveChecked = SaveJoinData.IsChecked)
+                    If saveChecked = True Then
                         Dim SL As String = ""
                         Me.Dispatcher.Invoke(Sub() SL = Login.Text)
                         SetParameter("last_login", SL)
@@ -178,9 +178,9 @@ Public Class TopLogin
                 If Not jTCP.SendQuery("Login") Then Throw New Exception(jTCP.ErrData)
                 If jTCP.InDataHash.ContainsKey("Отказ") Then Throw New Exception(jTCP.InDataHash("Отказ"))
                 Me.Dispatcher.Invoke(Sub() DescrBlock.Text = "Авторизация успешна!")
-                Dim ckb As Boolean? = Nothing
-                Me.Dispatcher.Invoke(Sub() ckb = SaveJoinData.IsChecked)
-                If ckb = True Then
+                Dim saveChecked As Boolean? = Nothing
+                Me.Dispatcher.Invoke(Sub() saveChecked = SaveJoinData.IsChecked)
+                If saveChecked = True Then
                     Dim SL As String = ""
                     Me.Dispatcher.Invoke(Sub() SL = Login.Text)
                     SetParameter("last_login", SL)
@@ -299,8 +299,8 @@ Public Class TopLogin
     End Sub
 
     Private Sub NextFButton_Click(sender As Object) Handles NextFButton.Click
-        Dim StSt As String = NextFButton.Tag.ToString
-        Select Case StSt
+        Dim stage As String = NextFButton.Tag.ToString
+        Select Case stage
             Case "1"
                 If _LoginReStatus = False Then LoginForgot.Background = Brushes.Bisque
                 If _LoginReStatus = False Then
@@ -328,7 +328,7 @@ Public Class TopLogin
         ErrorBlock2.Text = ""
         LoadAnim2.StartAnimation()
         NextFButton.Enable = False
-        Select Case StSt
+        Select Case stage
             Case "1"
                 LoginForgot.IsEnabled = False
                 DescrBlock2.Text = "Проверка данных..."
@@ -342,7 +342,7 @@ Public Class TopLogin
         End Select
         'Выполняем подключение
         Dim jTCP As New LoadUpdTCP
-        Select Case StSt
+        Select Case stage
             Case "1"
                 jTCP.DataQuery.TryAdd("Логин", LoginForgot.Text)
             Case "2"
@@ -356,7 +356,7 @@ Public Class TopLogin
             Try
                 If Not jTCP.SendQuery("RePassword") Then Throw New Exception(jTCP.ErrData)
                 If jTCP.InDataHash.ContainsKey("Отказ") Then Throw New Exception(jTCP.InDataHash("Отказ"))
-                Select Case StSt
+                Select Case stage
                     Case "1"
                         If jTCP.InDataHash.ContainsKey("XMail") Then Throw New Exception(jTCP.InDataHash("XMail"))
                         Me.Dispatcher.Invoke(
@@ -390,7 +390,7 @@ Public Class TopLogin
                 End Select
             Catch ex As Exception
                 If String.IsNullOrEmpty(jTCP.ErrData) Then Console.WriteConsole("Ошибка 67: Ошибка при восстановлении пароля. Причина - " & ex.Message, 1, 0)
-                Select Case StSt
+                Select Case stage
                     Case "1"
                         Me.Dispatcher.Invoke(
                             Sub()
