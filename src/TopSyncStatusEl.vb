@@ -140,12 +140,12 @@ Public Class TopSyncStatusEl
                         For Each parr In getBlockFromMessages(ClientTCPSyncSetts.InDataHash("Данные"), Chr(3))
                             ' Parameters.Item throws for a name not already present. The exception
                             ' ends the whole sync as an error.
-                            Dim Nextstro = Parameters.Item(parr.Item("Переменная"))
-                            Nextstro.Value = parr.Item("Значение")
+                            Dim param = Parameters.Item(parr.Item("Переменная"))
+                            param.Value = parr.Item("Значение")
                             ' A date that does not parse also throws and ends the sync as an
                             ' error.
-                            Nextstro.DateChanged = Double.Parse(parr.Item("Дата изменения"), ICult)
-                            Parameters.Item(parr.Item("Переменная")) = Nextstro
+                            param.DateChanged = Double.Parse(parr.Item("Дата изменения"), ICult)
+                            Parameters.Item(parr.Item("Переменная")) = param
                         Next
 
                     End If
