@@ -18,20 +18,20 @@ Public Class El_VideoPleer
 
     Public Sub LoadImage(R As Byte, P As Byte, M As Integer, U As Integer, NFile As String)
 
-        Dim STet = New TCPFile(loadDescr)
-        AddHandler STet.LoadCompleted, Async Sub(sender As TCPFile)
+        Dim videoFile = New TCPFile(loadDescr)
+        AddHandler videoFile.LoadCompleted, Async Sub(sender As TCPFile)
                                            ' Media is opened on a completed load, fresh or
                                            ' already cached, or on ErrorExec status.
-                                           If STet.NowStatus = TypeEvent.LoadCompleteEquals Or STet.NowStatus = TypeEvent.LoadComplete Or sender.NowStatus = TypeEvent.ErrorExec Then
+                                           If videoFile.NowStatus = TypeEvent.LoadCompleteEquals Or videoFile.NowStatus = TypeEvent.LoadComplete Or sender.NowStatus = TypeEvent.ErrorExec Then
                                                ' Runs through the Dispatcher so loadDescr is
                                                ' changed on the UI thread.
                                                Me.Dispatcher.Invoke(Sub() Me.loadDescr.Text = "")
 
-                                               Await Media.Open(New Uri(STet.FData.LocalPathFile))
+                                               Await Media.Open(New Uri(videoFile.FData.LocalPathFile))
 
                                            End If
                                        End Sub
-        STet.Load(BufferTCPFiles, R, P, U, M, NFile, True)
+        videoFile.Load(BufferTCPFiles, R, P, U, M, NFile, True)
     End Sub
 
     Private Sub Button_Click(sender As Object, e As RoutedEventArgs)
