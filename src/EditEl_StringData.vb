@@ -161,12 +161,12 @@ Public Class EditEl_StringData
     Public Sub SetFastChoices(Choices() As String)
         If Choices.Length > 0 Then
             FastChoiceContextMenu = New ContextMenu()
-            Dim TImI As MenuItem
+            Dim choiceItem As MenuItem
             For Each item In Choices
-                TImI = New MenuItem()
-                TImI.Header = item
-                FastChoiceContextMenu.Items.Add(TImI)
-                AddHandler TImI.Click, Sub(sender, e)
+                choiceItem = New MenuItem()
+                choiceItem.Header = item
+                FastChoiceContextMenu.Items.Add(choiceItem)
+                AddHandler choiceItem.Click, Sub(sender, e)
                                            Text = DirectCast(sender, MenuItem).Header.ToString
                                        End Sub
             Next
