@@ -68,14 +68,14 @@ Module ModBDFunctions
             ' when authorised, but the event is raised either way.
             If Not Parameters(ParamName).isLocal Then
                 If UserClient.AutorizationStatus Then
-                    Dim tcplud As New LoadUpdTCP
-                    tcplud.DataQuery.TryAdd("Переменная", ParamName)
-                    tcplud.DataQuery.TryAdd("Значение", IntValue.ToString)
+                    Dim setQuery As New LoadUpdTCP
+                    setQuery.DataQuery.TryAdd("Переменная", ParamName)
+                    setQuery.DataQuery.TryAdd("Значение", IntValue.ToString)
                     ' The old value is restored before throwing, so on a server error the method
                     ' returns the previous value.
-                    If tcplud.SendQuery("SetUParameter") = False Then myDataVariable.Value = oldvalue : Parameters(ParamName) = myDataVariable : Throw New ArgumentException("Ошибка 17: Сервер прислал - " & tcplud.ErrData)
+                    If setQuery.SendQuery("SetUParameter") = False Then myDataVariable.Value = oldvalue : Parameters(ParamName) = myDataVariable : Throw New ArgumentException("Ошибка 17: Сервер прислал - " & setQuery.ErrData)
                     ' The server's reply sets the change date, parsed with ICult.
-                    myDataVariable.DateChanged = Double.Parse(tcplud.InDataHash("Дата изменения"), ICult)
+                    myDataVariable.DateChanged = Double.Parse(setQuery.InDataHash("Дата изменения"), ICult)
                     Parameters(ParamName) = myDataVariable
                 End If
                 RaiseEvent ChangeVariableCompleted(ParamName, IntValue)
