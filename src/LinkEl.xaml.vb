@@ -898,14 +898,14 @@ Public Class LinkEl : Inherits UserControl
                                                      ' cleared only at the end of this work item.
                                                      Me.Dispatcher.Invoke(New Action(Sub() EditStartOrCancel()))
 
-                                                     Dim ErrLING As String = ""
+                                                     Dim errText As String = ""
                                                      ' Links_GetLinkData returns an empty dictionary,
                                                      ' never Nothing, when it fails. In that case
                                                      ' LinkData is left empty and only the error text is
                                                      ' shown.
-                                                     LinkData = Links_GetLinkData(CInt(LinkData("Номер ссылки")), ErrLING)
-                                                     If Not String.IsNullOrEmpty(ErrLING) Then
-                                                         Me.Dispatcher.Invoke(Sub() ErrBlock.ShowMessage(ErrLING, 0, Nothing))
+                                                     LinkData = Links_GetLinkData(CInt(LinkData("Номер ссылки")), errText)
+                                                     If Not String.IsNullOrEmpty(errText) Then
+                                                         Me.Dispatcher.Invoke(Sub() ErrBlock.ShowMessage(errText, 0, Nothing))
                                                      Else
                                                          ' Passing True reloads the screenshot panel with the
                                                          ' saved count, so the newly uploaded images appear.
@@ -967,19 +967,19 @@ Public Class LinkEl : Inherits UserControl
 
 
         Try
-            Dim SShot As LoadUpdTCP
-            SShot = New LoadUpdTCP()
-            SShot.DataQuery.TryAdd("Раздел", Razdel.ToString)
-            SShot.DataQuery.TryAdd("Подраздел", Podrazdel.ToString)
-            SShot.DataQuery.TryAdd("Код материала", MaterialID.ToString)
-            SShot.DataQuery.TryAdd("Номер ссылки", LinkNum.ToString)
-            SShot.DataQuery.TryAdd("Дополнительная", CStr(DopLink))
+            Dim deleteQuery As LoadUpdTCP
+            deleteQuery = New LoadUpdTCP()
+            deleteQuery.DataQuery.TryAdd("Раздел", Razdel.ToString)
+            deleteQuery.DataQuery.TryAdd("Подраздел", Podrazdel.ToString)
+            deleteQuery.DataQuery.TryAdd("Код материала", MaterialID.ToString)
+            deleteQuery.DataQuery.TryAdd("Номер ссылки", LinkNum.ToString)
+            deleteQuery.DataQuery.TryAdd("Дополнительная", CStr(DopLink))
             ' True is returned only after the server accepts the delete. Query failures and
             ' exceptions both return False after showing a message.
-            If SShot.SendQuery("DeleteLinkData") Then
+            If deleteQuery.SendQuery("DeleteLinkData") Then
             Else
-                Console.WriteConsole("Ссылка не удалена. " + SShot.ErrData, 1, 0)
-                Me.Dispatcher.Invoke(Sub() GlobalMessageEl.ShowMessage("Ссылка не удалена. " + SShot.ErrData, "Ошибка FS Visio", 1, 0, "", 0))
+                Console.WriteConsole("Ссылка не удалена. " + deleteQuery.ErrData, 1, 0)
+                Me.Dispatcher.Invoke(Sub() GlobalMessageEl.ShowMessage("Ссылка не удалена. " + deleteQuery.ErrData, "Ошибка FS Visio", 1, 0, "", 0))
                 Return False
             End If
         Catch ex As Exception
