@@ -111,23 +111,23 @@ Public Class A_LC_Profile
         End If
 
         If UserClient.ConnectStatus = True Then
-            Dim q1 = New LoadUpdTCP
-            q1.DataQuery.TryAdd("Код", IDFrom.ToString)
+            Dim profileQuery = New LoadUpdTCP
+            profileQuery.DataQuery.TryAdd("Код", IDFrom.ToString)
             ' On a failed query only WaitBlock changes, so the content panel remains hidden.
-            If q1.SendQuery("Profile") = False Then
-                Dispatcher.Invoke(Sub() WaitBlock.Text = "Не удалось загрузить профиль. " & q1.ErrData)
+            If profileQuery.SendQuery("Profile") = False Then
+                Dispatcher.Invoke(Sub() WaitBlock.Text = "Не удалось загрузить профиль. " & profileQuery.ErrData)
             Else
                 ' These markers are checked by presence alone. Either one stops the load before
                 ' myData is assigned.
-                If q1.InDataHash.ContainsKey("Нет профиля") Then
+                If profileQuery.InDataHash.ContainsKey("Нет профиля") Then
                     Dispatcher.Invoke(Sub() WaitBlock.Text = "Не удалось загрузить профиль. Такого пользователя не существует. Возможно, он был удален.")
                     Exit Sub
                 End If
-                If q1.InDataHash.ContainsKey("Мы гость") Then
+                If profileQuery.InDataHash.ContainsKey("Мы гость") Then
                     Dispatcher.Invoke(Sub() WaitBlock.Text = "Вы не авторизованы. Пройдите авторизацию или зарегистрируйтесь для получения доступа к профилю, наведя курсор мыши на значок ""U"" в верхнем правом углу.")
                     Exit Sub
                 End If
-                myData = q1.InDataHash
+                myData = profileQuery.InDataHash
                 ' On a repeat load after saving, the editor is already set up. Panels that an
                 ' earlier load hid for empty values are made visible again here, because the fill
                 ' code below only ever hides them.
