@@ -313,7 +313,7 @@ Public Class A_LC_Profile
         End If
     End Sub
 
-    Private Sub EditProfile_Click(sEnder As Object, e As RoutedEventArgs) Handles EditButton.Click
+    Private Sub EditProfile_Click(sender As Object, e As RoutedEventArgs) Handles EditButton.Click
         ' Stays disabled until the return animation in EditProfileCancel_Click completes, so the
         ' slide cannot be started twice.
         EditButton.IsEnabled = False
@@ -347,7 +347,7 @@ Public Class A_LC_Profile
                                                    Dispatcher.Invoke(Sub() EditProfileCancel_Click(Nothing, Nothing))
                                                End Sub)
     End Sub
-    Public Sub EditProfileCancel_Click(sEnder As Object, e As RoutedEventArgs)
+    Public Sub EditProfileCancel_Click(sender As Object, e As RoutedEventArgs)
         EditPanel.CancelButton.IsEnabled = False
         EditPanel.AcceptButton.IsEnabled = False
         ScrollContent.Visibility = Windows.Visibility.Visible
@@ -379,14 +379,14 @@ Public Class A_LC_Profile
         RemoveHandler GlobalMainWindow.PROptionSelectGrid.OptionPodrazdelChecked, AddressOf RemoveMyHandlers
     End Sub
 
-    Private Sub myTexts_MouseEnter(sEnder As Object, e As MouseEventArgs) Handles PublicMaterialsCount.MouseEnter, FriendsCount.MouseEnter
-        CType(sEnder, TextBlock).Foreground = Brushes.LightSteelBlue
+    Private Sub myTexts_MouseEnter(sender As Object, e As MouseEventArgs) Handles PublicMaterialsCount.MouseEnter, FriendsCount.MouseEnter
+        CType(sender, TextBlock).Foreground = Brushes.LightSteelBlue
     End Sub
-    Private Sub myTexts_MouseLeave(sEnder As Object, e As MouseEventArgs) Handles PublicMaterialsCount.MouseLeave, FriendsCount.MouseLeave
-        CType(sEnder, TextBlock).Foreground = CType(sEnder, TextBlock).Tag
+    Private Sub myTexts_MouseLeave(sender As Object, e As MouseEventArgs) Handles PublicMaterialsCount.MouseLeave, FriendsCount.MouseLeave
+        CType(sender, TextBlock).Foreground = CType(sender, TextBlock).Tag
     End Sub
 
-    Private Sub myFriendsCount_MouseDown(sEnder As Object, e As MouseButtonEventArgs) Handles FriendsCount.MouseDown
+    Private Sub myFriendsCount_MouseDown(sender As Object, e As MouseButtonEventArgs) Handles FriendsCount.MouseDown
         ' Guests get a notice instead of the friends list.
         If UserClient.AutorizationStatus = False Then
             Dispatcher.Invoke(Sub() GlobalMessageEl.ShowMessage("Просматривать друзей разрешается только авторизованным пользователям :)", "Информация FS Visio", 2, 0, "", 0))
