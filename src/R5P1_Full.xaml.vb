@@ -151,22 +151,22 @@ Public Class R5P1_Full
         Site.Editor = StatusEditor
     End Sub
     Public Function CheckErrorsOnData() As String
-        Dim e As String = ""
+        Dim Errors As String = ""
         ' Each problem is added with a leading line break, so the result is an empty string when
         ' nothing is missing. The caller appends it straight after its own message text. The
         ' placeholder strings compared here count as "not filled", the same as an empty field.
-        If MyName.Text = "Укажите название" Or String.IsNullOrEmpty(MyName.Text) Then e &= vbCrLf & "Укажите название программы"
-        If String.IsNullOrEmpty(Genre.TextData) Then e &= vbCrLf & "Не выбрано ни одной категории материала"
-        If Descr.Text = "Добавьте описание к материалу" Or String.IsNullOrEmpty(Descr.Text) Then e &= vbCrLf & "Нет описания программы"
-        If FuncProg.Text = "Расскажите о ключевых функциях программы" Or String.IsNullOrEmpty(FuncProg.Text) Then e &= vbCrLf & "Нет описания основных возможностей программы"
-        If Logo.Count = 0 Then e &= vbCrLf & "Нет логотипа у материала"
-        If Systems.Text = "Неизвестно" Or String.IsNullOrEmpty(Systems.Text) Then e &= vbCrLf & "Не указана система, для которой разработана программа"
-        If Lang.Text = "Неизвестно" Or String.IsNullOrEmpty(Lang.Text) Then e &= vbCrLf & "Укажите язык интерфейса программы"
-        If Licence.Text = "Неизвестно" Or String.IsNullOrEmpty(Licence.Text) Then e &= vbCrLf & "Укажите тип лицензии ПО"
-        If Creator.Text = "Неизвестно" Or String.IsNullOrEmpty(Creator.Text) Then e &= vbCrLf & "Не указан разработчик"
-        If Site.Text = "Неизвестно" Or String.IsNullOrEmpty(Site.Text) Then e &= vbCrLf & "Не указан сайт программы"
-        If ScreenShots.Count = 0 Then e &= vbCrLf & "Добавьте скриншоты к материалу"
-        Return e
+        If MyName.Text = "Укажите название" Or String.IsNullOrEmpty(MyName.Text) Then Errors &= vbCrLf & "Укажите название программы"
+        If String.IsNullOrEmpty(Genre.TextData) Then Errors &= vbCrLf & "Не выбрано ни одной категории материала"
+        If Descr.Text = "Добавьте описание к материалу" Or String.IsNullOrEmpty(Descr.Text) Then Errors &= vbCrLf & "Нет описания программы"
+        If FuncProg.Text = "Расскажите о ключевых функциях программы" Or String.IsNullOrEmpty(FuncProg.Text) Then Errors &= vbCrLf & "Нет описания основных возможностей программы"
+        If Logo.Count = 0 Then Errors &= vbCrLf & "Нет логотипа у материала"
+        If Systems.Text = "Неизвестно" Or String.IsNullOrEmpty(Systems.Text) Then Errors &= vbCrLf & "Не указана система, для которой разработана программа"
+        If Lang.Text = "Неизвестно" Or String.IsNullOrEmpty(Lang.Text) Then Errors &= vbCrLf & "Укажите язык интерфейса программы"
+        If Licence.Text = "Неизвестно" Or String.IsNullOrEmpty(Licence.Text) Then Errors &= vbCrLf & "Укажите тип лицензии ПО"
+        If Creator.Text = "Неизвестно" Or String.IsNullOrEmpty(Creator.Text) Then Errors &= vbCrLf & "Не указан разработчик"
+        If Site.Text = "Неизвестно" Or String.IsNullOrEmpty(Site.Text) Then Errors &= vbCrLf & "Не указан сайт программы"
+        If ScreenShots.Count = 0 Then Errors &= vbCrLf & "Добавьте скриншоты к материалу"
+        Return Errors
     End Function
 
     ''' <summary>
@@ -176,19 +176,19 @@ Public Class R5P1_Full
     ''' what else is filled in.
     ''' </summary>
     Public Function GetPercentData() As Byte
-        Dim e As Byte = 100
+        Dim Percent As Byte = 100
         If MyName.Text = "Укажите название" Or String.IsNullOrEmpty(MyName.Text) Then Return 0
-        If Descr.Text = "Добавьте описание к материалу" Or String.IsNullOrEmpty(Descr.Text) Then e -= 18
-        If FuncProg.Text = "Расскажите о ключевых функциях программы" Or String.IsNullOrEmpty(FuncProg.Text) Then e -= 8
-        If Systems.Text = "Неизвестно" Or String.IsNullOrEmpty(Systems.Text) Then e -= 10
-        If Lang.Text = "Неизвестно" Or String.IsNullOrEmpty(Lang.Text) Then e -= 10
-        If Licence.Text = "Неизвестно" Or String.IsNullOrEmpty(Licence.Text) Then e -= 7
-        If Creator.Text = "Неизвестно" Or String.IsNullOrEmpty(Creator.Text) Then e -= 7
-        If Site.Text = "Неизвестно" Or String.IsNullOrEmpty(Site.Text) Then e -= 7
-        If String.IsNullOrEmpty(Genre.TextData) Then e -= 17
-        If ScreenShots.Count = 0 Then e -= 8
-        If Logo.Count = 0 Then e -= 8
-        Return e
+        If Descr.Text = "Добавьте описание к материалу" Or String.IsNullOrEmpty(Descr.Text) Then Percent -= 18
+        If FuncProg.Text = "Расскажите о ключевых функциях программы" Or String.IsNullOrEmpty(FuncProg.Text) Then Percent -= 8
+        If Systems.Text = "Неизвестно" Or String.IsNullOrEmpty(Systems.Text) Then Percent -= 10
+        If Lang.Text = "Неизвестно" Or String.IsNullOrEmpty(Lang.Text) Then Percent -= 10
+        If Licence.Text = "Неизвестно" Or String.IsNullOrEmpty(Licence.Text) Then Percent -= 7
+        If Creator.Text = "Неизвестно" Or String.IsNullOrEmpty(Creator.Text) Then Percent -= 7
+        If Site.Text = "Неизвестно" Or String.IsNullOrEmpty(Site.Text) Then Percent -= 7
+        If String.IsNullOrEmpty(Genre.TextData) Then Percent -= 17
+        If ScreenShots.Count = 0 Then Percent -= 8
+        If Logo.Count = 0 Then Percent -= 8
+        Return Percent
     End Function
     Public Function CheckData() As ConcurrentDictionary(Of String, String)
         Dim PercentComplite As Byte
