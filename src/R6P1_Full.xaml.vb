@@ -221,23 +221,23 @@ Public Class R6P1_Full
     End Sub
 
     Public Function CheckErrorsOnData() As String
-        Dim A As String = ""
+        Dim Errors As String = ""
         ' Each problem adds a line that starts with a newline, so the text can be appended
         ' straight after a sentence. An empty result means no problems were found.
-        If MyName.Text = "Укажите название" Or String.IsNullOrEmpty(MyName.Text) Then A &= vbNewLine & "Укажите название материала"
-        If String.IsNullOrEmpty(Genre.TextData) Then A &= vbNewLine & "Не выбрано ни одной категории материала"
-        If Logo.Count = 0 Then A &= vbNewLine & "Нет логотипа у материала"
+        If MyName.Text = "Укажите название" Or String.IsNullOrEmpty(MyName.Text) Then Errors &= vbNewLine & "Укажите название материала"
+        If String.IsNullOrEmpty(Genre.TextData) Then Errors &= vbNewLine & "Не выбрано ни одной категории материала"
+        If Logo.Count = 0 Then Errors &= vbNewLine & "Нет логотипа у материала"
         ' The placeholder "Неизвестно" counts the same as an empty field here and in
         ' GetPercentData.
-        If Author.Text = "Неизвестно" Or String.IsNullOrEmpty(Author.Text) Then A &= vbNewLine & "Не указан автор"
-        If License.Text = "Неизвестно" Or String.IsNullOrEmpty(License.Text) Then A &= vbNewLine & "Укажите лицензию материала"
-        If Orientation.Text = "Неизвестно" Or String.IsNullOrEmpty(Orientation.Text) Then A &= vbNewLine & "Не указана ориентация изображения"
-        If SizePixel.Text = "Неизвестно" Or String.IsNullOrEmpty(SizePixel.Text) Then A &= vbNewLine & "Не указан размер изображения"
-        If Fon.Text = "Неизвестно" Or String.IsNullOrEmpty(Fon.Text) Then A &= vbNewLine & "Укажите сведения о фоне"
-        If LinkSource.Text = "Неизвестно" Or String.IsNullOrEmpty(LinkSource.Text) Then A &= vbNewLine & "Укажите адрес первоисточника"
-        If DataSource.Text = "Неизвестно" Or String.IsNullOrEmpty(DataSource.Text) Then A &= vbNewLine & "Укажите дату создания изображения"
-        If ScreenShots.Count = 0 Then A &= vbNewLine & "Добавьте дополнительные изображения"
-        Return A
+        If Author.Text = "Неизвестно" Or String.IsNullOrEmpty(Author.Text) Then Errors &= vbNewLine & "Не указан автор"
+        If License.Text = "Неизвестно" Or String.IsNullOrEmpty(License.Text) Then Errors &= vbNewLine & "Укажите лицензию материала"
+        If Orientation.Text = "Неизвестно" Or String.IsNullOrEmpty(Orientation.Text) Then Errors &= vbNewLine & "Не указана ориентация изображения"
+        If SizePixel.Text = "Неизвестно" Or String.IsNullOrEmpty(SizePixel.Text) Then Errors &= vbNewLine & "Не указан размер изображения"
+        If Fon.Text = "Неизвестно" Or String.IsNullOrEmpty(Fon.Text) Then Errors &= vbNewLine & "Укажите сведения о фоне"
+        If LinkSource.Text = "Неизвестно" Or String.IsNullOrEmpty(LinkSource.Text) Then Errors &= vbNewLine & "Укажите адрес первоисточника"
+        If DataSource.Text = "Неизвестно" Or String.IsNullOrEmpty(DataSource.Text) Then Errors &= vbNewLine & "Укажите дату создания изображения"
+        If ScreenShots.Count = 0 Then Errors &= vbNewLine & "Добавьте дополнительные изображения"
+        Return Errors
     End Function
 
     Public Function GetPercentData() As Byte
