@@ -217,23 +217,23 @@ Public Class R7P2_Full
     ''' string means nothing is missing.
     ''' </summary>
     Public Function CheckErrorsOnData() As String
-        Dim stra As String = ""
-        If Year.MyDateOA = 0 Then stra &= vbNewLine & "Не указана дата выхода игры"
+        Dim Errors As String = ""
+        If Year.MyDateOA = 0 Then Errors &= vbNewLine & "Не указана дата выхода игры"
         ' These fixed texts are placeholder strings and count as empty, the same as in
         ' GetPercentData.
-        If MyName.Text = "Укажите название" Or String.IsNullOrEmpty(MyName.Text) Then stra &= vbNewLine & "Укажите название игры"
-        If String.IsNullOrEmpty(Genre.TextData) Then stra &= vbNewLine & "Не выбрано ни одного жанра материала"
-        If Platform.Text = "Неизвестно" Or String.IsNullOrEmpty(Platform.Text) Then stra &= vbNewLine & "Укажите платформу"
-        If Descr.Text = "Добавьте описание к материалу" Or String.IsNullOrEmpty(Descr.Text) Then stra &= vbNewLine & "Нет игрового описания"
-        If Logo.Count = 0 Then stra &= vbNewLine & "Нет логотипа у материала"
-        If Osob.Text = "Не указано" Or String.IsNullOrEmpty(Osob.Text) Then stra &= vbNewLine & "Не указаны игровые особенности"
-        If Izdat.Text = "Неизвестно" Or String.IsNullOrEmpty(Izdat.Text) Then stra &= vbNewLine & "Укажите издательство"
-        If Creator.Text = "Неизвестно" Or String.IsNullOrEmpty(Creator.Text) Then stra &= vbNewLine & "Не указан разработчик"
-        If Age.Text = "Неизвестно" Or String.IsNullOrEmpty(Age.Text) Then stra &= vbNewLine & "Укажите возрастные ограничения"
-        If Multiplayer.Players = 255 Then stra &= vbNewLine & "Укажите наличие мультиплеера"
-        If ScreenShots.Count = 0 Then stra &= vbNewLine & "Добавьте скриншоты к игре"
+        If MyName.Text = "Укажите название" Or String.IsNullOrEmpty(MyName.Text) Then Errors &= vbNewLine & "Укажите название игры"
+        If String.IsNullOrEmpty(Genre.TextData) Then Errors &= vbNewLine & "Не выбрано ни одного жанра материала"
+        If Platform.Text = "Неизвестно" Or String.IsNullOrEmpty(Platform.Text) Then Errors &= vbNewLine & "Укажите платформу"
+        If Descr.Text = "Добавьте описание к материалу" Or String.IsNullOrEmpty(Descr.Text) Then Errors &= vbNewLine & "Нет игрового описания"
+        If Logo.Count = 0 Then Errors &= vbNewLine & "Нет логотипа у материала"
+        If Osob.Text = "Не указано" Or String.IsNullOrEmpty(Osob.Text) Then Errors &= vbNewLine & "Не указаны игровые особенности"
+        If Izdat.Text = "Неизвестно" Or String.IsNullOrEmpty(Izdat.Text) Then Errors &= vbNewLine & "Укажите издательство"
+        If Creator.Text = "Неизвестно" Or String.IsNullOrEmpty(Creator.Text) Then Errors &= vbNewLine & "Не указан разработчик"
+        If Age.Text = "Неизвестно" Or String.IsNullOrEmpty(Age.Text) Then Errors &= vbNewLine & "Укажите возрастные ограничения"
+        If Multiplayer.Players = 255 Then Errors &= vbNewLine & "Укажите наличие мультиплеера"
+        If ScreenShots.Count = 0 Then Errors &= vbNewLine & "Добавьте скриншоты к игре"
 
-        Return stra
+        Return Errors
     End Function
     ''' <summary>
     ''' Scores completeness from 100 down. A missing name returns 0 at once, without calling
