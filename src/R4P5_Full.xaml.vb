@@ -251,22 +251,22 @@ Public Class R4P5_Full
     ''' = 79. It reads controls, so it must run on the UI thread.
     ''' </summary>
     Function GetPercentData() As Byte
-        Dim pr As Byte = 100
+        Dim perc As Byte = 100
         If MyName.Text = "Укажите название" Or String.IsNullOrEmpty(MyName.Text) Then
             Return 0
         Else
-            If CreateDate.MyDateOA = 0 Then pr = pr - 5
-            If Author.Text = "Неизвестно" Or String.IsNullOrEmpty(Author.Text) Then pr = pr - 5
-            If Resolutions.Text = "Неизвестно" Or String.IsNullOrEmpty(Resolutions.Text) Then pr = pr - 7
-            If Fps.Text = "Неизвестно" Or String.IsNullOrEmpty(Fps.Text) Then pr = pr - 8
-            If Alpha.Text = "Неизвестно" Or String.IsNullOrEmpty(Alpha.Text) Then pr = pr - 8
-            If Cycle.Text = "Неизвестно" Or String.IsNullOrEmpty(Cycle.Text) Then pr = pr - 8
-            If Times.Text = "Неизвестно" Or String.IsNullOrEmpty(Times.Text) Then pr = pr - 4
-            If Codec.Text = "Неизвестно" Or String.IsNullOrEmpty(Codec.Text) Then pr = pr - 3
-            If LinkSource.Text = "Неизвестно" Or String.IsNullOrEmpty(LinkSource.Text) Then pr = pr - 3
-            If String.IsNullOrEmpty(Genre.TextData) Then pr = pr - 14
-            If ScreenShots.Count = 0 Then pr = pr - 7
-            Return pr
+            If CreateDate.MyDateOA = 0 Then perc = perc - 5
+            If Author.Text = "Неизвестно" Or String.IsNullOrEmpty(Author.Text) Then perc = perc - 5
+            If Resolutions.Text = "Неизвестно" Or String.IsNullOrEmpty(Resolutions.Text) Then perc = perc - 7
+            If Fps.Text = "Неизвестно" Or String.IsNullOrEmpty(Fps.Text) Then perc = perc - 8
+            If Alpha.Text = "Неизвестно" Or String.IsNullOrEmpty(Alpha.Text) Then perc = perc - 8
+            If Cycle.Text = "Неизвестно" Or String.IsNullOrEmpty(Cycle.Text) Then perc = perc - 8
+            If Times.Text = "Неизвестно" Or String.IsNullOrEmpty(Times.Text) Then perc = perc - 4
+            If Codec.Text = "Неизвестно" Or String.IsNullOrEmpty(Codec.Text) Then perc = perc - 3
+            If LinkSource.Text = "Неизвестно" Or String.IsNullOrEmpty(LinkSource.Text) Then perc = perc - 3
+            If String.IsNullOrEmpty(Genre.TextData) Then perc = perc - 14
+            If ScreenShots.Count = 0 Then perc = perc - 7
+            Return perc
         End If
 
     End Function
@@ -277,10 +277,10 @@ Public Class R4P5_Full
     ''' through Dispatcher.Invoke, so this may be called from a worker thread.
     ''' </summary>
     Function CheckData() As ConcurrentDictionary(Of String, String)
-        Dim pr As Byte
-        Dispatcher.Invoke(Sub() pr = GetPercentData)
-        If pr < MDClass.CommonElFull.EditPanelParams.Priority Then
-            Dispatcher.Invoke(Sub() GlobalMessageEl.ShowMessage("Для такого приоритета проверки необходимо указать больше информации о материале:" & CheckErrorsOnData() & vbCrLf & vbCrLf & "Текущий процент заполнения данными - " & pr, "Сохранение материала", 2, 0, "", 0))
+        Dim perc As Byte
+        Dispatcher.Invoke(Sub() perc = GetPercentData)
+        If perc < MDClass.CommonElFull.EditPanelParams.Priority Then
+            Dispatcher.Invoke(Sub() GlobalMessageEl.ShowMessage("Для такого приоритета проверки необходимо указать больше информации о материале:" & CheckErrorsOnData() & vbCrLf & vbCrLf & "Текущий процент заполнения данными - " & perc, "Сохранение материала", 2, 0, "", 0))
 
             Return Nothing
         End If
