@@ -159,13 +159,13 @@ Public Class R4P2_Full
     ''' handle that case.
     ''' </summary>
     Public Function CheckData() As Concurrent.ConcurrentDictionary(Of String, String)
-        Dim pv As Byte
-        Dispatcher.Invoke(Sub() pv = GetPercentData())
-        If pv < MDClass.CommonElFull.EditPanelParams.Priority Then
+        Dim perc As Byte
+        Dispatcher.Invoke(Sub() perc = GetPercentData())
+        If perc < MDClass.CommonElFull.EditPanelParams.Priority Then
             ' CheckErrorsOnData is called inside the Invoke because it reads the controls. Each of
             ' its lines starts with a line break, so the list begins on a new line after the
             ' colon.
-            Dispatcher.Invoke(Sub() GlobalMessageEl.ShowMessage("Для такого приоритета проверки необходимо указать больше информации о материале:" & CheckErrorsOnData() & vbCrLf & vbCrLf & "Текущий процент заполнения данными - " & pv, "Сохранение материала", 2, 0, "", 0))
+            Dispatcher.Invoke(Sub() GlobalMessageEl.ShowMessage("Для такого приоритета проверки необходимо указать больше информации о материале:" & CheckErrorsOnData() & vbCrLf & vbCrLf & "Текущий процент заполнения данными - " & perc, "Сохранение материала", 2, 0, "", 0))
             Return Nothing
         End If
 
