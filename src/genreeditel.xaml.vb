@@ -111,19 +111,19 @@ Public Class GenreEditEl
     Public Sub Me_MouseLeave(sender As Object, e As System.Windows.Input.MouseEventArgs) Handles Me.MouseLeave
         ' Resets the stroke to Black rather than to any XAML value.
         IndRect.Stroke = Brushes.Black
-        Dim aniC As ColorAnimation = New ColorAnimation()
-        aniC.Duration = TimeSpan.FromSeconds(0.5)
+        Dim colorAnim As ColorAnimation = New ColorAnimation()
+        colorAnim.Duration = TimeSpan.FromSeconds(0.5)
         If IsExclusive Then
-            aniC.To = Color.FromRgb(150, 200, 255)
-            aniC.From = Color.FromRgb(120, 80, 190)
+            colorAnim.To = Color.FromRgb(150, 200, 255)
+            colorAnim.From = Color.FromRgb(120, 80, 190)
         Else
-            aniC.To = Color.FromRgb(233, 255, 255)
-            aniC.From = Color.FromRgb(0, 185, 185)
+            colorAnim.To = Color.FromRgb(233, 255, 255)
+            colorAnim.From = Color.FromRgb(0, 185, 185)
         End If
         ' A new brush is needed because shared brushes such as Brushes.White are frozen and cannot
         ' be animated.
         Dim brush = New SolidColorBrush()
-        brush.BeginAnimation(SolidColorBrush.ColorProperty, aniC)
+        brush.BeginAnimation(SolidColorBrush.ColorProperty, colorAnim)
         DescrMenu.Foreground = brush
     End Sub
 
