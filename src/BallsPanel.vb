@@ -183,10 +183,10 @@ Public Class TopMenuEl
         cAnimTitle.AutoReverse = True
         cAnimTitle.EasingFunction = New SineEase()
         cAnimTitle.RepeatBehavior = RepeatBehavior.Forever
-        Dim mmio As New SolidColorBrush
-        mmio.BeginAnimation(SolidColorBrush.ColorProperty, cAnimTitle)
+        Dim titleBrush As New SolidColorBrush
+        titleBrush.BeginAnimation(SolidColorBrush.ColorProperty, cAnimTitle)
         For Each e As MenuItem In Me.Items
-            e.Foreground = mmio
+            e.Foreground = titleBrush
         Next
     End Sub
 End Class
