@@ -226,7 +226,7 @@ Public Class ForumAmethyst
 				Dim itm As ConcurrentDictionary(Of String, String) = elem
 			
 				Dim LoadingGrid As Grid = Nothing
-				Dim AddC As TCPImage = Nothing
+				Dim avatar As TCPImage = Nothing
 				Dim NewStack As StackPanel = Nothing
 				Dim ItemTB As TextBlock = Nothing
 			
@@ -242,22 +242,22 @@ Public Class ForumAmethyst
 				' shown at the top.
 				Me.Dispatcher.Invoke(New Action(Sub() Me.StackMsg.Children.Insert(0, LoadingGrid)))
 			
-				Me.Dispatcher.Invoke(New Action(Sub() AddC = New TCPImage With {
+				Me.Dispatcher.Invoke(New Action(Sub() avatar = New TCPImage With {
 				                                	.Height = 70,
 				                                	.Width = 70
 				                                }))
 				' "0" shows the bundled placeholder, "-1" asks for the image "uAv", and any other
 				' value is passed on as the image name.
 				If itm("Аватар") = "0" Then
-					Me.Dispatcher.Invoke(New Action(Sub() AddC.SetImage(New Uri("/TalmeLin;component/Images/Design/NoAvatar.png", UriKind.Relative), 0)))
+					Me.Dispatcher.Invoke(New Action(Sub() avatar.SetImage(New Uri("/TalmeLin;component/Images/Design/NoAvatar.png", UriKind.Relative), 0)))
 				ElseIf itm("Аватар") = "-1" Then
 					' A missing key or a non-numeric user code throws here. The Catch below then
 					' stops the loop and leaves the messages already added on screen.
-					AddC.LoadImage(6, 4, 0, CInt(itm("Код пользователя")), "uAv", 0)
+					avatar.LoadImage(6, 4, 0, CInt(itm("Код пользователя")), "uAv", 0)
 				Else
-					AddC.LoadImage(6, 4, 0, CInt(itm("Код пользователя")), itm("Аватар"), 0)
+					avatar.LoadImage(6, 4, 0, CInt(itm("Код пользователя")), itm("Аватар"), 0)
 				End If
-				Me.Dispatcher.Invoke(New Action(Sub() LoadingGrid.Children.Add(AddC)))
+				Me.Dispatcher.Invoke(New Action(Sub() LoadingGrid.Children.Add(avatar)))
 			
 				Me.Dispatcher.Invoke(New Action(Sub() NewStack = New StackPanel With {.Margin = New Thickness(10, 0, 0, 0)}))
 				Me.Dispatcher.Invoke(New Action(Sub() Grid.SetColumn(NewStack, 1)))
