@@ -168,23 +168,23 @@ Public Class UserAutorizationPanel
     Private Sub Button_Join(sender As Object, e As RoutedEventArgs) Handles JoinBtn.Click
         ' Starts transparent so A_ShowUI can fade it in. The blur stays until the dialog raises
         ' Closing.
-        Dim Jn As New TopLogin With {.Opacity = 0}
+        Dim loginForm As New TopLogin With {.Opacity = 0}
         GlobalMainWindow.AllBlurGrid.Show(TimeSpan.FromSeconds(0.3))
-        AddHandler Jn.Closing, Sub()
+        AddHandler loginForm.Closing, Sub()
                                    GlobalMainWindow.AllBlurGrid.Hide(TimeSpan.FromSeconds(0.2))
                                End Sub
-        GlobalMainWindow.GeneralGrid.Children.Add(Jn)
-        A_ShowUI(Jn, 0.3, -1)
+        GlobalMainWindow.GeneralGrid.Children.Add(loginForm)
+        A_ShowUI(loginForm, 0.3, -1)
     End Sub
 
     Private Sub Button_Register(sender As Object, e As RoutedEventArgs) Handles RegBtn.Click
-        Dim Jn As New TopRegister With {.Opacity = 0}
+        Dim registerForm As New TopRegister With {.Opacity = 0}
         GlobalMainWindow.AllBlurGrid.Show(TimeSpan.FromSeconds(0.3))
-        AddHandler Jn.Closing, Sub()
+        AddHandler registerForm.Closing, Sub()
                                    GlobalMainWindow.AllBlurGrid.Hide(TimeSpan.FromSeconds(0.2))
                                End Sub
-        GlobalMainWindow.GeneralGrid.Children.Add(Jn)
-        A_ShowUI(Jn, 0.3, -1)
+        GlobalMainWindow.GeneralGrid.Children.Add(registerForm)
+        A_ShowUI(registerForm, 0.3, -1)
     End Sub
 
     Private Sub Button_Profile(sender As Object, e As RoutedEventArgs) Handles Profile.Click
