@@ -610,10 +610,10 @@ Module ModFS
         Return FlashBrush
     End Function
     Public Function ConvertForegroundToColor(Foreground As Object) As Color
-        Dim cover As New BrushConverter
-        Dim BrObj = CType(cover.ConvertFrom(Foreground), Brush)
-        If TypeOf BrObj Is SolidColorBrush Then
-            Dim FlashBrush As SolidColorBrush = BrObj
+        Dim converter As New BrushConverter
+        Dim foregroundBrush = CType(converter.ConvertFrom(Foreground), Brush)
+        If TypeOf foregroundBrush Is SolidColorBrush Then
+            Dim FlashBrush As SolidColorBrush = foregroundBrush
             Return FlashBrush.Color
         Else
             Return Colors.Black
@@ -622,19 +622,19 @@ Module ModFS
 #End Region
     Public Sub UncompressFile(ByVal path As String)
         Dim fs As FileStream = File.OpenRead(path)
-        Dim sfs As FileStream = File.Create(path & ".uf")
+        Dim outFile As FileStream = File.Create(path & ".uf")
         Dim buffer As Byte() = New Byte(4096) {}
         Try
         Using filestream As GZipStream = New GZipStream(fs, CompressionMode.Decompress)
             Dim i = filestream.Read(buffer, 0, buffer.Length)
             Do While i > 0
-                sfs.Write(buffer, 0, i)
+                outFile.Write(buffer, 0, i)
                 i = filestream.Read(buffer, 0, buffer.Length)
             Loop
         End Using
         Finally
         fs.Close()
-        sfs.Close()
+        outFile.Close()
         End Try
     End Sub
     ''' <summary>
