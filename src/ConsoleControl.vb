@@ -1136,18 +1136,18 @@ Public Class ConsoleControl
             WriteConsole("Использовано потоков загрузки - " & BufferTCPFiles.LoadThreadsBusy & " / " & Parameters("load_threads").Value)
             Dim DebLine = ""
             Dim oddline = True
-            Dim envline = 1
+            Dim entryNumber = 1
             For Each val As FileWorkTCP.TCPFile In BufferTCPFiles.LoadFilesStack
                 ' A blank line is inserted before every odd-numbered entry, so queued files appear
                 ' in pairs. Each entry reads "n) section.subsection.user.material.name".
                 If oddline Then DebLine &= vbCrLf
                 If String.IsNullOrEmpty(DebLine) Then
-                    DebLine &= envline & ") " & val.FData.Razdel & "." & val.FData.Podrazdel & "." & val.FData.UserID & "." & val.FData.MaterialID & "." & val.FData.NameFile
+                    DebLine &= entryNumber & ") " & val.FData.Razdel & "." & val.FData.Podrazdel & "." & val.FData.UserID & "." & val.FData.MaterialID & "." & val.FData.NameFile
                 Else
-                    DebLine &= vbCrLf & envline & ") " & val.FData.Razdel & "." & val.FData.Podrazdel & "." & val.FData.UserID & "." & val.FData.MaterialID & "." & val.FData.NameFile
+                    DebLine &= vbCrLf & entryNumber & ") " & val.FData.Razdel & "." & val.FData.Podrazdel & "." & val.FData.UserID & "." & val.FData.MaterialID & "." & val.FData.NameFile
                 End If
                 oddline = Not oddline
-                envline += 1
+                entryNumber += 1
             Next
             If String.IsNullOrEmpty(DebLine) Then
                 WriteConsole("Стек на загрузку пуст.")
@@ -1156,16 +1156,16 @@ Public Class ConsoleControl
             End If
             DebLine = ""
             oddline = True
-            envline = 1
+            entryNumber = 1
             For Each val As KeyValuePair(Of Byte, FileWorkTCP.TCPFile) In BufferTCPFiles.LoadFilesClasses
                 If oddline Then DebLine &= vbCrLf
                 If String.IsNullOrEmpty(DebLine) Then
-                    DebLine &= envline & ") " & val.Value.FData.Razdel & "." & val.Value.FData.Podrazdel & "." & val.Value.FData.UserID & "." & val.Value.FData.MaterialID & "." & val.Value.FData.NameFile
+                    DebLine &= entryNumber & ") " & val.Value.FData.Razdel & "." & val.Value.FData.Podrazdel & "." & val.Value.FData.UserID & "." & val.Value.FData.MaterialID & "." & val.Value.FData.NameFile
                 Else
-                    DebLine &= vbCrLf & envline & ") " & val.Value.FData.Razdel & "." & val.Value.FData.Podrazdel & "." & val.Value.FData.UserID & "." & val.Value.FData.MaterialID & "." & val.Value.FData.NameFile
+                    DebLine &= vbCrLf & entryNumber & ") " & val.Value.FData.Razdel & "." & val.Value.FData.Podrazdel & "." & val.Value.FData.UserID & "." & val.Value.FData.MaterialID & "." & val.Value.FData.NameFile
                 End If
                 oddline = Not oddline
-                envline += 1
+                entryNumber += 1
             Next
             If String.IsNullOrEmpty(DebLine) Then
                 WriteConsole("Активные потоки загрузки пусты.")
