@@ -18,12 +18,12 @@ Public Class A_LC_Messages
                                               End Sub
         AddHandler ActionPanel("Close").Click, Sub()
                                                    ModFS.GlobalMainWindow.OptionRazdel_GridContent.Children.Remove(Me)
-                                                   Dim curt = ModFS.GlobalMainWindow.OptionTop_Path.Text
+                                                   Dim topPath = ModFS.GlobalMainWindow.OptionTop_Path.Text
                                                    ' Cuts the path back to just before the last " >>"
                                                    ' segment, so "A >> B" becomes "A". The path must
                                                    ' contain " >>", otherwise LastIndexOf gives -1 and
                                                    ' Remove throws.
-                                                   ModFS.GlobalMainWindow.OptionTop_Path.Text = curt.Remove(curt.LastIndexOf(" >>"))
+                                                   ModFS.GlobalMainWindow.OptionTop_Path.Text = topPath.Remove(topPath.LastIndexOf(" >>"))
                                                End Sub
 
     End Sub
