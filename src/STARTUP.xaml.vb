@@ -70,8 +70,7 @@ Public Class STARTUP
             'Запуск проверок предустановленных программ и настроек ===========================================================
             Dim pName As String = Process.GetCurrentProcess().ProcessName
             Dim counter As Integer = 0
-            Dim Ducts As Process() = Process.GetProcesses
-            For Each p As Process In Ducts
+            For Each p As Process In Process.GetProcesses
                 If p.ProcessName.Contains(pName) Then
                     Math.Max(Interlocked.Increment(counter), counter - 1)
                     If counter > 1 Then
