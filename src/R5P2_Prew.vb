@@ -110,9 +110,8 @@ Public Class R5P2_Prew
     End Sub
 
     Private Sub Prew_MouseLeftButtonDown(sender As Object, e As Input.MouseButtonEventArgs) Handles Me.MouseLeftButtonDown
-        Dim el = e.OriginalSource
         ' Clicks on elements carrying a Tag are left to those elements and open no full page.
-        If CType(el, FrameworkElement).Tag IsNot Nothing Then Exit Sub
+        If CType(e.OriginalSource, FrameworkElement).Tag IsNot Nothing Then Exit Sub
 
         CType(My.Application.MainWindow, MainWindow).Razdel_Grid.Children.Add(MDClass.CreateFull())
         Console.WriteConsole($"Показ образа '{MDClass.Data("Название")}'", 0)
