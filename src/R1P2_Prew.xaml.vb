@@ -67,8 +67,7 @@ Public Class R1P2_Prew
 
         If ModFS.Parameters("in_midprshow").Value = 1 Then
             Dispatcher.Invoke(New Action(Sub()
-                                             Dim B1 As New TextBlock With {.FontFamily = New FontFamily("Courier New"), .FontSize = getVSize(12), .FontWeight = FontWeights.Bold, .Margin = New Thickness(0, 0, 10, 0), .Foreground = Brushes.Peru, .Text = "[id=" & MDClass.MaterialID & "]"}
-                                             InfoPanel.Children.Add(B1)
+                                             InfoPanel.Children.Add(New TextBlock With {.FontFamily = New FontFamily("Courier New"), .FontSize = getVSize(12), .FontWeight = FontWeights.Bold, .Margin = New Thickness(0, 0, 10, 0), .Foreground = Brushes.Peru, .Text = "[id=" & MDClass.MaterialID & "]"})
                                          End Sub))
         End If
 
