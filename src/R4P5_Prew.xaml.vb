@@ -28,8 +28,7 @@ Me.Dispatcher.Invoke(Sub()
 ' The id label is shown only when in_midprshow equals 1.
 If Parameters("in_midprshow").Value = 1 Then
     Me.Dispatcher.Invoke(Sub()
-                       Dim tx = New TextBlock With {.FontFamily = New FontFamily("Courier New"), .FontSize = getVSize(12), .FontWeight = FontWeights.Bold, .Margin = New Thickness(0, 0, 10, 0), .Foreground = Brushes.Peru, .Text = "[id=" & MDClass.MaterialID & "]"}
-                             InfoPanel.Children.Add(tx)
+                             InfoPanel.Children.Add(New TextBlock With {.FontFamily = New FontFamily("Courier New"), .FontSize = getVSize(12), .FontWeight = FontWeights.Bold, .Margin = New Thickness(0, 0, 10, 0), .Foreground = Brushes.Peru, .Text = "[id=" & MDClass.MaterialID & "]"})
 End Sub)
 End If
 
