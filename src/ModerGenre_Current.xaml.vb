@@ -65,8 +65,7 @@ Public Class ModerGenre_Current
                 isLock = False
             Else
                 GlobalDownMessageEl.SetMessage("ModerDelGenre", "Удаление элемента", 10, 235, 255, 240)
-                Dim qr = New System.Threading.WaitCallback(AddressOf DelGenreThr)
-                System.Threading.ThreadPool.QueueUserWorkItem(qr)
+                System.Threading.ThreadPool.QueueUserWorkItem(AddressOf DelGenreThr)
             End If
         End If
     End Sub
@@ -197,8 +196,7 @@ Public Class ModerGenre_Current
                 End If
             End If
             GlobalDownMessageEl.SetMessage("ModerEditGenre", "Изменение элемента", 10, 235, 255, 240)
-            Dim qr = New System.Threading.WaitCallback(Sub() EditGenreThr(newName, newParent))
-            System.Threading.ThreadPool.QueueUserWorkItem(qr)
+            System.Threading.ThreadPool.QueueUserWorkItem(Sub() EditGenreThr(newName, newParent))
         End If
     End Sub
     ''' <summary>
