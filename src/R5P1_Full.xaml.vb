@@ -69,8 +69,7 @@ Public Class R5P1_Full
                                              ' The material name is stored before the path is
                                              ' refreshed, so UpdatePath can use it.
                                              GlobalRPM.MaterialName = MDClass.Data("Название")
-                                             Dim F = Sub() GlobalRPM.UpdatePath()
-                                             Dispatcher.Invoke(F)
+                                             Dispatcher.Invoke(Sub() GlobalRPM.UpdatePath())
                                              Me.Dispatcher.Invoke(Sub()
                                                                       Title.Text = MaterialTitle
                                                                       TopGenre.Text = MDClass.Data("Тематика")
