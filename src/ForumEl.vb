@@ -513,8 +513,7 @@ Public Class ForumEl
 
             Using response As HttpWebResponse = request.GetResponse
                 Using responseStream As New IO.StreamReader(response.GetResponseStream, Text.Encoding.UTF8)
-                    Dim pageRequested = responseStream.ReadToEnd()
-                    Return pageRequested
+                    Return responseStream.ReadToEnd()
                 End Using
             End Using
         Catch ex As Exception
@@ -545,8 +544,7 @@ Public Class ForumEl
                         meCookies = response.Headers("Set-Cookie")
                     End If
 
-                    Dim pageRequested = responseStream.ReadToEnd()
-                    Return pageRequested
+                    Return responseStream.ReadToEnd()
                 End Using
             End Using
         Catch ex As Exception
