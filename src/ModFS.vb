@@ -439,8 +439,7 @@ Module ModFS
     Public Function getDataVersions(Data As String) As Concurrent.ConcurrentDictionary(Of String, String)
         Try
             Dim NewVersions As New Concurrent.ConcurrentDictionary(Of String, String)
-            Dim spl = Split(Data, vbCrLf)
-            For Each sp In spl
+            For Each sp In Split(Data, vbCrLf)
                 If Not String.IsNullOrEmpty(sp.Trim) Then
                     If Not NewVersions.ContainsKey(Split(sp, " = ")(0)) Then NewVersions.TryAdd(Split(sp, " = ")(0).Trim, Split(sp, " = ")(1).Trim)
                 End If
