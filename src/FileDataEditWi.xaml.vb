@@ -102,12 +102,10 @@ Public Class FileDataEditWi
     ''' </summary>
     Private Sub getDatesOfPaths(PathStr As String)
         If FileIO.FileSystem.DirectoryExists(PathStr) Then
-            Dim mpaths As String() = FileIO.FileSystem.GetDirectories(PathStr).ToArray
-            For Each mpath In mpaths
+            For Each mpath In FileIO.FileSystem.GetDirectories(PathStr)
                 getDatesOfPaths(mpath)
             Next
-            Dim mfiles As String() = FileIO.FileSystem.GetFiles(PathStr).ToArray
-            For Each ffile In mfiles
+            For Each ffile In FileIO.FileSystem.GetFiles(PathStr)
                 Dim mfinfo As IO.FileInfo = FileIO.FileSystem.GetFileInfo(ffile)
                 Dim nameOfExt As String
                 If DataOfExt.ContainsKey(mfinfo.Extension) Then
