@@ -68,8 +68,7 @@ Public Class LinkEditWi
             ' Only the first dropped file is used. A drop without file data throws here and ends
             ' in the catch below.
             Dim files() As String = CType(e.Data.GetData(DataFormats.FileDrop), String())
-            Dim Path As String = files(0)
-            GetFilePath(Path)
+            GetFilePath(files(0))
         Catch ex As Exception
             TalmeLin.Console.WriteConsole("Ошибка 72: Действие автоматического подсчета размера и добавления ссылки до конца не выполнено. Причина - " & ex.Message, 1, 0)
             TalmeLin.GlobalMessageEl.ShowMessage("Ошибка 72: Действие автоматического подсчета размера и добавления ссылки до конца не выполнено.", "Ошибка FS Visio", 1, 0, "", 0)
