@@ -99,8 +99,7 @@ Public Class LinkPanelEl
         Else
             ' The "Данные" field holds several records joined by ChrW(3), and each one becomes its
             ' own dictionary.
-            Dim B = getBlockFromMessages(LUTCP.InDataHash("Данные"), ChrW(3))
-            For Each AA In B
+            For Each AA In getBlockFromMessages(LUTCP.InDataHash("Данные"), ChrW(3))
                 Result.Add(AA)
             Next
             Return Result
