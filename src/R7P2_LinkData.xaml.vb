@@ -24,8 +24,7 @@ Public Class R7P2_LinkData
         tb4.FontSize = getVSize(tb4.FontSize)
         SoundLangOff.FontSize = getVSize(SoundLangOff.FontSize)
         ' A stored value of 0 turns automatic marking off; any other value turns it on.
-        Dim _sw = If(Parameters("in_automarks").Value = 0, False, True)
-        DopInfo.AutoMarking = _sw
+        DopInfo.AutoMarking = If(Parameters("in_automarks").Value = 0, False, True)
         Region.SetFastChoices({"PAL", "NTSC", "NTSC-J"})
         TextLang.SetFastChoices({"Русский", "Английский", "Русский, Английский"})
         SoundLang.SetFastChoices({"Русский", "Английский", "Русский, Английский"})
