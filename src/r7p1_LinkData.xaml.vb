@@ -23,8 +23,7 @@ Public Class R7P1_LinkData
         tb1.FontSize = getVSize(tb1.FontSize)
         tb2.FontSize = getVSize(tb2.FontSize)
         ' Any non-zero in_automarks turns on auto-marking for the three free-text fields.
-        Dim val = Parameters.Item("in_automarks").Value
-        Dim st As Boolean = If(val = 0, False, True)
+        Dim st As Boolean = If(Parameters.Item("in_automarks").Value = 0, False, True)
         DLCInfo.AutoMarking = st
         InstallInfo.AutoMarking = st
         DopInfo.AutoMarking = st
