@@ -279,10 +279,9 @@ Public Class R6P2_Full
         Dispatcher.Invoke(Sub()
                               perc = GetPercentData()
                           End Sub)
-        Dim _pr As Byte = MDClass.CommonElFull.EditPanelParams.Priority
         ' The check is strict. With priority 80, a name, and only software (-15) and size (-5)
         ' missing, the score is exactly 80 and the save goes ahead.
-        If perc < _pr Then
+        If perc < MDClass.CommonElFull.EditPanelParams.Priority Then
             Dispatcher.Invoke(Sub()
                                   GlobalMessageEl.ShowMessage("Для такого приоритета проверки необходимо указать больше информации о материале:" & CheckErrorsOnData() & vbNewLine & vbNewLine & "Текущий процент заполнения данными - " & perc, "Сохранение материала", 2, 0, "", 0)
                               End Sub)
