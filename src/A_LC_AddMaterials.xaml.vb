@@ -364,8 +364,7 @@ Public Class A_LC_AddMaterials
             ' OnMaterialAdded matches each by the same property.
             selectPR = CType(sender, Button_AddMaterialsEl).Title
             PRSelect.Text = "Выбран подраздел """ & selectPR & """"
-            Dim count As String = CType(sender, Button_AddMaterialsEl).myCountItem.Text
-            PRCount.Text = "Количество ваших материалов в подразделе - " & count
+            PRCount.Text = "Количество ваших материалов в подразделе - " & CType(sender, Button_AddMaterialsEl).myCountItem.Text
 
             ' Only one form is open at a time, so picking a subsection replaces the previous one.
             MaterialsStack.Children.Clear()
