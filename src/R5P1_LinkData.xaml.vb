@@ -131,7 +131,7 @@ Partial Public Class R5P1_LinkData
     ''' </summary>
     Public Function GetData(ByVal Dict As System.Collections.Concurrent.ConcurrentDictionary(Of String, String)) As System.Collections.Concurrent.ConcurrentDictionary(Of String, String)
         Dict.TryAdd("Версия", Me.VersionProg.Text)
-        Dict.TryAdd("Размер", CType(Me.SizeTop.NewSize.ToString, String))
+        Dict.TryAdd("Размер", Me.SizeTop.NewSize.ToString)
         Dict.TryAdd("Система", Me.Systems.Text)
         Dict.TryAdd("Количество скриншотов", Me.ScrPanel.Count.ToString)
         Dict.TryAdd("Системные требования", Me.SysDescr.Text)
