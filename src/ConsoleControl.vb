@@ -298,7 +298,7 @@ Public Class ConsoleControl
                               ' Type selects the colour: 1 is LightCoral for errors, 2 is Bisque
                               ' for echoes and prompts, 3 is Aquamarine, and 0 keeps the default
                               ' white. A Size of 0 keeps the default font size.
-                              If Type = 1 Then ConsoleParagraph.Inlines.LastInline.Foreground = Brushes.LightCoral
+                              If Type = MsgType.Error Then ConsoleParagraph.Inlines.LastInline.Foreground = Brushes.LightCoral
                               If Type = 2 Then ConsoleParagraph.Inlines.LastInline.Foreground = Brushes.Bisque
                               If Type = 3 Then ConsoleParagraph.Inlines.LastInline.Foreground = Brushes.Aquamarine
                               ConsoleFlow.Blocks.Add(ConsoleParagraph)
