@@ -89,9 +89,9 @@ Public Class MessageVisioEl
             ' A TopColor above 3 leaves the title foreground unchanged.
             Case 0
                 wwin.TitleMsg.Foreground = Brushes.WhiteSmoke
-            Case 1
+            Case VarMessageBox.Icon.Error
                 wwin.TitleMsg.Foreground = New SolidColorBrush(Color.FromRgb(255, 192, 192))
-            Case 2
+            Case VarMessageBox.Icon.Warning
                 wwin.TitleMsg.Foreground = New SolidColorBrush(Color.FromRgb(255, 255, 192))
             Case 3
                 wwin.TitleMsg.Foreground = New SolidColorBrush(Color.FromRgb(192, 255, 215))
