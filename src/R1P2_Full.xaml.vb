@@ -65,9 +65,9 @@ Public Class R1P2_Full
                                          End Sub)
 
                     ' Empty fields hide their panels in view mode, and filled ones show them.
-                    If MDClass.Data("Описание") = "" Then Me.Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Collapsed) Else Me.Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Visible)
-                    If MDClass.Data("Список композиций") = "" Then Me.Dispatcher.Invoke(Sub() CompListPanel.Visibility = Visibility.Collapsed) Else Me.Dispatcher.Invoke(Sub() CompListPanel.Visibility = Visibility.Visible)
-                    If MDClass.Data("Дополнительная информация") = "" Then Me.Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Collapsed) Else Me.Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Visible)
+                    Me.Dispatcher.Invoke(Sub() DescrPanel.Visibility = If(MDClass.Data("Описание") = "", Visibility.Collapsed, Visibility.Visible))
+                    Me.Dispatcher.Invoke(Sub() CompListPanel.Visibility = If(MDClass.Data("Список композиций") = "", Visibility.Collapsed, Visibility.Visible))
+                    Me.Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = If(MDClass.Data("Дополнительная информация") = "", Visibility.Collapsed, Visibility.Visible))
 
 
                     If MDClass.Data.ContainsKey("Рейтинг") Then
@@ -86,13 +86,13 @@ Public Class R1P2_Full
                                              Duration.Init(MDClass.Data("Продолжительность"), 1)
                                          End Sub)
 
-                    If String.IsNullOrEmpty(MDClass.Data("Тематика")) Then Me.Dispatcher.Invoke(Sub() GenrePanel.Visibility = Visibility.Collapsed) Else Me.Dispatcher.Invoke(Sub() GenrePanel.Visibility = Visibility.Visible)
+                    Me.Dispatcher.Invoke(Sub() GenrePanel.Visibility = If(String.IsNullOrEmpty(MDClass.Data("Тематика")), Visibility.Collapsed, Visibility.Visible))
                     ' In VB, comparing a string with "" is also true for Nothing.
-                    If MDClass.Data("Исполнитель") = "" Then Me.Dispatcher.Invoke(Sub() SingerGroupPanel.Visibility = Visibility.Collapsed) Else Me.Dispatcher.Invoke(Sub() SingerGroupPanel.Visibility = Visibility.Visible)
-                    If MDClass.Data("Год релиза") = "" Then Me.Dispatcher.Invoke(Sub() YearPanel.Visibility = Visibility.Collapsed) Else Me.Dispatcher.Invoke(Sub() YearPanel.Visibility = Visibility.Visible)
-                    If MDClass.Data("Треков") = "" Then Me.Dispatcher.Invoke(Sub() TrackCountPanel.Visibility = Visibility.Collapsed) Else Me.Dispatcher.Invoke(Sub() TrackCountPanel.Visibility = Visibility.Visible)
+                    Me.Dispatcher.Invoke(Sub() SingerGroupPanel.Visibility = If(MDClass.Data("Исполнитель") = "", Visibility.Collapsed, Visibility.Visible))
+                    Me.Dispatcher.Invoke(Sub() YearPanel.Visibility = If(MDClass.Data("Год релиза") = "", Visibility.Collapsed, Visibility.Visible))
+                    Me.Dispatcher.Invoke(Sub() TrackCountPanel.Visibility = If(MDClass.Data("Треков") = "", Visibility.Collapsed, Visibility.Visible))
                     ' Duration is stored as text, and "0" means no duration was set.
-                    If MDClass.Data("Продолжительность") = "0" Then Me.Dispatcher.Invoke(Sub() DurationPanel.Visibility = Visibility.Collapsed) Else Me.Dispatcher.Invoke(Sub() DurationPanel.Visibility = Visibility.Visible)
+                    Me.Dispatcher.Invoke(Sub() DurationPanel.Visibility = If(MDClass.Data("Продолжительность") = "0", Visibility.Collapsed, Visibility.Visible))
                     ScreenShots.Init(MDClass.Razdel, MDClass.Podrazdel, MDClass.Data("Код добавившего"), MDClass.MaterialID, MDClass.Data("Количество скриншотов"), 160, "")
 
                     BufferTCPFiles.ResetFilesPriority()

@@ -63,15 +63,9 @@ Public Class R2P3_Full
                                                                       DateAdded.Text = DateTime.FromOADate(Double.Parse(MDClass.Data("Дата изменения"), ICult)).ToString("dd MMMM yyyy")
                                                                   End Sub)
                                              ' An empty author hides the panel.
-                                             If MDClass.Data("Автор") = "" Then
-                                                 Me.Dispatcher.Invoke(Sub()
-                                                                          AutorPanel.Visibility = Visibility.Collapsed
-                                                                      End Sub)
-                                             Else
-                                                 Me.Dispatcher.Invoke(Sub()
-                                                                          AutorPanel.Visibility = Visibility.Visible
-                                                                      End Sub)
-                                             End If
+                                             Me.Dispatcher.Invoke(Sub()
+                                                                      AutorPanel.Visibility = If(MDClass.Data("Автор") = "", Visibility.Collapsed, Visibility.Visible)
+                                                                  End Sub)
                                              Me.Dispatcher.Invoke(Sub()
                                                                       Genre.Init(MDClass.Data("Тематика"), MDClass.Razdel, MDClass.Podrazdel)
                                                                   End Sub)

@@ -81,9 +81,9 @@ Public Class R5P1_Full
                                                                       OtherInfo.Text = MDClass.Data("Дополнительная информация")
                                                                   End Sub)
                                              ' Empty sections are hidden here.
-                                             If MDClass.Data("Описание") = "" Then Me.Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Hidden) Else Me.Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Visible)
-                                             If MDClass.Data("Возможности") = "" Then Me.Dispatcher.Invoke(Sub() FuncProgPanel.Visibility = Visibility.Hidden) Else Me.Dispatcher.Invoke(Sub() FuncProgPanel.Visibility = Visibility.Visible)
-                                             If MDClass.Data("Дополнительная информация") = "" Then Me.Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Hidden) Else Me.Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Visible)
+                                             Me.Dispatcher.Invoke(Sub() DescrPanel.Visibility = If(MDClass.Data("Описание") = "", Visibility.Hidden, Visibility.Visible))
+                                             Me.Dispatcher.Invoke(Sub() FuncProgPanel.Visibility = If(MDClass.Data("Возможности") = "", Visibility.Hidden, Visibility.Visible))
+                                             Me.Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = If(MDClass.Data("Дополнительная информация") = "", Visibility.Hidden, Visibility.Visible))
 
                                              'Мнение посетителей
                                              If MDClass.Data.ContainsKey("Рейтинг") Then
@@ -102,11 +102,11 @@ Public Class R5P1_Full
                                                                       Creator.Text = MDClass.Data("Разработчик")
                                                                       Site.Text = MDClass.Data("Сайт")
                                                                   End Sub)
-                                             If String.IsNullOrEmpty(MDClass.Data("Тематика")) Then Me.Dispatcher.Invoke(Sub() GenrePanel.Visibility = Visibility.Hidden) Else Me.Dispatcher.Invoke(Sub() GenrePanel.Visibility = Visibility.Visible)
-                                             If MDClass.Data("Система") = "" Then Me.Dispatcher.Invoke(Sub() SystemsPanel.Visibility = Visibility.Hidden) Else Me.Dispatcher.Invoke(Sub() SystemsPanel.Visibility = Visibility.Visible)
-                                             If MDClass.Data("Язык") = "" Then Me.Dispatcher.Invoke(Sub() LangPanel.Visibility = Visibility.Hidden) Else Me.Dispatcher.Invoke(Sub() LangPanel.Visibility = Visibility.Visible)
-                                             If MDClass.Data("Разработчик") = "" Then Me.Dispatcher.Invoke(Sub() CreatorPanel.Visibility = Visibility.Hidden) Else Me.Dispatcher.Invoke(Sub() CreatorPanel.Visibility = Visibility.Visible)
-                                             If MDClass.Data("Сайт") = "" Then Me.Dispatcher.Invoke(Sub() SitePanel.Visibility = Visibility.Hidden) Else Me.Dispatcher.Invoke(Sub() SitePanel.Visibility = Visibility.Visible)
+                                             Me.Dispatcher.Invoke(Sub() GenrePanel.Visibility = If(String.IsNullOrEmpty(MDClass.Data("Тематика")), Visibility.Hidden, Visibility.Visible))
+                                             Me.Dispatcher.Invoke(Sub() SystemsPanel.Visibility = If(MDClass.Data("Система") = "", Visibility.Hidden, Visibility.Visible))
+                                             Me.Dispatcher.Invoke(Sub() LangPanel.Visibility = If(MDClass.Data("Язык") = "", Visibility.Hidden, Visibility.Visible))
+                                             Me.Dispatcher.Invoke(Sub() CreatorPanel.Visibility = If(MDClass.Data("Разработчик") = "", Visibility.Hidden, Visibility.Visible))
+                                             Me.Dispatcher.Invoke(Sub() SitePanel.Visibility = If(MDClass.Data("Сайт") = "", Visibility.Hidden, Visibility.Visible))
                                              BufferTCPFiles.ResetFilesPriority()
                                          Catch ex As Exception
                                              Console.WriteConsole("Ошибка 155: Показ содержания материала в подразделе '" & getNameRorPR(GlobalRPM.Razdel, GlobalRPM.Podrazdel) & "' завершилось с ошибкой. Причина - " & ex.ToString, 1, 0)

@@ -71,26 +71,10 @@ Public Class R5P2_Full
                                                                End Sub)
                                              ' In VB, = "" is also true for Nothing, so a null
                                              ' field collapses its panel too.
-                                             If MDClass.Data("Описание") = "" Then
-                                                 Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Collapsed)
-                                             Else
-                                                 Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Visible)
-                                             End If
-                                             If MDClass.Data("Изменения") = "" Then
-                                                 Dispatcher.Invoke(Sub() FuncProgPanel.Visibility = Visibility.Collapsed)
-                                             Else
-                                                 Dispatcher.Invoke(Sub() FuncProgPanel.Visibility = Visibility.Visible)
-                                             End If
-                                             If MDClass.Data("Системные требования") = "" Then
-                                                 Dispatcher.Invoke(Sub() SysInfoPanel.Visibility = Visibility.Collapsed)
-                                             Else
-                                                 Dispatcher.Invoke(Sub() SysInfoPanel.Visibility = Visibility.Visible)
-                                             End If
-                                             If MDClass.Data("Дополнительная информация") = "" Then
-                                                 Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Collapsed)
-                                             Else
-                                                 Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Visible)
-                                             End If
+                                             Dispatcher.Invoke(Sub() DescrPanel.Visibility = If(MDClass.Data("Описание") = "", Visibility.Collapsed, Visibility.Visible))
+                                             Dispatcher.Invoke(Sub() FuncProgPanel.Visibility = If(MDClass.Data("Изменения") = "", Visibility.Collapsed, Visibility.Visible))
+                                             Dispatcher.Invoke(Sub() SysInfoPanel.Visibility = If(MDClass.Data("Системные требования") = "", Visibility.Collapsed, Visibility.Visible))
+                                             Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = If(MDClass.Data("Дополнительная информация") = "", Visibility.Collapsed, Visibility.Visible))
                                              ' Rating keys are read only when "Рейтинг" is
                                              ' present. An entry without rating data has the
                                              ' rating view hidden.
@@ -115,41 +99,13 @@ Public Class R5P2_Full
                                                                End Sub)
 
 
-                                             If String.IsNullOrEmpty(MDClass.Data("Тематика")) Then
-                                                 Dispatcher.Invoke(Sub() GenrePanel.Visibility = Visibility.Collapsed)
-                                             Else
-                                                 Dispatcher.Invoke(Sub() GenrePanel.Visibility = Visibility.Visible)
-                                             End If
-                                             If MDClass.Data("Разрядность") = "" Then
-                                                 Dispatcher.Invoke(Sub() SystemsBitPanel.Visibility = Visibility.Collapsed)
-                                             Else
-                                                 Dispatcher.Invoke(Sub() SystemsBitPanel.Visibility = Visibility.Visible)
-                                             End If
-                                             If MDClass.Data("Редакции") = "" Then
-                                                 Dispatcher.Invoke(Sub() SystemEditionsPanel.Visibility = Visibility.Collapsed)
-                                             Else
-                                                 Dispatcher.Invoke(Sub() SystemEditionsPanel.Visibility = Visibility.Visible)
-                                             End If
-                                             If MDClass.Data("Язык") = "" Then
-                                                 Dispatcher.Invoke(Sub() LangPanel.Visibility = Visibility.Collapsed)
-                                             Else
-                                                 Dispatcher.Invoke(Sub() LangPanel.Visibility = Visibility.Visible)
-                                             End If
-                                             If MDClass.Data("Разработчик") = "" Then
-                                                 Dispatcher.Invoke(Sub() CreatorPanel.Visibility = Visibility.Collapsed)
-                                             Else
-                                                 Dispatcher.Invoke(Sub() CreatorPanel.Visibility = Visibility.Visible)
-                                             End If
-                                             If MDClass.Data("Сборка от") = "" Then
-                                                 Dispatcher.Invoke(Sub() RepackFromPanel.Visibility = Visibility.Collapsed)
-                                             Else
-                                                 Dispatcher.Invoke(Sub() RepackFromPanel.Visibility = Visibility.Visible)
-                                             End If
-                                             If MDClass.Data("Сайт") = "" Then
-                                                 Dispatcher.Invoke(Sub() SitePanel.Visibility = Visibility.Collapsed)
-                                             Else
-                                                 Dispatcher.Invoke(Sub() SitePanel.Visibility = Visibility.Visible)
-                                             End If
+                                             Dispatcher.Invoke(Sub() GenrePanel.Visibility = If(String.IsNullOrEmpty(MDClass.Data("Тематика")), Visibility.Collapsed, Visibility.Visible))
+                                             Dispatcher.Invoke(Sub() SystemsBitPanel.Visibility = If(MDClass.Data("Разрядность") = "", Visibility.Collapsed, Visibility.Visible))
+                                             Dispatcher.Invoke(Sub() SystemEditionsPanel.Visibility = If(MDClass.Data("Редакции") = "", Visibility.Collapsed, Visibility.Visible))
+                                             Dispatcher.Invoke(Sub() LangPanel.Visibility = If(MDClass.Data("Язык") = "", Visibility.Collapsed, Visibility.Visible))
+                                             Dispatcher.Invoke(Sub() CreatorPanel.Visibility = If(MDClass.Data("Разработчик") = "", Visibility.Collapsed, Visibility.Visible))
+                                             Dispatcher.Invoke(Sub() RepackFromPanel.Visibility = If(MDClass.Data("Сборка от") = "", Visibility.Collapsed, Visibility.Visible))
+                                             Dispatcher.Invoke(Sub() SitePanel.Visibility = If(MDClass.Data("Сайт") = "", Visibility.Collapsed, Visibility.Visible))
                                              BufferTCPFiles.ResetFilesPriority()
                                          Catch ex As Exception
                                              Console.WriteConsole("Ошибка 155: Показ содержания материала в подразделе '" & getNameRorPR(GlobalRPM.Razdel, GlobalRPM.Podrazdel) & "' завершилось с ошибкой. Причина - " & ex.ToString, 1, 0)

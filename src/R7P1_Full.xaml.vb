@@ -107,10 +107,10 @@ Public Class R7P1_Full
                                                                    OtherInfo.Text = MDClass.Data("Дополнительная информация")
                                                                    SystemReq.Document = El_EditDescrBox.CreateFlowFromHTML(MDClass.Data("Системные"))
                                                                End Sub)
-                                             If MDClass.Data("Описание") = "" Then Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Collapsed) Else Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Visible)
-                                             If MDClass.Data("Особенности") = "" Then Dispatcher.Invoke(Sub() OsobPanel.Visibility = Visibility.Collapsed) Else Dispatcher.Invoke(Sub() OsobPanel.Visibility = Visibility.Visible)
-                                             If MDClass.Data("Дополнительная информация") = "" Then Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Collapsed) Else Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Visible)
-                                             If MDClass.Data("Системные") = "" Then Dispatcher.Invoke(Sub() SystemPanel.Visibility = Visibility.Collapsed) Else Dispatcher.Invoke(Sub() SystemPanel.Visibility = Visibility.Visible)
+                                             Dispatcher.Invoke(Sub() DescrPanel.Visibility = If(MDClass.Data("Описание") = "", Visibility.Collapsed, Visibility.Visible))
+                                             Dispatcher.Invoke(Sub() OsobPanel.Visibility = If(MDClass.Data("Особенности") = "", Visibility.Collapsed, Visibility.Visible))
+                                             Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = If(MDClass.Data("Дополнительная информация") = "", Visibility.Collapsed, Visibility.Visible))
+                                             Dispatcher.Invoke(Sub() SystemPanel.Visibility = If(MDClass.Data("Системные") = "", Visibility.Collapsed, Visibility.Visible))
                                              ScreenShots.Init(MDClass.Razdel, MDClass.Podrazdel, MDClass.Data("Код добавившего"), MDClass.MaterialID, MDClass.Data("Количество скриншотов"), 160, "")
                                              ' "1" flags a micro-trailer. The video is addressed
                                              ' by section 7, subsection 1, the uploader's id, the

@@ -79,21 +79,9 @@ Public Class R7P2_Full
                                   Osob.Text = MDClass.Data("Особенности")
                                   OtherInfo.Text = MDClass.Data("Дополнительная информация")
                               End Sub)
-            If MDClass.Data("Описание") = "" Then
-                Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Collapsed)
-            Else
-                Dispatcher.Invoke(Sub() DescrPanel.Visibility = Visibility.Visible)
-            End If
-            If MDClass.Data("Особенности") = "" Then
-                Dispatcher.Invoke(Sub() OsobPanel.Visibility = Visibility.Collapsed)
-            Else
-                Dispatcher.Invoke(Sub() OsobPanel.Visibility = Visibility.Visible)
-            End If
-            If MDClass.Data("Дополнительная информация") = "" Then
-                Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Collapsed)
-            Else
-                Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = Visibility.Visible)
-            End If
+            Dispatcher.Invoke(Sub() DescrPanel.Visibility = If(MDClass.Data("Описание") = "", Visibility.Collapsed, Visibility.Visible))
+            Dispatcher.Invoke(Sub() OsobPanel.Visibility = If(MDClass.Data("Особенности") = "", Visibility.Collapsed, Visibility.Visible))
+            Dispatcher.Invoke(Sub() OtherInfoPanel.Visibility = If(MDClass.Data("Дополнительная информация") = "", Visibility.Collapsed, Visibility.Visible))
             '-------Обновляем скриншоты
             ScreenShots.Init(MDClass.Razdel, MDClass.Podrazdel, CType(MDClass.Data("Код добавившего"), Integer), MDClass.MaterialID, CType(MDClass.Data("Количество скриншотов"), Byte), 160, "")
 
