@@ -18,6 +18,16 @@ Public Class El_EditDescrBox
         End Get
     End Property
 
+    ''' <summary>
+    ''' True when the document holds no text but white space; the full views hide the description
+    ''' panel then.
+    ''' </summary>
+    Public ReadOnly Property IsEmpty As Boolean
+        Get
+            Return String.IsNullOrWhiteSpace(New TextRange(Descr.Document.ContentStart, Descr.Document.ContentEnd).Text)
+        End Get
+    End Property
+
     Public Property sFontSize As Double
         Set(value As Double)
             Descr.FontSize = value

@@ -221,7 +221,7 @@ Public Class R4P4_Full
 
         Else
 
-            If String.IsNullOrWhiteSpace(New Documents.TextRange(Descr.Document.ContentStart, Descr.Document.ContentEnd).Text) Then Me.DescrPanel.Visibility = Visibility.Collapsed
+            If Descr.IsEmpty Then Me.DescrPanel.Visibility = Visibility.Collapsed
             If String.IsNullOrEmpty(OtherInfo.tData.Text) Then Me.OtherInfoPanel.Visibility = Visibility.Collapsed
 
             ' The genre panel is judged by DefaultText, while validation and scoring use TextData.

@@ -193,7 +193,7 @@ Public Class R4P5_Full
             CreateDatePanel.Visibility = Visibility.Visible
             LinkSourcePanel.Visibility = Visibility.Visible
         Else
-            If String.IsNullOrWhiteSpace(New Documents.TextRange(Descr.Document.ContentStart, Descr.Document.ContentEnd).Text) Then DescrPanel.Visibility = Visibility.Collapsed
+            If Descr.IsEmpty Then DescrPanel.Visibility = Visibility.Collapsed
             If String.IsNullOrEmpty(OtherInfo.tData.Text) Then OtherInfoPanel.Visibility = Visibility.Collapsed
             ' Genre is judged by DefaultText, while the other fields use tData.Text.
             If String.IsNullOrEmpty(Genre.DefaultText) Then GenrePanel.Visibility = Visibility.Collapsed

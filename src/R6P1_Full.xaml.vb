@@ -84,7 +84,7 @@ Public Class R6P1_Full
             ' In view mode this only collapses empty panels. Panels with data are made visible by
             ' ShowProc.
             If String.IsNullOrEmpty(MyName.tData.Text) Then NamePanel.Visibility = Visibility.Collapsed
-            If String.IsNullOrWhiteSpace(New Documents.TextRange(Descr.Document.ContentStart, Descr.Document.ContentEnd).Text) Then DescrPanel.Visibility = Visibility.Collapsed
+            If Descr.IsEmpty Then DescrPanel.Visibility = Visibility.Collapsed
 
             If String.IsNullOrEmpty(OtherInfo.tData.Text) Then OtherInfoPanel.Visibility = Visibility.Collapsed
             ' Genre is checked through DefaultText rather than tData.

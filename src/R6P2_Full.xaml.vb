@@ -200,7 +200,7 @@ Public Class R6P2_Full
             CreateDatePanel.Visibility = Visibility.Visible
             LinkSourcePanel.Visibility = Visibility.Visible
         Else
-            If String.IsNullOrWhiteSpace(New Documents.TextRange(Descr.Document.ContentStart, Descr.Document.ContentEnd).Text) Then DescrPanel.Visibility = Visibility.Collapsed
+            If Descr.IsEmpty Then DescrPanel.Visibility = Visibility.Collapsed
             If String.IsNullOrEmpty(OtherInfo.tData.Text) Then OtherInfoPanel.Visibility = Visibility.Collapsed
             If String.IsNullOrEmpty(Genre.DefaultText) Then GenrePanel.Visibility = Visibility.Collapsed
             If String.IsNullOrEmpty(Author.tData.Text) Then AuthorPanel.Visibility = Visibility.Collapsed

@@ -235,7 +235,7 @@ Public Class R7P1_Full
             YearRusPanel.Visibility = Visibility.Visible
             UserDescrPanel.Visibility = Visibility.Visible
         Else
-            If String.IsNullOrWhiteSpace(New Documents.TextRange(Descr.Document.ContentStart, Descr.Document.ContentEnd).Text) Then DescrPanel.Visibility = Visibility.Collapsed
+            If Descr.IsEmpty Then DescrPanel.Visibility = Visibility.Collapsed
             If String.IsNullOrEmpty(Osob.tData.Text) Then OsobPanel.Visibility = Visibility.Collapsed
             If String.IsNullOrWhiteSpace(New Documents.TextRange(SystemReq.Document.ContentStart, SystemReq.Document.ContentEnd).Text) Then SystemPanel.Visibility = Visibility.Collapsed
             If String.IsNullOrEmpty(OtherInfo.tData.Text) Then OtherInfoPanel.Visibility = Visibility.Collapsed
