@@ -3,7 +3,7 @@ Imports System.Windows
 Imports System.Windows.Input
 
 Public Class A_LC_Messages
-    Private _loadGen As Integer
+    Private LoadGeneration As Integer = 0
     Public Sub New()
         InitializeComponent()
         ' Add any initialization after the InitializeComponent() call.
@@ -30,7 +30,7 @@ Public Class A_LC_Messages
     Public Sub Init(Optional Page As Integer = 1)
         ' Every path below, except a load replaced by a newer one, removes the "Dialogue" message
         ' again, so set and remove must stay paired.
-        Dim myGen = Interlocked.Increment(_loadGen)
+        Dim myGen As Integer = Interlocked.Increment(LoadGeneration)
         Dispatcher.Invoke(Sub() ModFS.GlobalDownMessageEl.SetMessage("Dialogue", "Загрузка...", 20, 235, 255, 240))
         ThreadPool.QueueUserWorkItem(Sub()
                                          If Not ModFS.UserClient.AutorizationStatus Then
@@ -100,9 +100,9 @@ Public Class A_LC_Messages
                                                                        End Sub)
                                                      AddHandler DialogEl.MouseLeftButtonDown, AddressOf OnDialog_MouseLeftButtonDown
                                                      Dispatcher.Invoke(Sub()
-                                                                           If myGen = Volatile.Read(_loadGen) Then ContentPanel.Children.Add(DialogEl)
+                                                                           If Thread.VolatileRead(LoadGeneration) = myGen Then ContentPanel.Children.Add(DialogEl)
                                                                        End Sub)
-                                                     If myGen <> Volatile.Read(_loadGen) Then Exit Sub
+                                                     If Thread.VolatileRead(LoadGeneration) <> myGen Then Exit Sub
                                                      ' Pausing 100 ms after each dialog makes the list
                                                      ' fill in gradually. A page of 20 dialogs therefore
                                                      ' takes at least 2 seconds to finish.
