@@ -127,7 +127,7 @@ Public Class ForumAmetjhyst
     Private meCountMsg, meMsgFromPage As Integer
     Private meNowPage As Int16
     Private meEventsHooked As Boolean
-    Private ReadOnly myPageLock As New Object
+    Private ReadOnly mePageLock As New Object
 
     Public Sub Init(ByVal NumR As Byte, ByVal NumPR As Byte, ByVal MaterialID As Integer, ByVal UserID As Integer, ByVal Type As String)
         ' Visibility is set directly here, so Init must run on the UI thread. There, each
@@ -247,7 +247,7 @@ Public Class ForumAmetjhyst
                                                      Dispatcher.Invoke(Sub()
                                                                            myComCount.Text = meTextsArray(meTexts, 2) & meCountMsg & ":"
                                                                        End Sub)
-                                                     SyncLock myPageLock
+                                                     SyncLock mePageLock
                                                          ShowMessages(getBlockFromMessages(Send.InDataHash("Данные"), ChrW(3)))
                                                      End SyncLock
                                                      Dispatcher.Invoke(Sub()
