@@ -97,7 +97,7 @@ Public Class El_PRSelectItem
         Dim fonColor As New ColorAnimationUsingKeyFrames With {.Duration = TimeSpan.FromSeconds(0.5)}
         fonColor.KeyFrames.Add(New LinearColorKeyFrame(Color.FromRgb(110, 110, 110), KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.3))))
         Dim fonToColor As New Color
-        ' Only 1–4 and 9 pick a tint here. Any other ColorType leaves fonToColor as a default
+        ' Only 1–5 pick a tint here. Any other ColorType leaves fonToColor as a default
         ' Color, so the dot's outer stop ends fully transparent.
         Select Case ColorType
             Case 1
@@ -108,7 +108,7 @@ Public Class El_PRSelectItem
                 fonToColor = Color.FromRgb(220, 255, 220)
             Case 4
                 fonToColor = Color.FromRgb(220, 220, 255)
-            Case 9
+            Case 5
                 fonToColor = Color.FromRgb(250, 220, 250)
         End Select
         fonColor.KeyFrames.Add(New LinearColorKeyFrame(fonToColor, KeyTime.FromTimeSpan(TimeSpan.FromSeconds(0.5))))
@@ -127,8 +127,8 @@ Public Class El_PRSelectItem
         Dim colorFrom As Color
         Dim colorTo As Color
         Dim colorTo2 As Color
-        ' Only 1–5 set colours here. Any other value, 9 included, leaves the three text stops and
-        ' the background ending at transparent black.
+        ' Only 1–5 set colours here. Any other value leaves the three text stops and the
+        ' background ending at transparent black.
         Select Case ColorType
             Case 1
                 ' Color is a structure, so reassigning fonToColor for the background does not
