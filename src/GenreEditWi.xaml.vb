@@ -345,6 +345,7 @@ Public Class GenreEditWi
                                                  LockAnim = False
                                              Else
                                                  Dispatcher.Invoke(Sub()
+                                                                       AddNowStatus = False
                                                                        For Each Child As GenreEditEl In myMenuPanel.Children
                                                                            If Child.IsSelect = True Then Child.IsSelect = False
                                                                            Child.SingleSelectMenu = SingleSelectStatus
