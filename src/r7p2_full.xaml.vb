@@ -284,9 +284,9 @@ Public Class R7P2_Full
                               MyDict.TryAdd("Особенности", Osob.Text)
                               MyDict.TryAdd("Возраст", Age.Text)
                               MyDict.TryAdd("Мультиплеер", Multiplayer.Players.ToString)
-                              ' Saved as an OLE Automation date number, with 0 when no date is
-                              ' set.
-                              MyDict.TryAdd("Дата выхода", Year.MyDateOA.ToString)
+                              ' Saved as a date text that Init parses back in any culture, with ""
+                              ' when no date is set.
+                              MyDict.TryAdd("Дата выхода", If(Year.MyDateOA = 0, "", Date.FromOADate(Year.MyDateOA).ToString("yyyy-MM-dd")))
                               MyDict.TryAdd("Дополнительная информация", OtherInfo.Text)
                               MyDict.TryAdd("Разработчик", Creator.Text)
                               MyDict.TryAdd("Издательство", Izdat.Text)
