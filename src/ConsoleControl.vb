@@ -284,8 +284,10 @@ Public Class ConsoleControl
         Catch ex As Exception
             ' A failed log write is reported in red in the console, and the line is still
             ' displayed below.
-            ConsoleParagraph.Inlines.Add(New Run("Ошибка 90: Невозможно записать данные в лог" & vbCrLf))
-            ConsoleParagraph.Inlines.LastInline.Foreground = Brushes.LightCoral
+            Dispatcher.Invoke(Sub()
+                                  ConsoleParagraph.Inlines.Add(New Run("Ошибка 90: Невозможно записать данные в лог" & vbCrLf))
+                                  ConsoleParagraph.Inlines.LastInline.Foreground = Brushes.LightCoral
+                              End Sub)
         End Try
         ' Invoke is synchronous, so WriteConsole can be called from worker threads and the line is
         ' visible when it returns.
