@@ -20,7 +20,7 @@ Public Class FileWorkTCP
 
     Public Shared Function GetPath_FromFileData(Razdel As Byte, Podrazdel As Byte, UserID As Integer, MaterialID As Integer, NameFile As String) As String
         ' This key must be built exactly like LFData.ID.
-        If CacheFiles.ContainsKey(Razdel.ToString + Podrazdel.ToString + UserID.ToString + MaterialID.ToString + NameFile) = False Then Return ""
+        If CacheFiles.ContainsKey(Razdel.ToString + "_" + Podrazdel.ToString + "_" + UserID.ToString + "_" + MaterialID.ToString + "_" + NameFile) = False Then Return ""
         Dim ReturnString As String = PathOfTempFiles & getNameRorPR(Razdel, 0) & "\" & getNameRorPR(Razdel, Podrazdel) & "\"
         If Razdel <> 0 Then
             ReturnString += UserID & "\"
@@ -28,7 +28,7 @@ Public Class FileWorkTCP
                 ReturnString += MaterialID & "\"
             End If
         End If
-        ReturnString &= NameFile & CacheFiles(Razdel.ToString + Podrazdel.ToString + UserID.ToString + MaterialID.ToString + NameFile).Extention
+        ReturnString &= NameFile & CacheFiles(Razdel.ToString + "_" + Podrazdel.ToString + "_" + UserID.ToString + "_" + MaterialID.ToString + "_" + NameFile).Extention
         Return ReturnString
     End Function
 
@@ -40,7 +40,7 @@ Public Class FileWorkTCP
         Dim FilePath As String = GetPath_FromFileData(Razdel, Podrazdel, UserID, MaterialID, NameFile)
         If String.IsNullOrEmpty(FilePath) = False Then
             If FileIO.FileSystem.FileExists(FilePath) = True Then
-                If CacheFiles(Razdel.ToString + Podrazdel.ToString + UserID.ToString + MaterialID.ToString + NameFile).SizeByte <> FileIO.FileSystem.GetFileInfo(FilePath).Length Then
+                If CacheFiles(Razdel.ToString + "_" + Podrazdel.ToString + "_" + UserID.ToString + "_" + MaterialID.ToString + "_" + NameFile).SizeByte <> FileIO.FileSystem.GetFileInfo(FilePath).Length Then
                     Return False
                 Else
                     Return True
@@ -598,8 +598,8 @@ Public Class FileWorkTCP
             Public LocalPathFile As String
 
             ''' <summary>
-            ''' ID joins the five values with no separator. For example, R 1, PR 2, UID 15, MID 0
-            ''' and Name "plan" give "12150plan". The CacheFiles keys in GetPath_FromFileData and
+            ''' ID joins the five values with "_". For example, R 1, PR 2, UID 15, MID 0 and Name
+            ''' "plan" give "1_2_15_0_plan". The CacheFiles keys in GetPath_FromFileData and
             ''' FileExist are built the same way and must stay in step with this.
             ''' </summary>
             Public Sub New(R As Byte, PR As Byte, UID As Integer, MID As Integer, Name As String, Optional LocalPath As String = "")
@@ -610,7 +610,7 @@ Public Class FileWorkTCP
                 NameFile = Name
                 MD5 = ""
                 LocalPathFile = LocalPath
-                ID = R.ToString & PR.ToString & UID.ToString & MID.ToString & Name
+                ID = R.ToString & "_" & PR.ToString & "_" & UID.ToString & "_" & MID.ToString & "_" & Name
             End Sub
         End Structure
 
