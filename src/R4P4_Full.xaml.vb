@@ -364,6 +364,7 @@ Public Class R4P4_Full
         Me.Dispatcher.Invoke(Sub()
 
                                  NewData.TryAdd("Название", MyName.Text)
+                                 NewData.TryAdd("Описание", El_EditDescrBox.CreateHTMLFromFlow(Descr.Document))
 
                                  NewData.TryAdd("Тематика", Me.Genre.TextData)
 

@@ -287,6 +287,7 @@ Public Class R4P5_Full
         Dim dData As New ConcurrentDictionary(Of String, String)
         Dispatcher.Invoke(Sub()
                               dData.TryAdd("Название", MyName.Text)
+                              dData.TryAdd("Описание", El_EditDescrBox.CreateHTMLFromFlow(Descr.Document))
                               dData.TryAdd("Тематика", Genre.TextData)
                               dData.TryAdd("Дополнительная информация", OtherInfo.Text)
                               dData.TryAdd("Частота", Fps.Text)

@@ -275,6 +275,7 @@ Public Class R6P1_Full
                               ParamMap.TryAdd("Логотип", Logo.Count.ToString)
 
                               ParamMap.TryAdd("Название", MyName.Text)
+                              ParamMap.TryAdd("Описание", El_EditDescrBox.CreateHTMLFromFlow(Descr.Document))
                               ParamMap.TryAdd("Тематика", Genre.TextData)
                               ParamMap.TryAdd("Дополнительная информация", OtherInfo.Text)
                               ParamMap.TryAdd("Лицензия", License.Text)

@@ -291,6 +291,7 @@ Public Class R6P2_Full
         Dispatcher.Invoke(Sub()
                               res.TryAdd("Логотип", Logo.Count.ToString)
                               res.TryAdd("Название", MyName.Text)
+                              res.TryAdd("Описание", El_EditDescrBox.CreateHTMLFromFlow(Descr.Document))
                               res.TryAdd("Тематика", Genre.TextData)
                               res.TryAdd("Дополнительная информация", OtherInfo.Text)
                               res.TryAdd("ПО", Prog.Text)
