@@ -85,6 +85,8 @@ Public Class FileWorkTCP
                 ' These three end a download. The handler is detached and anyone waiting on
                 ' ResetEvent is released before LoadCompleted is raised.
                 Case TypeEvent.LoadCompleteEquals, TypeEvent.LoadComplete, TypeEvent.ErrorExec
+                    ' A second instance of the same file takes the path that the loading one found.
+                    FData.LocalPathFile = FileClass.FData.LocalPathFile
                     ShowNewStatus(Message)
                     RemoveHandler BufferTCPFiles.NewClassEvent, AddressOf SendStatus
                     If ResetEvent IsNot Nothing Then ResetEvent.Set()
@@ -381,19 +383,16 @@ Public Class FileWorkTCP
                 End If
                 FullSize = QueryData.InDataHash.Item("Размер")
                 FData.MD5 = QueryData.InDataHash.Item("MD5")
-                ' For Razdel 0 the cache is not updated here, so an entry must already exist.
-                ' Otherwise the path below is empty, Substring throws, and the catch reports an
-                ' initialization error.
-                If FData.Razdel <> 0 Then
-                    If CacheFiles.ContainsKey(FData.ID) = True Then
-                        Dim cacheEntry As CacheDataStructure = CacheFiles.Item(FData.ID)
-                        cacheEntry.SizeByte = QueryData.InDataHash.Item("Размер")
-                        cacheEntry.Extention = QueryData.InDataHash.Item("Расширение")
-                        cacheEntry.MD5 = FData.MD5
-                        CacheFiles.Item(FData.ID) = cacheEntry
-                    Else
-                        CacheFiles.Add(FData.ID, New CacheDataStructure With {.SizeByte = QueryData.InDataHash.Item("Размер"), .Extention = QueryData.InDataHash.Item("Расширение"), .MD5 = FData.MD5})
-                    End If
+                ' Every file, Razdel 0 included, gets its cache entry here, because the path
+                ' below takes the extension from it.
+                If CacheFiles.ContainsKey(FData.ID) = True Then
+                    Dim cacheEntry As CacheDataStructure = CacheFiles.Item(FData.ID)
+                    cacheEntry.SizeByte = QueryData.InDataHash.Item("Размер")
+                    cacheEntry.Extention = QueryData.InDataHash.Item("Расширение")
+                    cacheEntry.MD5 = FData.MD5
+                    CacheFiles.Item(FData.ID) = cacheEntry
+                Else
+                    CacheFiles.Add(FData.ID, New CacheDataStructure With {.SizeByte = QueryData.InDataHash.Item("Размер"), .Extention = QueryData.InDataHash.Item("Расширение"), .MD5 = FData.MD5})
                 End If
                 FData.LocalPathFile = GetPath_FromTCPFile(Me)
                 FileIO.FileSystem.CreateDirectory(FData.LocalPathFile.Substring(0, FData.LocalPathFile.LastIndexOf("\")))
