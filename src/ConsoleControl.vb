@@ -785,16 +785,18 @@ Public Class ConsoleControl
             Dim SessionNameFile = "SessionLog"
             If Not String.IsNullOrEmpty(Action) Then
                 ' Form is "[file name] [true]"; "true" copies the previous session's log instead
-                ' of the current one. The default target is Console_LOG.txt, resolved against the
-                ' working directory.
-                If Action.Split.Length = 2 Then
-                    If Action.Split()(1).ToLower = "true" Then
+                ' of the current one. The file name may hold spaces, as a user folder can. The
+                ' default target is Console_LOG.txt, resolved against the working directory.
+                If Action.Split.Length >= 2 Then
+                    If Action.Split.Last.ToLower = "true" Then
                         SessionNameFile = "SessionLog.old"
+                        Action = Action.Remove(Action.LastIndexOf(" "))
                     End If
                 End If
-                FileName = Action.Split.First
+                FileName = Action
             End If
             If FileIO.FileSystem.FileExists(PathOfTempFiles & "System\" & SessionNameFile) Then
+                FileIO.FileSystem.CreateDirectory(IO.Path.GetDirectoryName(IO.Path.GetFullPath(FileName)))
                 Using LogStream As New FileStream(PathOfTempFiles & "System\" & SessionNameFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite), LogCopy As New FileStream(FileName, FileMode.Create)
                     LogStream.CopyTo(LogCopy)
                 End Using
