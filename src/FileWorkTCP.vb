@@ -19,8 +19,9 @@ Public Class FileWorkTCP
     End Function
 
     Public Shared Function GetPath_FromFileData(Razdel As Byte, Podrazdel As Byte, UserID As Integer, MaterialID As Integer, NameFile As String) As String
-        ' This key must be built exactly like LFData.ID.
-        If CacheFiles.ContainsKey(Razdel.ToString + "_" + Podrazdel.ToString + "_" + UserID.ToString + "_" + MaterialID.ToString + "_" + NameFile) = False Then Return ""
+        ' The key is LFData.ID, the one the download stored the entry under.
+        Dim FileKey As String = New TCPFile.LFData(Razdel, Podrazdel, UserID, MaterialID, NameFile).ID
+        If CacheFiles.ContainsKey(FileKey) = False Then Return ""
         Dim ReturnString As String = PathOfTempFiles & getNameRorPR(Razdel, 0) & "\" & getNameRorPR(Razdel, Podrazdel) & "\"
         If Razdel <> 0 Then
             ReturnString += UserID & "\"
@@ -28,7 +29,7 @@ Public Class FileWorkTCP
                 ReturnString += MaterialID & "\"
             End If
         End If
-        ReturnString &= NameFile & CacheFiles(Razdel.ToString + "_" + Podrazdel.ToString + "_" + UserID.ToString + "_" + MaterialID.ToString + "_" + NameFile).Extention
+        ReturnString &= NameFile & CacheFiles(FileKey).Extention
         Return ReturnString
     End Function
 
@@ -40,7 +41,7 @@ Public Class FileWorkTCP
         Dim FilePath As String = GetPath_FromFileData(Razdel, Podrazdel, UserID, MaterialID, NameFile)
         If String.IsNullOrEmpty(FilePath) = False Then
             If FileIO.FileSystem.FileExists(FilePath) = True Then
-                If CacheFiles(Razdel.ToString + "_" + Podrazdel.ToString + "_" + UserID.ToString + "_" + MaterialID.ToString + "_" + NameFile).SizeByte <> FileIO.FileSystem.GetFileInfo(FilePath).Length Then
+                If CacheFiles(New TCPFile.LFData(Razdel, Podrazdel, UserID, MaterialID, NameFile).ID).SizeByte <> FileIO.FileSystem.GetFileInfo(FilePath).Length Then
                     Return False
                 Else
                     Return True
@@ -598,8 +599,8 @@ Public Class FileWorkTCP
 
             ''' <summary>
             ''' ID joins the five values with "_". For example, R 1, PR 2, UID 15, MID 0 and Name
-            ''' "plan" give "1_2_15_0_plan". The CacheFiles keys in GetPath_FromFileData and
-            ''' FileExist are built the same way and must stay in step with this.
+            ''' "plan" give "1_2_15_0_plan". GetPath_FromFileData, FileExist and LinkEl look the
+            ''' cache up under this same ID.
             ''' </summary>
             Public Sub New(R As Byte, PR As Byte, UID As Integer, MID As Integer, Name As String, Optional LocalPath As String = "")
                 Razdel = R

@@ -468,7 +468,7 @@ Public Class LinkEl : Inherits UserControl
                         ' downloaded again.
                         If GlobalMessageEl.LastResult = 0 Then
                             LocalFile = FileWorkTCP.GetPath_FromFileData(Razdel, Podrazdel, UserID, MaterialID, FilePrefix + LinkData("Номер ссылки"))
-                            Extention = CacheFiles(CStr(Razdel) + "_" + CStr(Podrazdel) + "_" + CStr(UserID) + "_" + CStr(MaterialID) + "_" + FilePrefix + LinkData("Номер ссылки")).Extention
+                            Extention = CacheFiles(New FileWorkTCP.TCPFile.LFData(Razdel, Podrazdel, UserID, MaterialID, FilePrefix + LinkData("Номер ссылки")).ID).Extention
                             AlreadyLoaded = True
                         End If
                     End If
